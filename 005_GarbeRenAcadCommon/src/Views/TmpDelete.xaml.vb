@@ -1,0 +1,7 @@
+Namespace Views
+''' <summary>
+''' Holds no code; the grid binds LoadItems from whatever DataContext the caller supplies.
+''' </summary>
+Public Class TmpDelete
+End Class
+End Namespace
