@@ -153,7 +153,7 @@ Public Class Commands
                             DispatchNote.Add(New XAttribute("Source", "GarbeRen"))
                             DispatchNote.Add(New XAttribute("JobId", JobId))
                             DispatchNote.Add(New XAttribute("JobName", dlg.PublishName))
-                            DispatchNote.Add(New XAttribute("JobType", JobType.Publish.ToString))
+                            DispatchNote.Add(New XAttribute("JobType", JobType.PublishAcad.ToString))
                             ' XAttribute rejects a Nothing value. An unset address therefore
                             ' throws here, and the outer Catch reports the failure.
                             DispatchNote.Add(New XAttribute("NotifyEmailAddress", dlg.NotifyEmailAddress))
@@ -317,7 +317,7 @@ Public Class Commands
                     DispatchNote.Add(New XAttribute("Source", "GarbeRen"))
                     DispatchNote.Add(New XAttribute("JobId", JobId))
                     DispatchNote.Add(New XAttribute("JobName", dlg.PublishName))
-                    DispatchNote.Add(New XAttribute("JobType", JobType.Publish.ToString))
+                    DispatchNote.Add(New XAttribute("JobType", JobType.PublishAcad.ToString))
                     DispatchNote.Add(New XAttribute("NotifyEmailAddress", dlg.NotifyEmailAddress))
                     Dim Output As New XElement("Output")
                     Output.Add(New XElement("Name", dlg.PublishName))

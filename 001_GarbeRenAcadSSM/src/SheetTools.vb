@@ -182,7 +182,7 @@ Public Module SheetTools
                                                     Dim btr As BlockTableRecord = m_tr.GetObject(xgn.BlockTableRecordId, OpenMode.ForRead)
                                                     Dim xp As String = btr.PathName
                                                     If xp.IndexOf(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\") >= 0 Then
-                                                        xp = xp.TrimStart(".\")
+                                                        xp = xp.TrimStart("."c, "\"c)
                                                         Dim fcategory As FileCategory = prj.GetCategory(xp)
                                                         ' HOPEFULLY we are only working with OptionSets right now
                                                         xp = xp.Substring(xp.IndexOf(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\", 0))
@@ -194,15 +194,15 @@ Public Module SheetTools
                                                         ' The "Common" default is always overwritten.
                                                         Dim u_code As String = "Common"
                                                         u_code = path_parts(0)
-                                                        Dim ost As New Common.Models.OptSet
+                                                        Dim ost As New GarbeRen.Common.Models.OptSet
                                                         ost.Code = u_code
                                                         ' GetOptSet can return Nothing for a code that is
                                                         ' not in the XML. A bare OptSet carrying only the
                                                         ' code is then used, so the sheet still lists the
                                                         ' xref.
-                                                        ost = Common.GarbeRenXml.GetOptSet(xdoc, ost, True)
+                                                        ost = GarbeRen.Common.GarbeRenXml.GetOptSet(xdoc, ost, True)
                                                         If ost Is Nothing Then
-                                                            ost = New Common.Models.OptSet
+                                                            ost = New GarbeRen.Common.Models.OptSet
                                                             ost.Code = u_code
                                                         End If
                                                         '----------------------------------
@@ -220,10 +220,10 @@ Public Module SheetTools
                                                         rpath = rpath.Replace(Path.GetFileName(xp), "")
                                                         rpath = rpath.TrimEnd("\")
                                                         rpath = prj.GetCategoryString(fcategory) & "\" & rpath
-                                                        Dim file_model = New Common.Models.FileModel(fname, rpath,
+                                                        Dim file_model = New GarbeRen.Common.Models.FileModel(fname, rpath,
                                                                                                      xp, CInt(fcategory), False)
 
-                                                        Dim si_model = New Common.Models.SolveItem(ost, Nothing, file_model, Nothing)
+                                                        Dim si_model = New GarbeRen.Common.Models.SolveItem(ost, Nothing, file_model, Nothing)
                                                         sheet_model.SolveItems.Add(si_model)
 
                                                     End If
@@ -372,7 +372,7 @@ Public Module SheetTools
     ''' FindOptSets and ReplaceOptSets are paired by index, so ReplaceOptSets needs at least as many
     ''' entries as FindOptSets. The sheet set must be lockable; otherwise no sheet is touched.
     ''' </summary>
-    Public Sub FindeReplaceSheetOptSet(ByVal FindOptSets As List(Of Common.Models.OptSet), ByVal ReplaceOptSets As List(Of Common.Models.OptSet), ByVal shts As List(Of Models.SheetModel))
+    Public Sub FindeReplaceSheetOptSet(ByVal FindOptSets As List(Of GarbeRen.Common.Models.OptSet), ByVal ReplaceOptSets As List(Of GarbeRen.Common.Models.OptSet), ByVal shts As List(Of Models.SheetModel))
         Dim pbm = Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager
         Dim prj = pbm.OpenProject(OpenMode.ForRead, pbm.CurrentProjectFileName.Path, True)
 
@@ -384,7 +384,7 @@ Public Module SheetTools
         If LockDatabase(m_db, True) Then
 
             For Each shtm In shts
-                Dim UnremoveOptSets = New List(Of Common.Models.OptSet)
+                Dim UnremoveOptSets = New List(Of GarbeRen.Common.Models.OptSet)
                 Dim m_db2 As New Database(False, True)
                 Dim m_doc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
                 Dim m_doclock As DocumentLock = Nothing

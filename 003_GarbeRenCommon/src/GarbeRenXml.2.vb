@@ -235,7 +235,7 @@ Partial Public Module GarbeRenXml
             Dim xdoc = XDocument.Load(path)
             Dim xarrays = xdoc.Root.Element("LotExcludeFolders")
             xarrays.RemoveAll()
-            For Each dir In dirs
+            For Each dir As DirectoryInfo In dirs
                 Try
                     Dim nxel = New XElement("Folder")
                     nxel.Add(New XAttribute("FolderPath", Tools.GetRelativePath(dir.FullName, path)))

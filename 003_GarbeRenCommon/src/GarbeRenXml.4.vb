@@ -148,7 +148,7 @@ Partial Public Module GarbeRenXml
             Dim xDoc As XDocument = XDocument.Load(path)
             ' The group is found by its Name attribute, not its Code, and the first match receives
             ' the selection.
-            Dim xOgList As IEnumerable(Of XElement) = xDoc.Root.Element("OptGroups").Elements.Where(Function(x) x.Attribute("Name").Value = os.Group)
+            Dim xOgList As IEnumerable(Of XElement) = xDoc.Root.Element("OptGroups").Elements.Where(Function(x) x.Attribute("Name").Value = os.OptGroup.Name)
             If xOgList.Count < 1 Then Return False
             Dim xSel As New XElement("OptSel")
             xSel.Add(New XAttribute("Code", os.Code))

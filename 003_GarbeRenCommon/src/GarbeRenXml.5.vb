@@ -114,11 +114,11 @@ Partial Public Module GarbeRenXml
 						Return False
 					End If
 					' Add New OptSel to another OptGroup
-					Dim xOptSelNew = New XElement("OptSel")
-					xOptSelNew.Add(New XAttribute("Code", os.Code))
-					xOptSelNew.Add(New XAttribute("Name", os.Name))
-					xOptSelNew.Add(New XAttribute("Rule", os.Rule))
-					xOptSelNew.Add(New XAttribute("Abbr", os.Abbr))
+					' The moved element takes the edited values, as the in-place edit above does.
+					xOptSel.Attribute("Code").Value = tos.Code
+					xOptSel.Attribute("Name").Value = tos.Name
+					xOptSel.Attribute("Rule").Value = tos.Rule
+					xOptSel.Attribute("Abbr").Value = tos.Abbr
 
 					If xOptSel.Attribute("IncludeAllOptSets") IsNot Nothing Then
 						xOptSel.Attribute("IncludeAllOptSets").Value = tos.IncludeAllOptSets
@@ -471,7 +471,7 @@ Partial Public Module GarbeRenXml
 						' Codes match ignoring case, and a match in the current file wins over any
 						' linked file.
 						If xItm.Attribute("Code").Value.ToLower = osTmp.Code.ToLower Then
-							Dim og As New OptGroup(CStr(xelem.Element("Sort")), CStr(xelem.Attribute("Name")), xelem.Attribute("Rule").Value, CBool(xelem.Attribute("MultiSel").Value), CBool(xelem.Attribute("RequireSel").Value), Nothing)
+							Dim og As New OptGroup(CStr(xelem.Attribute("Sort")), CStr(xelem.Attribute("Name")), xelem.Attribute("Rule").Value, CBool(xelem.Attribute("MultiSel").Value), CBool(xelem.Attribute("RequireSel").Value), Nothing)
 							Dim xattrCode = xelem.Attribute("Code")
 							If xattrCode IsNot Nothing Then og.Code = xattrCode.Value
 							' The returned selection's group gets an empty OptSels collection, not

@@ -35,7 +35,7 @@ Partial Public Module GarbeRenXml
                         If xe.Attribute("Code").Value.ToLower = osTmp.Code.ToLower Then
                             'found it-- build OptGrp and Return
                             'A = "Hdw", B = "Hardware", C = "B-B.1", D = "Train", E = True, F = Nothing)
-                            Dim optGrp As New OptGroup(og.Element("Sort"), og.Attribute("Name"), og.Attribute("Rule").Value, og.Attribute("MultiSel").Value, og.Attribute("RequireSel").Value, Nothing)
+                            Dim optGrp As New OptGroup(og.Attribute("Sort"), og.Attribute("Name"), og.Attribute("Rule").Value, og.Attribute("MultiSel").Value, og.Attribute("RequireSel").Value, Nothing)
                             Dim xa As XAttribute = og.Attribute("Code")
                             If xa IsNot Nothing Then optGrp.Code = xa.Value
                             ' The parent group gets an empty OptSels and no DefaultSel. It carries
@@ -97,7 +97,7 @@ Partial Public Module GarbeRenXml
                         If xe.Attribute("Name").Value.ToLower = osTmp.Name.ToLower Then
                             'found it-- build OptGrp and Return
                             'A = "Hdw", B = "Hardware", C = "B-B.1", D = "Train", E = True, F = Nothing)
-                            Dim optGrp As New OptGroup(og.Element("Sort"), og.Attribute("Name"), og.Attribute("Rule").Value, og.Attribute("MultiSel").Value, og.Attribute("RequireSel").Value, Nothing)
+                            Dim optGrp As New OptGroup(og.Attribute("Sort"), og.Attribute("Name"), og.Attribute("Rule").Value, og.Attribute("MultiSel").Value, og.Attribute("RequireSel").Value, Nothing)
                             Dim xa As XAttribute = og.Attribute("Code")
                             If xa IsNot Nothing Then optGrp.Code = xa.Value
                             optGrp.OptSels = New ObservableCollection(Of OptSel)
@@ -147,7 +147,7 @@ Partial Public Module GarbeRenXml
                         If xe.Attribute("Abbr").Value = osTmp.Abbr Then
                             'found it-- build OptGrp and Return
                             'A = "Hdw", B = "Hardware", C = "B-B.1", D = "Train", E = True, F = Nothing)
-                            Dim optGrp As New OptGroup(og.Element("Sort"), og.Attribute("Name"), og.Attribute("Rule").Value, og.Attribute("MultiSel").Value, og.Attribute("RequireSel").Value, Nothing)
+                            Dim optGrp As New OptGroup(og.Attribute("Sort"), og.Attribute("Name"), og.Attribute("Rule").Value, og.Attribute("MultiSel").Value, og.Attribute("RequireSel").Value, Nothing)
                             Dim xa As XAttribute = og.Attribute("Code")
                             If xa IsNot Nothing Then optGrp.Code = xa.Value
                             optGrp.OptSels = New ObservableCollection(Of OptSel)

@@ -93,7 +93,7 @@ Partial Public Module GarbeRenXml
                 Dim xelems = From xelem In xdoc.Root.Element("OptSets").Elements("OptSet") Select xelem
                 For Each xelem As XElement In xelems
                     Dim xelms = From kvp In xelem.Element("OptSels").Elements
-                                Where kvp.Attribute("Code").Value = os.Code
+                                Where kvp.Value = os.Code
                     If xelms.Count > 0 Then
                         'optset contains option
                         Dim optset = New OptSet(xelem.Attribute("Code"), xelem.Attribute("Name"))

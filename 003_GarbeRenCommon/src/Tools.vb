@@ -113,7 +113,7 @@ Public Module Tools
                     ' continues with the rest.
                     File.Copy(fPath, DestPath, True)
                 Catch ex As Exception
-                    ErrorList.Add(New FailureMessage(ex.Message, Path.Combine(JobFolderPath, "")))
+                    ErrorList.Add(New FailureMessage(Path.Combine(JobFolderPath, ""), ex.Message))
                 End Try
             Next
 
@@ -137,7 +137,7 @@ Public Module Tools
             Next
         Catch ex As Exception
             ' Errors creating the folder or listing the source are recorded rather than thrown.
-            ErrorList.Add(New FailureMessage(ex.Message, ""))
+            ErrorList.Add(New FailureMessage("", ex.Message))
         End Try
     End Sub
 
@@ -515,7 +515,7 @@ Public Module Tools
         MailClient.Host = _Server  'populate mail server
         ' _Port is converted from String implicitly, so non-numeric text throws.
         MailClient.Port = _Port    'port to use
-        MailClient.EnableSsl = True
+        MailClient.EnableSsl = _UseSSL
         MailClient.UseDefaultCredentials = False 'Do not use your windows credentials
 
         ' _From is both the sender address and the login name.

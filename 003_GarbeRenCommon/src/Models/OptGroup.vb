@@ -136,7 +136,8 @@ Public Class OptGroup
             Return GetValue(DefaultSelProperty)
         End Get
         Set(ByVal value As OptSel)
-            SetValue(DefaultSelProperty, value)
+            ' Mono's WindowsBase refuses Nothing in SetValue; clearing the value gives the same Nothing.
+            If value Is Nothing Then ClearValue(DefaultSelProperty) Else SetValue(DefaultSelProperty, value)
         End Set
     End Property
 

@@ -53,7 +53,8 @@ Public Class OptSel : Inherits DependencyObject
             Return GetValue(OptGroupProperty)
         End Get
         Set(value As OptGroup)
-            SetValue(OptGroupProperty, value)
+            ' Mono's WindowsBase refuses Nothing in SetValue; clearing the value gives the same Nothing.
+            If value Is Nothing Then ClearValue(OptGroupProperty) Else SetValue(OptGroupProperty, value)
         End Set
     End Property
 

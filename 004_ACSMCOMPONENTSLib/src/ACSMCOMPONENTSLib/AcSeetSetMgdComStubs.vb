@@ -3,10 +3,10 @@ Imports System.Runtime.InteropServices
 
 Namespace ACSMCOMPONENTSLib
 ''' <summary>
-''' The TypeIdentifier scope and name tie this enum to the library's type for type equivalence, so
-''' they and the member values must stay as the library defines them.
+''' The member values must stay as the library defines them. No TypeIdentifier on these types: a
+''' referencing project would take them for embedded interop types and could not use them.
 ''' </summary>
-<System.Runtime.InteropServices.Guid("110C9B96-453F-4473-97BA-0575EADD4790"), System.Runtime.InteropServices.TypeIdentifier("AA0F32F6-E7D0-44C3-BF90-2C2CC3220C1F", "ACSMCOMPONENTSLib.AcSmLockStatus")> Public Enum AcSmLockStatus As Integer
+<System.Runtime.InteropServices.Guid("110C9B96-453F-4473-97BA-0575EADD4790")> Public Enum AcSmLockStatus As Integer
 	''' <summary>
 	''' Only UnLocked is zero; every other status is a distinct power of two.
 	''' </summary>
@@ -21,14 +21,14 @@ End Enum
 ''' Member order in these IUnknown interfaces maps to native vtable slots, so reordering or
 ''' inserting members makes a call reach a different native method.
 ''' </summary>
-<ComImportAttribute, System.Runtime.InteropServices.Guid("824F5833-70AA-457C-978C-13D85254B9E9"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown), System.Runtime.InteropServices.TypeIdentifier()>  _
+<ComImportAttribute, System.Runtime.InteropServices.Guid("824F5833-70AA-457C-978C-13D85254B9E9"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>  _
 Public Interface IAcSmComponent
     Inherits ACSMCOMPONENTSLib.IAcSmPersist
 
     Overloads Function GetTypeName() As String
 
 End Interface
-<ComImportAttribute, System.Runtime.InteropServices.Guid("F3574258-C83B-46B3-8812-87204E675B50"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown), System.Runtime.InteropServices.TypeIdentifier()>  _
+<ComImportAttribute, System.Runtime.InteropServices.Guid("F3574258-C83B-46B3-8812-87204E675B50"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>  _
 Public Interface IAcSmDatabase
     Inherits ACSMCOMPONENTSLib.IAcSmComponent
 
@@ -45,7 +45,7 @@ Public Interface IAcSmDatabase
     Function GetLockStatus() As ACSMCOMPONENTSLib.AcSmLockStatus
 End Interface
 <Runtime.InteropServices.Guid("C10244F7-3B87-40AF-A0AD-8CFD7F4DA972"), Runtime.InteropServices.InterfaceType(Runtime.InteropServices.ComInterfaceType.InterfaceIsIUnknown)>
-<ComImportAttribute, Runtime.InteropServices.TypeIdentifier()> _
+<ComImportAttribute> _
 Public Interface IAcSmEnumComponent
 	Function [Next]() As ACSMCOMPONENTSLib.IAcSmComponent
 	Sub Reset()
@@ -53,28 +53,27 @@ End Interface
 <ComImportAttribute> _
 <System.Runtime.InteropServices.Guid("2FE85BBE-63BC-4CE8-B3D4-E8CF8C2B3B79")> _
 <System.Runtime.InteropServices.InterfaceType(System.Runtime.InteropServices.ComInterfaceType.InterfaceIsIUnknown)> _
-<System.Runtime.InteropServices.TypeIdentifier()> _
 Public Interface IAcSmEnumSheetView
 	Function [Next]() As ACSMCOMPONENTSLib.AcSmSheetView
     
 End Interface
-<ComImportAttribute, System.Runtime.InteropServices.Guid("ED37AFE7-EB94-40C1-B441-1FDFAA1463BE"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown), System.Runtime.InteropServices.TypeIdentifier()>  _
+<ComImportAttribute, System.Runtime.InteropServices.Guid("ED37AFE7-EB94-40C1-B441-1FDFAA1463BE"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>  _
 Public Interface IAcSmFileReference
     Inherits ACSMCOMPONENTSLib.IAcSmPersist
 
     Overloads Function GetFileName() As String
 
 End Interface
-<ComImportAttribute, System.Runtime.InteropServices.Guid("43A453D6-580E-4C1B-BBED-9273640C7813"), System.Runtime.InteropServices.InterfaceType(System.Runtime.InteropServices.ComInterfaceType.InterfaceIsIUnknown), System.Runtime.InteropServices.TypeIdentifierAttribute()> _
+<ComImportAttribute, System.Runtime.InteropServices.Guid("43A453D6-580E-4C1B-BBED-9273640C7813"), System.Runtime.InteropServices.InterfaceType(System.Runtime.InteropServices.ComInterfaceType.InterfaceIsIUnknown)> _
 Public Interface IAcSmObjectId
 	Function GetHandle() As String
 End Interface
-<ComImportAttribute, System.Runtime.InteropServices.TypeIdentifier(), System.Runtime.InteropServices.Guid("18C4728E-275D-48DF-9B3D-D1780F9B1147"), System.Runtime.InteropServices.InterfaceType(System.Runtime.InteropServices.ComInterfaceType.InterfaceIsIUnknown)>  _
+<ComImportAttribute, System.Runtime.InteropServices.Guid("18C4728E-275D-48DF-9B3D-D1780F9B1147"), System.Runtime.InteropServices.InterfaceType(System.Runtime.InteropServices.ComInterfaceType.InterfaceIsIUnknown)>  _
 Public Interface IAcSmPersist
 	Function GetTypeName() As String
 	Function GetObjectId() As ACSMCOMPONENTSLib.IAcSmObjectId
 End Interface
-<ComImportAttribute, System.Runtime.InteropServices.Guid("407F52A8-B1CE-4277-9CB0-52F20D35746E"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown), System.Runtime.InteropServices.TypeIdentifier()>  _
+<ComImportAttribute, System.Runtime.InteropServices.Guid("407F52A8-B1CE-4277-9CB0-52F20D35746E"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>  _
 Public Interface IAcSmSheet
     Inherits ACSMCOMPONENTSLib.IAcSmComponent
 
@@ -90,7 +89,7 @@ Public Interface IAcSmSheet
     Function GetLayout() As ACSMCOMPONENTSLib.AcSmAcDbLayoutReference
     Function GetSheetViews() As ACSMCOMPONENTSLib.AcSmSheetViews
 End Interface
-<ComImportAttribute, System.Runtime.InteropServices.Guid("F97BF7E2-C8DB-431C-B568-F9C8407291A1"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown), System.Runtime.InteropServices.TypeIdentifier()>  _
+<ComImportAttribute, System.Runtime.InteropServices.Guid("F97BF7E2-C8DB-431C-B568-F9C8407291A1"), System.Runtime.InteropServices.InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>  _
 Public Interface IAcSmSubset
     Inherits ACSMCOMPONENTSLib.IAcSmComponent
 
