@@ -118,7 +118,7 @@ Public Class Commands
                     Dim dlg As New PublishDialog(sheets)
                     dlg.PublishLocation = ProjectFile.DirectoryName
                     dlg.PublishName = IO.Path.GetFileNameWithoutExtension(ProjectFile.Name)
-                    dlg.NotifyEmailAddress = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DefaultNotifyEmailAddressSettingName)
+                    dlg.NotifyEmailAddress = Acad.Common.GarbeRenDefaults.GetAcadSetting(Acad.Common.GarbeRenDefaults.ServerSectionName, Acad.Common.GarbeRenDefaults.DefaultNotifyEmailAddressSettingName)
 
                     If Autodesk.AutoCAD.ApplicationServices.Core.Application.ShowModalWindow(dlg) Then
 
@@ -141,7 +141,7 @@ Public Class Commands
                         ' plotted locally. The note carries all three format flags rather than
                         ' the chosen SheetType.
                         If dlg.PublishOnServer Then
-                            Dim QueueFolder As String = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DispatchQueueFolderSettingName)
+                            Dim QueueFolder As String = Acad.Common.GarbeRenDefaults.GetAcadSetting(Acad.Common.GarbeRenDefaults.ServerSectionName, Acad.Common.GarbeRenDefaults.DispatchQueueFolderSettingName)
                             Dim QueueDirectory As New IO.DirectoryInfo(QueueFolder)
                             ' Create makes the queue folder, including missing parent folders,
                             ' on first use.
@@ -307,7 +307,7 @@ Public Class Commands
                 End If
 
                 If dlg.PublishOnServer Then
-                    Dim QueueFolder As String = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DispatchQueueFolderSettingName)
+                    Dim QueueFolder As String = Acad.Common.GarbeRenDefaults.GetAcadSetting(Acad.Common.GarbeRenDefaults.ServerSectionName, Acad.Common.GarbeRenDefaults.DispatchQueueFolderSettingName)
                     Dim QueueDirectory As New IO.DirectoryInfo(QueueFolder)
                     If QueueDirectory.Exists = False Then QueueDirectory.Create()
                     Dim JobId As String = Guid.NewGuid.ToString

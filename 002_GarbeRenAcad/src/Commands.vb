@@ -670,19 +670,19 @@ Public Class Commands
                     se.Add(file.Category & "\" & file.Name)
                 Next
                 C.GarbeRenXml.SaveUserFileSels(lspecFile, se)
-                'run OnSave solve routines
+                'run PreProject solve routines
                 Dim solveRoutines As List(Of C.Models.AcadSolveRoutine) = New List(Of C.Models.AcadSolveRoutine)
                 solveRoutines = C.GarbeRenXml.GetSolveRoutines(lspecFile)
                 ' GetSolveRoutines can return Nothing. Nothing and an empty list both skip the
                 ' routines.
                 If Not solveRoutines Is Nothing AndAlso solveRoutines.Count > 0 Then
-                    ' OnSave routines run before any file is solved. Only enabled ones are used,
-                    ' and only the Command action does anything here.
-                    For Each routine As C.Models.AcadSolveRoutine In solveRoutines.Where(Function(sr) sr.Trigger = C.Models.AcadSolveRoutine.SolveRoutineTrigger.OnSave And sr.IsEnabled).ToList
+                    ' PreProject routines run before any file is solved. Only enabled ones are used,
+                    ' and only the ExecuteCommand action does anything here.
+                    For Each routine As C.Models.AcadSolveRoutine In solveRoutines.Where(Function(sr) sr.Trigger = C.Models.AcadSolveRoutine.SolveRoutineTrigger.PreProject And sr.IsEnabled).ToList
                         ' A routine runs when its rule is empty or when the rule solves true
                         ' against the selections, MIRROR and ALWAYS included.
                         If String.IsNullOrEmpty(routine.Rule) Or C.OptionRule.SolveRule(selOptSels, routine.Rule) Then
-                            If routine.Action = C.Models.AcadSolveRoutine.SolveRoutineAction.Command Then
+                            If routine.Action = C.Models.AcadSolveRoutine.SolveRoutineAction.ExecuteCommand Then
                                 Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand(routine.ActionString)
                             End If
                         End If
@@ -693,11 +693,11 @@ Public Class Commands
                     A.SolveTools.SolveDrawing(lspecFile, selOptSels, xDwgFile, proj, solveView.Mirror, True)
                 Next
                 If Not solveRoutines Is Nothing AndAlso solveRoutines.Count > 0 Then
-                    ' AfterFileUpdatesSave routines run only after every selected file has been
+                    ' PostProject routines run only after every selected file has been
                     ' solved.
-                    For Each routine As C.Models.AcadSolveRoutine In solveRoutines.Where(Function(sr) sr.Trigger = C.Models.AcadSolveRoutine.SolveRoutineTrigger.AfterFileUpdatesSave And sr.IsEnabled).ToList
+                    For Each routine As C.Models.AcadSolveRoutine In solveRoutines.Where(Function(sr) sr.Trigger = C.Models.AcadSolveRoutine.SolveRoutineTrigger.PostProject And sr.IsEnabled).ToList
                         If String.IsNullOrEmpty(routine.Rule) Or C.OptionRule.SolveRule(selOptSels, routine.Rule) Then
-                            If routine.Action = C.Models.AcadSolveRoutine.SolveRoutineAction.Command Then
+                            If routine.Action = C.Models.AcadSolveRoutine.SolveRoutineAction.ExecuteCommand Then
                                 Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication.ActiveDocument.SendCommand(routine.ActionString)
                             End If
                         End If

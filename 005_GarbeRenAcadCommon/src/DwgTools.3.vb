@@ -70,6 +70,7 @@ Partial Public Module DwgTools
                     ' read by number because dictionary order is by name, which would put 10
                     ' before 2.
                     For i As Integer = 1 To CondCount
+                        Err = False
                         Dim cond As New LocationOptCond(opt, "")
                         Dim xId As ObjectId = ptDict.GetAt(GarbeRenDefaults.LocationOptConditionXrecName & i)
                         Dim xRec As Xrecord = CType(tx.GetObject(xId, OpenMode.ForRead), Xrecord)

@@ -91,6 +91,7 @@ Partial Public Module DwgTools
                         ' count, so they come back in saved order. This matches the numbering
                         ' SaveTextOpt writes, starting at 1.
                         For i = 1 To innerDictCount
+                            errorFound = False
                             Dim cond As New TextOptCond(output, "")  'passing output as the parent
                             Dim curItemID As AcDb.ObjectId = innerDict.GetAt(GarbeRenDefaults.TextOptConditionXrecName & i)
                             Dim itemXRec As AcDb.Xrecord = trans.GetObject(curItemID, AcDb.OpenMode.ForRead)
@@ -333,6 +334,7 @@ Partial Public Module DwgTools
                             ' entries, conditions 1 to 3 are read.
                             Dim innerDictCount As Integer = innerDict.Count - 1 '-1 since the common data is there
                             For i = 1 To innerDictCount
+                                errorFound = False
                                 Dim cond As New PolyOptCond(output, "")  'passing output as the parent
                                 Dim curItemID As AcDb.ObjectId = innerDict.GetAt(GarbeRenDefaults.PolyOptConditionXrecName & i)
                                 Dim itemXRec As AcDb.Xrecord = trans.GetObject(curItemID, AcDb.OpenMode.ForRead)

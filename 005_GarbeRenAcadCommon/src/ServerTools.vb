@@ -54,7 +54,7 @@ Public Module ServerTools
     End If
 
     ' At most one job is processed per idle event.
-    Dim CurrentDispatchNote As DispatchNote = DispatchTools.GetNextDispatchNote(ServerType.CAD, DispatchQueueFolder)
+    Dim CurrentDispatchNote As DispatchNote = DispatchTools.GetNextDispatchNote(ServerType.AutoCAD, DispatchQueueFolder)
     If CurrentDispatchNote Is Nothing Then Exit Sub
     Try
       ' A false result means the job was not taken here, so it is left untouched and IsProcessing
@@ -62,7 +62,7 @@ Public Module ServerTools
       If Not DispatchTools.DispatchJob(CurrentDispatchNote, CurrentDispatchDirectory) Then Exit Sub
       ' IsProcessing is reset on both the success and failure paths.
       psServer.ucServer.IsProcessing = True
-      If CurrentDispatchNote.JobType = JobType.GarbeRenSolve Then
+      If CurrentDispatchNote.JobType = JobType.Lot Then
         Dim attachments As List(Of String) = SolveTools.SolveLotJob(CurrentDispatchNote)
         ' Reopening the default project closes every open drawing without saving after each lot
         ' solve.
@@ -88,10 +88,10 @@ Public Module ServerTools
           Tools.SendMail(GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.EmailAddressSettingName), CurrentDispatchNote.NotifyEmailAddress, CurrentDispatchNote.JobType.ToString & " Complete: " & CurrentDispatchNote.JobName, bodyText.ToString, attachments, GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.EmailServerNameSettingName), GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.EmailPortSettingName), GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.EmailPasswordSettingName), eSSL)
         Catch ex As Exception
         End Try
-      ElseIf CurrentDispatchNote.JobType = JobType.GarbeRenMaster Then
+      ElseIf CurrentDispatchNote.JobType = JobType.MasterSet Then
         ' Master jobs send no notification on success.
         SolveTools.SolveMasterJob(CurrentDispatchNote)
-      ElseIf CurrentDispatchNote.JobType = JobType.BatchPublish Then
+      ElseIf CurrentDispatchNote.JobType = JobType.PublishAcad Then
         Dim errMsg As String = "", publishSuccess As String = PublishTools.PublishJob(CurrentDispatchNote, errMsg)
         ' An empty result is turned into an exception so the job takes the FailJob path with
         ' PublishJob's message.

@@ -16,7 +16,6 @@ Imports Autodesk.Aec.Arch.Project
 Imports Autodesk.Aec.Arch.DatabaseServices
 Imports Autodesk.Aec.Structural.DatabaseServices
 
-Imports Microsoft.VisualBasic
 Imports System.Reflection
 Imports System.IO
 Imports System.IO.Compression
@@ -436,7 +435,7 @@ Public Module SolveTools
                                 Dim newpath As String = GetRelativePath(fullPath, newFileFullPath)
                                 'Make sure this file is open for write'
                                 tr.GetObject(dlinkid, OpenMode.ForWrite)
-                                dLink.ConnectionString = newpath & "!" & IO.Path.GetFileNameWithoutExtension(newpath)
+                                dLink.ConnectionString = newpath & "!" & sheetname
                                 bNeedSave = True
 
                             End If
@@ -675,7 +674,7 @@ Public Module SolveTools
                                 tr.GetObject(dLink.ObjectId, OpenMode.ForWrite)
                                 Dim newPath As String = projFile.GetRelativePath(pf2.CategoryFullPath, False)
                                 newPath = newPath.Replace(IO.Path.GetExtension(newPath), ext)
-                                dLink.ConnectionString = newpath & "!" & IO.Path.GetFileNameWithoutExtension(newpath)
+                                dLink.ConnectionString = newpath & "!" & sheetname
                                 bNeedSave = True
                             End If
                         Catch ex As Runtime.Exception
@@ -786,16 +785,16 @@ Public Module SolveTools
             End If
             Application.AcadApplication.ZoomExtents()
             If lsrts.Count > 0 Then
-                Dim sList As List(Of AcadSolveRoutine) = lsrts.Where(Function(sr As AcadSolveRoutine) sr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.BeforeSolve And sr.IsEnabled = True).ToList
+                Dim sList As List(Of AcadSolveRoutine) = lsrts.Where(Function(sr As AcadSolveRoutine) sr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.PreDrawing And sr.IsEnabled = True).ToList
                 For Each sr As AcadSolveRoutine In sList
                     ' An empty rule runs the routine for every selection. Or does not
                     ' short-circuit, so SolveRule is still called with the empty rule and must
                     ' accept it.
                     If String.IsNullOrEmpty(sr.Rule) Or OptionRule.SolveRule(optsels, sr.Rule) Then
-                        ' Only the SendCommand action is acted on; any other action value is
+                        ' Only the ExecuteCommand action is acted on; any other action value is
                         ' skipped.
                         Select Case sr.Action
-                            Case AcadSolveRoutine.SolveRoutineAction.SendCommand
+                            Case AcadSolveRoutine.SolveRoutineAction.ExecuteCommand
                                 ' SendCommand is asynchronous so we must use activedocument and sendstringtoexecute so
                                 ' the commands are executed in the right order.
                                 Application.AcadApplication.ActiveDocument.SendCommand(sr.ActionString)
@@ -845,11 +844,11 @@ Public Module SolveTools
             'Solve Post Solve Routines
             If lsrts.Count > 0 Then
                 ' Routines flagged ExecutePostMirror are held back and run after mirroring below.
-                Dim PSList = lsrts.Where(Function(sr As AcadSolveRoutine) sr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.AfterSolve And sr.ExecutePostMirror = False And sr.IsEnabled = True).ToList
+                Dim PSList = lsrts.Where(Function(sr As AcadSolveRoutine) sr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.PostDrawing And sr.ExecutePostMirror = False And sr.IsEnabled = True).ToList
                 For Each sr As AcadSolveRoutine In PSList
                     If String.IsNullOrEmpty(sr.Rule) Or OptionRule.SolveRule(optsels, sr.Rule) Then
                         Select Case sr.Action
-                            Case AcadSolveRoutine.SolveRoutineAction.SendCommand
+                            Case AcadSolveRoutine.SolveRoutineAction.ExecuteCommand
                                 ' SendCommand is asynchronous so we must use activedocument and sendstringtoexecute so
                                 ' the commands are executed in the right order.
                                 Application.AcadApplication.ActiveDocument.SendCommand(sr.ActionString)
@@ -896,11 +895,11 @@ Public Module SolveTools
 
             'solve post mirror Solve Routines
             If lsrts.Count > 0 Then
-                Dim PSList = lsrts.Where(Function(sr As AcadSolveRoutine) sr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.AfterSolve And sr.ExecutePostMirror = True And sr.IsEnabled = True).ToList
+                Dim PSList = lsrts.Where(Function(sr As AcadSolveRoutine) sr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.PostDrawing And sr.ExecutePostMirror = True And sr.IsEnabled = True).ToList
                 For Each sr As AcadSolveRoutine In PSList
                     If String.IsNullOrEmpty(sr.Rule) Or OptionRule.SolveRule(optsels, sr.Rule) Then
                         Select Case sr.Action
-                            Case AcadSolveRoutine.SolveRoutineAction.SendCommand
+                            Case AcadSolveRoutine.SolveRoutineAction.ExecuteCommand
                                 ' SendCommand is asynchronous so we must use activedocument and sendstringtoexecute so
                                 ' the commands are executed in the right order.
                                 Application.AcadApplication.ActiveDocument.SendCommand(sr.ActionString)
@@ -1864,12 +1863,12 @@ Public Module SolveTools
                 'Solve Begin Job Solve routine
                 Dim sr As New List(Of AcadSolveRoutine)
                 sr = GarbeRenXml.GetSolveRoutines(lspecFile)
-                If Not sr Is Nothing And sr.Count > 0 Then
-                    Dim srList As List(Of AcadSolveRoutine) = sr.Where(Function(srr As AcadSolveRoutine) srr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.BeforeJob And srr.IsEnabled = True).ToList
+                If Not sr Is Nothing AndAlso sr.Count > 0 Then
+                    Dim srList As List(Of AcadSolveRoutine) = sr.Where(Function(srr As AcadSolveRoutine) srr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.PreProject And srr.IsEnabled = True).ToList
                     For Each ssr As AcadSolveRoutine In srList
                         If String.IsNullOrEmpty(ssr.Rule) Or OptionRule.SolveRule(csvOpts, ssr.Rule) Then
                             Select Case ssr.Action
-                                Case AcadSolveRoutine.SolveRoutineAction.SendCommand
+                                Case AcadSolveRoutine.SolveRoutineAction.ExecuteCommand
                                     ' SendCommand is asynchronous so we must use activedocument and sendstringtoexecute so
                                     ' the commands are executed in the right order.
                                     Application.AcadApplication.ActiveDocument.SendCommand(ssr.ActionString)
@@ -1887,11 +1886,11 @@ Public Module SolveTools
 
                 'Solve post solve EndJob routines
                 If Not sr Is Nothing AndAlso sr.Count > 0 Then
-                    Dim srList As List(Of AcadSolveRoutine) = sr.Where(Function(srr As AcadSolveRoutine) srr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.AfterJob And srr.IsEnabled = True).ToList
+                    Dim srList As List(Of AcadSolveRoutine) = sr.Where(Function(srr As AcadSolveRoutine) srr.Trigger = AcadSolveRoutine.SolveRoutineTrigger.PostProject And srr.IsEnabled = True).ToList
                     For Each ssr As AcadSolveRoutine In srList
                         If String.IsNullOrEmpty(ssr.Rule) Or OptionRule.SolveRule(csvOpts, ssr.Rule) Then
                             Select Case ssr.Action
-                                Case AcadSolveRoutine.SolveRoutineAction.SendCommand
+                                Case AcadSolveRoutine.SolveRoutineAction.ExecuteCommand
                                     ' SendCommand is asynchronous so we must use activedocument and sendstringtoexecute so
                                     ' the commands are executed in the right order.
                                     Application.AcadApplication.ActiveDocument.SendCommand(ssr.ActionString)

@@ -38,7 +38,7 @@ Public Module UserInput
 
                     tmpPl = CType(tr.GetObject(prEntRes.ObjectId, OpenMode.ForRead), Polyline)
                 End Using
-                If 0 <> tmpPl.Closed And tmpPl.Area Then
+                If 0 <> tmpPl.Closed AndAlso 0 <> tmpPl.Area Then
                     acPoly = tmpPl
                     Exit Do
                 Else
@@ -139,7 +139,7 @@ Public Module UserInput
 
                         tmpPl = CType(tr.GetObject(prEntRes.ObjectId, OpenMode.ForRead), Polyline)
                     End Using
-                    If 0 <> tmpPl.Closed And tmpPl.Area Then
+                    If 0 <> tmpPl.Closed AndAlso 0 <> tmpPl.Area Then
                         ' Unlike SelectClosedPolyline, an open pick here shows the message once
                         ' and returns without prompting again.
                         acPoly = tmpPl

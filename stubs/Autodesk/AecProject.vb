@@ -66,13 +66,6 @@ Namespace Autodesk.Aec.Project
             End Get
         End Property
 
-        Public ReadOnly Property CurrentProject As Project
-            Get
-                If Not HasCurrentProject Then Return Nothing
-                Return New Project(_current)
-            End Get
-        End Property
-
         Public Function OpenProject(mode As OpenMode, apjFile As String) As Project
             Return New Project(apjFile)
         End Function
@@ -354,9 +347,7 @@ Namespace Autodesk.Aec.Project
             While n < a.Length AndAlso n < b.Length - 1 AndAlso String.Equals(a(n), b(n), StringComparison.OrdinalIgnoreCase)
                 n += 1
             End While
-            Dim parts = Enumerable.Repeat("..", a.Length - n).Concat(b.Skip(n))
-            If useDots AndAlso n = a.Length Then parts = {"."}.Concat(parts)
-            Return String.Join("\", parts)
+            Return String.Join("\", Enumerable.Repeat("..", a.Length - n).Concat(b.Skip(n)))
         End Function
     End Class
 

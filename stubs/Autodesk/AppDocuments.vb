@@ -48,10 +48,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Return Attach(New Document(db, fileName, forReadOnly))
         End Function
 
-        Public Function Open(fileName As String) As Document
-            Return Open(fileName, False)
-        End Function
-
         Private Function Attach(doc As Document) As Document
             _docs.Add(doc)
             MdiActiveDocument = doc
@@ -75,7 +71,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Private ReadOnly _db As Database
         Private ReadOnly _editor As Editor
         Private ReadOnly _window As New Autodesk.AutoCAD.Windows.Window()
-        Private _locks As Integer
 
         Friend Sub New(db As Database, name As String, isReadOnly As Boolean)
             _db = db
@@ -108,14 +103,10 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             End Get
         End Property
 
+        ''' <summary>Our code locks a document before it changes it from outside a command; nothing else edits it here.</summary>
         Public Function LockDocument() As DocumentLock
-            _locks += 1
-            Return New DocumentLock(Me)
+            Return New DocumentLock()
         End Function
-
-        Friend Sub Unlock()
-            _locks -= 1
-        End Sub
 
         Public Sub CloseAndDiscard()
             Core.Application.DocumentManager.Remove(Me)
@@ -154,7 +145,11 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                     Dim rest = text.Substring(text.IndexOf(" "c) + 1)
                     Dim cr = rest.IndexOfAny({ChrW(13), ChrW(10)})
                     If cr >= 0 Then rest = rest.Substring(0, cr)
-                    Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.SetCurrentProject(rest.Trim())
+                    Try
+                        Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.SetCurrentProject(rest.Trim())
+                    Catch ex As Autodesk.AutoCAD.Runtime.Exception
+                        _editor.WriteMessage(ex.Message & vbLf)
+                    End Try
                 Case "AECREFRESHPROJECT"
                 Case "MIRROR"
                     Mirror(tokens)
@@ -166,7 +161,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                     For Each t In queued
                         replies.Enqueue(t)
                     Next
-                    If CommandRunner Is Nothing OrElse Not CommandRunner(name) Then
+                    If CommandRunner Is Nothing OrElse Not CommandRunner.Invoke(name) Then
                         _editor.WriteMessage("Unknown command """ & name & """." & vbLf)
                     End If
                     ' Inputs of this line that no prompt took are dropped.
@@ -261,15 +256,10 @@ Namespace Autodesk.AutoCAD.ApplicationServices
     Public Class DocumentLock
         Implements IDisposable
 
-        Private _doc As Document
-
-        Friend Sub New(doc As Document)
-            _doc = doc
+        Friend Sub New()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            If _doc IsNot Nothing Then _doc.Unlock()
-            _doc = Nothing
         End Sub
     End Class
 

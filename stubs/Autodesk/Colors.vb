@@ -8,13 +8,18 @@ Namespace Autodesk.AutoCAD.Colors
         ByLayer = &HC0
         ByColor = &HC2
         ByAci = &HC3
-        None = &HC8
     End Enum
 
     Public NotInheritable Class Color
         Private ReadOnly _method As ColorMethod
         Private ReadOnly _index As Short
         Private ReadOnly _r As Byte, _g As Byte, _b As Byte
+
+        ' RGB of the index colours 1 to 9 (the stand-in knows no others)
+        Private Shared ReadOnly Palette As Integer(,) = {
+            {255, 0, 0}, {255, 255, 0}, {0, 255, 0}, {0, 255, 255}, {0, 0, 255},
+            {255, 0, 255}, {255, 255, 255}, {128, 128, 128}, {192, 192, 192}}
+        Private Shared ReadOnly Names As String() = {"red", "yellow", "green", "cyan", "blue", "magenta", "white"}
 
         Private Sub New(method As ColorMethod, index As Short, r As Byte, g As Byte, b As Byte)
             _method = method
@@ -31,49 +36,32 @@ Namespace Autodesk.AutoCAD.Colors
         End Function
 
         Public Shared Function FromRgb(r As Byte, g As Byte, b As Byte) As Color
-            Return New Color(ColorMethod.ByColor, -1, r, g, b)
+            Return New Color(ColorMethod.ByColor, 0, r, g, b)
         End Function
 
-        Public ReadOnly Property ColorMethod As ColorMethod
-            Get
-                Return _method
-            End Get
-        End Property
-
+        ''' <summary>The index colour; for an RGB colour, the index colour nearest to it.</summary>
         Public ReadOnly Property ColorIndex As Short
             Get
-                Return _index
+                If _method <> ColorMethod.ByColor Then Return _index
+                Dim best As Short = 1
+                Dim bestD = Double.MaxValue
+                For i = 0 To Palette.GetLength(0) - 1
+                    Dim d = (Palette(i, 0) - _r) ^ 2 + (Palette(i, 1) - _g) ^ 2 + (Palette(i, 2) - _b) ^ 2
+                    If d < bestD Then
+                        bestD = d
+                        best = CShort(i + 1)
+                    End If
+                Next
+                Return best
             End Get
         End Property
 
-        Public ReadOnly Property IsByLayer As Boolean
-            Get
-                Return _method = ColorMethod.ByLayer
-            End Get
-        End Property
-
-        Public ReadOnly Property IsByBlock As Boolean
-            Get
-                Return _method = ColorMethod.ByBlock
-            End Get
-        End Property
-
-        ''' <summary>The RGB value; for an index colour, the first nine indexes' usual values, grey otherwise.</summary>
+        ''' <summary>The RGB value; an index colour beyond 9 is taken as grey.</summary>
         Public ReadOnly Property ColorValue As System.Drawing.Color
             Get
                 If _method = ColorMethod.ByColor Then Return System.Drawing.Color.FromArgb(_r, _g, _b)
-                Select Case _index
-                    Case 1 : Return System.Drawing.Color.FromArgb(255, 0, 0)
-                    Case 2 : Return System.Drawing.Color.FromArgb(255, 255, 0)
-                    Case 3 : Return System.Drawing.Color.FromArgb(0, 255, 0)
-                    Case 4 : Return System.Drawing.Color.FromArgb(0, 255, 255)
-                    Case 5 : Return System.Drawing.Color.FromArgb(0, 0, 255)
-                    Case 6 : Return System.Drawing.Color.FromArgb(255, 0, 255)
-                    Case 7 : Return System.Drawing.Color.FromArgb(255, 255, 255)
-                    Case 8 : Return System.Drawing.Color.FromArgb(128, 128, 128)
-                    Case 9 : Return System.Drawing.Color.FromArgb(192, 192, 192)
-                    Case Else : Return System.Drawing.Color.FromArgb(128, 128, 128)
-                End Select
+                If _index < 1 OrElse _index > 9 Then Return System.Drawing.Color.FromArgb(128, 128, 128)
+                Return System.Drawing.Color.FromArgb(Palette(_index - 1, 0), Palette(_index - 1, 1), Palette(_index - 1, 2))
             End Get
         End Property
 
@@ -84,16 +72,8 @@ Namespace Autodesk.AutoCAD.Colors
                     Case ColorMethod.ByBlock : Return "ByBlock"
                     Case ColorMethod.ByColor : Return String.Format("{0},{1},{2}", _r, _g, _b)
                 End Select
-                Select Case _index
-                    Case 1 : Return "red"
-                    Case 2 : Return "yellow"
-                    Case 3 : Return "green"
-                    Case 4 : Return "cyan"
-                    Case 5 : Return "blue"
-                    Case 6 : Return "magenta"
-                    Case 7 : Return "white"
-                    Case Else : Return _index.ToString()
-                End Select
+                If _index >= 1 AndAlso _index <= 7 Then Return Names(_index - 1)
+                Return _index.ToString()
             End Get
         End Property
 

@@ -5,7 +5,6 @@ Imports Autodesk.AutoCAD.Geometry
 Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum AnnotativeStates
-        NotApplicable = 0
         [False] = 1
         [True] = 2
     End Enum
@@ -13,13 +12,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Enum AttachmentPoint
         TopLeft = 1
         TopCenter = 2
-        TopRight = 3
         MiddleLeft = 4
         MiddleCenter = 5
         MiddleRight = 6
         BottomLeft = 7
         BottomCenter = 8
-        BottomRight = 9
     End Enum
 
     Public Enum LeaderType
@@ -45,9 +42,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Enum
 
     Public Enum HatchPatternType
-        UserDefined = 0
         PreDefined = 1
-        CustomDefined = 2
     End Enum
 
     ''' <summary>One line of a multileader: the cluster it belongs to and its vertices, arrow end first.</summary>
@@ -225,7 +220,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If _mtext IsNot Nothing Then _mtext.TransformBy(transform)
         End Sub
 
-        Protected Friend Overrides Sub CloneFields()
+        Friend Overrides Sub CloneFields()
             _lines = _lines.Select(Function(l) New MLeaderLine() With {.LeaderIndex = l.LeaderIndex, .Vertices = New List(Of Point3d)(l.Vertices)}).ToList()
             _doglegs = New List(Of Vector3d)(_doglegs)
             If _mtext IsNot Nothing Then _mtext = DirectCast(_mtext.Clone(), MText)
@@ -272,7 +267,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
         End Sub
 
-        Protected Friend Overrides Sub CloneFields()
+        Friend Overrides Sub CloneFields()
             _vertices = New List(Of Point3d)(_vertices)
         End Sub
     End Class
@@ -319,7 +314,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _xLine1 = transform.Apply(_xLine1)
             _xLine2 = transform.Apply(_xLine2)
             _dimLinePoint = transform.Apply(_dimLinePoint)
-            _rotation = New Vector2d(dir.X, dir.Y).Angle
+            _rotation = AngleOf(dir.X, dir.Y)
         End Sub
     End Class
 

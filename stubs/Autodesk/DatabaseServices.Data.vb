@@ -5,21 +5,12 @@ Imports Autodesk.AutoCAD.Runtime
 Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum DxfCode
-        Invalid = -9999
         Start = 0
         Text = 1
-        XCoordinate = 10
         Real = 40
-        Int16 = 70
-        Int32 = 90
         Bool = 290
         SoftPointerId = 330
         HardPointerId = 340
-        ExtendedDataAsciiString = 1000
-        ExtendedDataRegAppName = 1001
-        ExtendedDataReal = 1040
-        ExtendedDataInteger16 = 1070
-        ExtendedDataInteger32 = 1071
     End Enum
 
     Public Structure TypedValue
@@ -200,7 +191,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return Entries().GetEnumerator()
         End Function
 
-        Protected Friend Overrides Sub CloneFields()
+        Friend Overrides Sub CloneFields()
             _keys = New List(Of String)
             _ids = New List(Of ObjectId)
         End Sub

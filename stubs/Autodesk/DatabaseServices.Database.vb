@@ -6,10 +6,7 @@ Imports Autodesk.AutoCAD.Runtime
 Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Enum FileOpenMode
-        OpenForReadAndReadShare = 1
-        OpenForReadAndWriteNoShare = 2
         OpenForReadAndAllShare = 3
-        OpenTryForReadShare = 4
     End Enum
 
     Public Enum DwgVersion
@@ -30,12 +27,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private _nextHandle As Long = 1
         Private _tm As TransactionManager
 
-        ' ids of the database's own containers (handles fixed when the database is built)
+        ' the ids of the database's own tables and dictionaries, and its settings
         Friend _header As New DatabaseHeader
-
-        Public Sub New()
-            Me.New(True, False)
-        End Sub
 
         Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
             If buildDefaultDrawing Then BuildDefault()
@@ -66,7 +59,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _nextHandle += 1
             obj._ownerId = owner
             _objects.Add(obj._handle, obj)
-            obj.SetOpen(OpenMode.ForWrite)
             If TransactionManager.TopTransaction IsNot Nothing Then TransactionManager.TopTransaction.Created(obj)
             Return obj.ObjectId
         End Function
@@ -77,12 +69,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             obj._db = Nothing
         End Sub
 
-        Friend Shared Function Open(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
+        Friend Shared Function Open(id As ObjectId, openErased As Boolean) As DBObject
             If id.IsNull Then Throw New Exception(ErrorStatus.NullObjectId)
             Dim o = id.Target
             If o Is Nothing Then Throw New Exception(ErrorStatus.InvalidInput, "Unknown object id " & id.ToString())
             If o.IsErased AndAlso Not openErased Then Throw New Exception(ErrorStatus.WasErased)
-            o.SetOpen(mode)
             Return o
         End Function
 
@@ -109,7 +100,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             h.TextStyleTableId = Add(New TextStyleTable(), ObjectId.Null)
             h.DimStyleTableId = Add(New DimStyleTable(), ObjectId.Null)
             h.LinetypeTableId = Add(New LinetypeTable(), ObjectId.Null)
-            h.RegAppTableId = Add(New RegAppTable(), ObjectId.Null)
             h.ViewTableId = Add(New ViewTable(), ObjectId.Null)
             h.NamedObjectsDictionaryId = Add(New DBDictionary(), ObjectId.Null)
             h.ViewportTableId = Add(New ViewportTable(), ObjectId.Null)
@@ -123,7 +113,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             h.Clayer = layers.Add(New LayerTableRecord() With {.Name = "0", .LinetypeObjectId = lt.IdOf("Continuous")})
             h.Textstyle = DirectCast(h.TextStyleTableId.Target, TextStyleTable).Add(New TextStyleTableRecord() With {.Name = "Standard"})
             h.Dimstyle = DirectCast(h.DimStyleTableId.Target, DimStyleTable).Add(New DimStyleTableRecord() With {.Name = "Standard"})
-            DirectCast(h.RegAppTableId.Target, RegAppTable).Add(New RegAppTableRecord() With {.Name = "ACAD"})
 
             Dim nod = DirectCast(h.NamedObjectsDictionaryId.Target, DBDictionary)
             Dim layouts As New DBDictionary()
@@ -180,12 +169,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property RegAppTableId As ObjectId
-            Get
-                Return _header.RegAppTableId
-            End Get
-        End Property
-
         Public ReadOnly Property ViewTableId As ObjectId
             Get
                 Return _header.ViewTableId
@@ -219,12 +202,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public ReadOnly Property VisualStyleDictionaryId As ObjectId
             Get
                 Return _header.VisualStyleDictionaryId
-            End Get
-        End Property
-
-        Friend ReadOnly Property ActiveViewport As ViewportTableRecord
-            Get
-                Return DirectCast(DirectCast(ViewportTableId.Target, ViewportTable).IdOf("*Active").Target, ViewportTableRecord)
             End Get
         End Property
 
@@ -280,24 +257,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
             Set(value As ObjectId)
                 _header.Clayer = value
-            End Set
-        End Property
-
-        Public Property Textstyle As ObjectId
-            Get
-                Return _header.Textstyle
-            End Get
-            Set(value As ObjectId)
-                _header.Textstyle = value
-            End Set
-        End Property
-
-        Public Property Dimstyle As ObjectId
-            Get
-                Return _header.Dimstyle
-            End Get
-            Set(value As ObjectId)
-                _header.Dimstyle = value
             End Set
         End Property
 
@@ -413,9 +372,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
 #Region "File"
 
-        Public Sub SaveAs(fileName As String, bBakAndRename As Boolean, version As DwgVersion, security As SecurityParameters)
+        Public Sub SaveAs(fileName As String, version As DwgVersion)
             DrawingFile.Write(Me, fileName)
             Filename = fileName
+        End Sub
+
+        Public Sub SaveAs(fileName As String, bBakAndRename As Boolean, version As DwgVersion, security As SecurityParameters)
+            SaveAs(fileName, version)
         End Sub
 
         Public Sub ReadDwgFile(fileName As String, mode As FileOpenMode, allowCPConversion As Boolean, password As String)
@@ -442,7 +405,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend TextStyleTableId As ObjectId
         Friend DimStyleTableId As ObjectId
         Friend LinetypeTableId As ObjectId
-        Friend RegAppTableId As ObjectId
         Friend ViewTableId As ObjectId
         Friend NamedObjectsDictionaryId As ObjectId
         Friend LayoutDictionaryId As ObjectId

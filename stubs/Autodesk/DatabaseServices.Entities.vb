@@ -6,7 +6,7 @@ Imports Autodesk.AutoCAD.Runtime
 Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class Line
-        Inherits Curve
+        Inherits Entity
 
         Friend _start As Point3d
         Friend _end As Point3d
@@ -19,13 +19,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _end = pointer2
         End Sub
 
-        Public Overrides ReadOnly Property StartPoint As Point3d
+        Public ReadOnly Property StartPoint As Point3d
             Get
                 Return _start
             End Get
         End Property
 
-        Public Overrides ReadOnly Property EndPoint As Point3d
+        Public ReadOnly Property EndPoint As Point3d
             Get
                 Return _end
             End Get
@@ -34,7 +34,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>The angle of the line in the XY plane, 0 to 2 pi.</summary>
         Public ReadOnly Property Angle As Double
             Get
-                Return New Vector2d(_end.X - _start.X, _end.Y - _start.Y).Angle
+                Return AngleOf(_end.X - _start.X, _end.Y - _start.Y)
             End Get
         End Property
 
@@ -55,7 +55,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class Circle
-        Inherits Curve
+        Inherits Entity
 
         Friend _center As Point3d
         Friend _normal As Vector3d = Vector3d.ZAxis
@@ -88,18 +88,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
-        Public Overrides ReadOnly Property StartPoint As Point3d
-            Get
-                Return _center + New Vector3d(_radius, 0, 0)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property EndPoint As Point3d
-            Get
-                Return StartPoint
-            End Get
-        End Property
-
         Protected Friend Overrides Function ExtentsPoints() As IEnumerable(Of Point3d)
             Return {_center - New Vector3d(_radius, _radius, 0), _center + New Vector3d(_radius, _radius, 0)}
         End Function
@@ -113,7 +101,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     ''' <summary>An arc in the XY plane, counter-clockwise from StartAngle to EndAngle.</summary>
     Public Class Arc
-        Inherits Curve
+        Inherits Entity
 
         Friend _center As Point3d
         Friend _radius As Double
@@ -162,13 +150,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return _center + New Vector3d(_radius * Math.Cos(a), _radius * Math.Sin(a), 0)
         End Function
 
-        Public Overrides ReadOnly Property StartPoint As Point3d
+        Friend ReadOnly Property StartPoint As Point3d
             Get
                 Return PointAt(_startAngle)
             End Get
         End Property
 
-        Public Overrides ReadOnly Property EndPoint As Point3d
+        Friend ReadOnly Property EndPoint As Point3d
             Get
                 Return PointAt(_endAngle)
             End Get
@@ -194,23 +182,21 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If transform.IsMirroring Then
                 Dim t = s : s = e : e = t
             End If
-            _startAngle = New Vector2d(s.X - _center.X, s.Y - _center.Y).Angle
-            _endAngle = New Vector2d(e.X - _center.X, e.Y - _center.Y).Angle
+            _startAngle = AngleOf(s.X - _center.X, s.Y - _center.Y)
+            _endAngle = AngleOf(e.X - _center.X, e.Y - _center.Y)
         End Sub
     End Class
 
-    ''' <summary>A lightweight polyline: 2D vertices (with bulges) at an elevation.</summary>
+    ''' <summary>A lightweight polyline: 2D vertices at an elevation (straight segments: our code adds no bulges).</summary>
     Public Class Polyline
-        Inherits Curve
+        Inherits Entity
 
         Friend _points As New List(Of Point2d)
-        Friend _bulges As New List(Of Double)
         Friend _closed As Boolean
         Friend _elevation As Double
 
         Public Sub AddVertexAt(index As Integer, pt As Point2d, bulge As Double, startWidth As Double, endWidth As Double)
             _points.Insert(index, pt)
-            _bulges.Insert(index, bulge)
         End Sub
 
         Public ReadOnly Property NumberOfVertices As Integer
@@ -221,10 +207,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Function GetPoint2dAt(index As Integer) As Point2d
             Return _points(index)
-        End Function
-
-        Public Function GetPoint3dAt(index As Integer) As Point3d
-            Return New Point3d(_points(index).X, _points(index).Y, _elevation)
         End Function
 
         Public Property Closed As Boolean
@@ -245,57 +227,35 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
-        Public Overrides ReadOnly Property StartPoint As Point3d
-            Get
-                Return GetPoint3dAt(0)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property EndPoint As Point3d
-            Get
-                Return GetPoint3dAt(_points.Count - 1)
-            End Get
-        End Property
-
-        ''' <summary>The enclosed area (shoelace, with the arc segments' areas).</summary>
+        ''' <summary>The enclosed area (shoelace formula, the last vertex joined to the first).</summary>
         Public ReadOnly Property Area As Double
             Get
                 Dim n = _points.Count
-                If n < 3 AndAlso _bulges.All(Function(b) b = 0) Then Return 0
                 Dim a As Double = 0
                 For i = 0 To n - 1
                     Dim p = _points(i), q = _points((i + 1) Mod n)
                     a += p.X * q.Y - q.X * p.Y
-                    Dim b = _bulges(i)
-                    If b <> 0 AndAlso (i < n - 1 OrElse _closed) Then
-                        Dim c = p.GetDistanceTo(q)
-                        Dim theta = 4 * Math.Atan(b)
-                        Dim r = c / (2 * Math.Sin(theta / 2))
-                        a += r * r * (theta - Math.Sin(theta))
-                    End If
                 Next
                 Return Math.Abs(a / 2)
             End Get
         End Property
 
         Protected Friend Overrides Function ExtentsPoints() As IEnumerable(Of Point3d)
-            Return Enumerable.Range(0, _points.Count).Select(Function(i) GetPoint3dAt(i)).ToList()
+            Return _points.Select(Function(p) New Point3d(p.X, p.Y, _elevation)).ToList()
         End Function
 
-        ''' <summary>Moves the vertices in the XY plane (the polyline stays at its elevation, moved in Z).</summary>
+        ''' <summary>Moves the vertices (the polyline stays flat, at the elevation its vertices are moved to).</summary>
         Public Overrides Sub TransformBy(transform As Matrix3d)
             Dim z = _elevation
             For i = 0 To _points.Count - 1
                 Dim p = transform.Apply(New Point3d(_points(i).X, _points(i).Y, z))
                 _points(i) = New Point2d(p.X, p.Y)
                 _elevation = p.Z
-                If transform.IsMirroring Then _bulges(i) = -_bulges(i)
             Next
         End Sub
 
-        Protected Friend Overrides Sub CloneFields()
+        Friend Overrides Sub CloneFields()
             _points = New List(Of Point2d)(_points)
-            _bulges = New List(Of Double)(_bulges)
         End Sub
     End Class
 
@@ -387,7 +347,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _position = transform.Apply(_position)
             _alignmentPoint = transform.Apply(_alignmentPoint)
             _height *= transform.ScaleFactor
-            _rotation = New Vector2d(dir.X, dir.Y).Angle
+            _rotation = AngleOf(dir.X, dir.Y)
         End Sub
     End Class
 
@@ -490,7 +450,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim dir = transform.Apply(New Vector3d(Math.Cos(_rotation), Math.Sin(_rotation), 0))
             _location = transform.Apply(_location)
             _textHeight *= transform.ScaleFactor
-            _rotation = New Vector2d(dir.X, dir.Y).Angle
+            _rotation = AngleOf(dir.X, dir.Y)
         End Sub
     End Class
 
@@ -510,7 +470,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
-        Public Property TabOrder As Integer
+        Friend Property TabOrder As Integer
             Get
                 Return _tabOrder
             End Get
@@ -568,10 +528,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
-        Public ReadOnly Property BlockTableRecord As ObjectId
+        Public Property BlockTableRecord As ObjectId
             Get
                 Return _blockTableRecord
             End Get
+            Set(value As ObjectId)
+                _blockTableRecord = value
+            End Set
         End Property
 
         ''' <summary>The block this insert shows; the stand-in has no dynamic blocks, so it is BlockTableRecord.</summary>
@@ -606,7 +569,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Property
 
         ''' <summary>From the block's local coordinates to the drawing's.</summary>
-        Public ReadOnly Property BlockTransform As Matrix3d
+        Friend ReadOnly Property BlockTransform As Matrix3d
             Get
                 Dim origin = DirectCast(_blockTableRecord.Target, BlockTableRecord).Origin
                 Return Matrix3d.Displacement(_position - Point3d.Origin) *
@@ -636,13 +599,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim dir = transform.Apply(New Vector3d(Math.Cos(_rotation), Math.Sin(_rotation), 0))
             _position = transform.Apply(_position)
             _scale *= transform.ScaleFactor
-            _rotation = New Vector2d(dir.X, dir.Y).Angle
+            _rotation = AngleOf(dir.X, dir.Y)
             For Each oid In _attributes
                 DirectCast(oid.Target, Entity).TransformBy(transform)
             Next
         End Sub
 
-        Protected Friend Overrides Sub CloneFields()
+        Friend Overrides Sub CloneFields()
             _attributes = New List(Of ObjectId)
         End Sub
     End Class

@@ -1,5 +1,5 @@
 ' Stands in for AutoCAD's .NET API (Autodesk.AutoCAD.DatabaseServices), written from GarbeRen's callers:
-' symbol tables (blocks, layers, text styles, dimension styles, linetypes, regapps, views) and their records.
+' symbol tables (blocks, layers, text styles, dimension styles, linetypes, views, viewports) and their records.
 Imports Autodesk.AutoCAD.Colors
 Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.Runtime
@@ -16,17 +16,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Function IdOf(name As String) As ObjectId
             For Each oid In _ids
                 Dim r = DirectCast(oid.Target, SymbolTableRecord)
-                If Not r.IsErased AndAlso String.Equals(r.Name, name, StringComparison.OrdinalIgnoreCase) Then Return oid
+                If r IsNot Nothing AndAlso Not r.IsErased AndAlso String.Equals(r.Name, name, StringComparison.OrdinalIgnoreCase) Then Return oid
             Next
             Return ObjectId.Null
-        End Function
-
-        Public Function Has(name As String) As Boolean
-            Return Not IdOf(name).IsNull
-        End Function
-
-        Public Function Has(id As ObjectId) As Boolean
-            Return _ids.Contains(id) AndAlso Not id.IsErased
         End Function
 
         Default Public ReadOnly Property Item(name As String) As ObjectId
@@ -39,7 +31,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Function Add(record As SymbolTableRecord) As ObjectId
             If _db Is Nothing Then Throw New Exception(ErrorStatus.NotApplicable, "The table is not in a database.")
-            If Has(record.Name) Then Throw New Exception(ErrorStatus.DuplicateKey, "Already in the table: " & record.Name)
+            If Not IdOf(record.Name).IsNull Then Throw New Exception(ErrorStatus.DuplicateKey, "Already in the table: " & record.Name)
             _db.Add(record, ObjectId)
             _ids.Add(record.ObjectId)
             Return record.ObjectId
@@ -59,11 +51,16 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Friend _name As String = ""
 
+        ''' <summary>The record's name; a name another record of its table has is refused.</summary>
         Public Property Name As String
             Get
                 Return _name
             End Get
             Set(value As String)
+                If _db IsNot Nothing Then
+                    Dim other = DirectCast(_ownerId.Target, SymbolTable).IdOf(value)
+                    If Not other.IsNull AndAlso other <> ObjectId Then Throw New Exception(ErrorStatus.DuplicateKey, "Already in the table: " & value)
+                End If
                 _name = value
             End Set
         End Property
@@ -96,10 +93,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits SymbolTable
     End Class
 
-    Public Class RegAppTable
-        Inherits SymbolTable
-    End Class
-
     Public Class ViewTable
         Inherits SymbolTable
     End Class
@@ -113,8 +106,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits SymbolTableRecord
         Implements IEnumerable(Of ObjectId)
 
-        Public Const ModelSpace As String = "*Model_Space"
-        Public Const PaperSpace As String = "*Paper_Space"
+        Friend Const ModelSpace As String = "*Model_Space"
+        Friend Const PaperSpace As String = "*Paper_Space"
 
         Friend _entities As New List(Of ObjectId)
         Friend _layoutId As ObjectId
@@ -128,7 +121,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return ent.ObjectId
         End Function
 
-        Public Property LayoutId As ObjectId
+        Friend Property LayoutId As ObjectId
             Get
                 Return _layoutId
             End Get
@@ -168,7 +161,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Set
         End Property
 
-        Public ReadOnly Property IsFromExternalReference As Boolean
+        Friend ReadOnly Property IsFromExternalReference As Boolean
             Get
                 Return _pathName <> ""
             End Get
@@ -217,7 +210,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return GetEnumerator()
         End Function
 
-        Protected Friend Overrides Sub CloneFields()
+        Friend Overrides Sub CloneFields()
             _entities = New List(Of ObjectId)
         End Sub
     End Class
@@ -231,7 +224,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend _isFrozen As Boolean
         Friend _isLocked As Boolean
         Friend _isPlottable As Boolean = True
-        Friend _description As String = ""
 
         Public Property Color As Color
             Get
@@ -287,15 +279,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 _isPlottable = value
             End Set
         End Property
-
-        Public Property Description As String
-            Get
-                Return _description
-            End Get
-            Set(value As String)
-                _description = value
-            End Set
-        End Property
     End Class
 
     Public Class TextStyleTableRecord
@@ -307,10 +290,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Class
 
     Public Class LinetypeTableRecord
-        Inherits SymbolTableRecord
-    End Class
-
-    Public Class RegAppTableRecord
         Inherits SymbolTableRecord
     End Class
 
@@ -378,16 +357,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 _viewTwist = value
             End Set
         End Property
-
-        ''' <summary>Takes over another record's view (for the editor's current view).</summary>
-        Friend Sub CopyViewFrom(other As AbstractViewTableRecord)
-            _centerPoint = other._centerPoint
-            _height = other._height
-            _width = other._width
-            _target = other._target
-            _viewDirection = other._viewDirection
-            _viewTwist = other._viewTwist
-        End Sub
     End Class
 
     Public Class ViewTableRecord

@@ -10,7 +10,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Unloaded = 2
         Unreferenced = 3
         FileNotFound = 4
-        Unresolved = 5
     End Enum
 
     ''' <summary>One drawing in a host's xref graph; node 0 is the host itself.</summary>
@@ -108,7 +107,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
     End Class
 
-    Public MustInherit Class UnderlayDefinition
+    ''' <summary>A PDF underlay's definition: the file it shows.</summary>
+    Public Class PdfDefinition
         Inherits DBObject
 
         Friend _sourceFileName As String = ""
@@ -121,10 +121,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 _sourceFileName = value
             End Set
         End Property
-    End Class
-
-    Public Class PdfDefinition
-        Inherits UnderlayDefinition
     End Class
 
     ''' <summary>The working database's layouts: which one is current.</summary>

@@ -10,7 +10,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public Enum OpenMode
         ForRead = 0
         ForWrite = 1
-        ForNotify = 2
     End Enum
 
     Public Structure Handle
@@ -101,7 +100,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function GetObject(mode As OpenMode) As DBObject
             Dim top = If(IsNull, Nothing, _db.TransactionManager.TopTransaction)
             If top IsNot Nothing Then Return top.GetObject(Me, mode)
-            Return Database.Open(Me, mode, False)
+            Return Database.Open(Me, False)
         End Function
 
         Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
@@ -142,12 +141,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits RXObject
 
         <Transient> Friend _db As Database
-        <Transient> Private _writeEnabled As Boolean
         Friend _handle As Long
         Friend _ownerId As ObjectId
         Friend _erased As Boolean
         Friend _extDict As ObjectId
-        Friend _xdata As List(Of TypedValue)
 
         Public ReadOnly Property ObjectId As ObjectId
             Get
@@ -186,18 +183,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property IsWriteEnabled As Boolean
-            Get
-                Return _writeEnabled
-            End Get
-        End Property
-
-        Friend Sub SetOpen(mode As OpenMode)
-            _writeEnabled = mode = OpenMode.ForWrite
-        End Sub
-
+        ''' <summary>Within a transaction, lets it put the object back if it is aborted.</summary>
         Public Sub UpgradeOpen()
-            _writeEnabled = True
             If _db IsNot Nothing AndAlso _db.TransactionManager.TopTransaction IsNot Nothing Then _db.TransactionManager.TopTransaction.Touch(Me)
         End Sub
 
@@ -228,10 +215,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
         End Sub
 
-        Public Sub DowngradeOpen()
-            _writeEnabled = False
-        End Sub
-
         Public ReadOnly Property ExtensionDictionary As ObjectId
             Get
                 If _extDict.IsErased Then Return ObjectId.Null
@@ -256,48 +239,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _extDict = ObjectId.Null
         End Sub
 
-        ''' <summary>Extended data: groups that each start with a 1001 (application name) value.
-        ''' Setting it replaces the groups of the applications it names.</summary>
-        Public Property XData As ResultBuffer
-            Get
-                If _xdata Is Nothing OrElse _xdata.Count = 0 Then Return Nothing
-                Return New ResultBuffer(_xdata.ToArray())
-            End Get
-            Set(value As ResultBuffer)
-                If value Is Nothing Then Return
-                Dim incoming = value.AsArray()
-                Dim groups = SplitXData(If(_xdata, New List(Of TypedValue)))
-                For Each g In SplitXData(incoming)
-                    groups(g.Key) = g.Value
-                Next
-                _xdata = New List(Of TypedValue)
-                For Each g In groups
-                    If g.Value.Count > 1 Then _xdata.AddRange(g.Value)
-                Next
-            End Set
-        End Property
-
-        Public Function GetXDataForApplication(appName As String) As ResultBuffer
-            If _xdata Is Nothing Then Return Nothing
-            Dim groups = SplitXData(_xdata)
-            If Not groups.ContainsKey(appName) Then Return Nothing
-            Return New ResultBuffer(groups(appName).ToArray())
-        End Function
-
-        Private Shared Function SplitXData(values As IEnumerable(Of TypedValue)) As Dictionary(Of String, List(Of TypedValue))
-            Dim groups As New Dictionary(Of String, List(Of TypedValue))(StringComparer.OrdinalIgnoreCase)
-            Dim cur As List(Of TypedValue) = Nothing
-            For Each tv In values
-                If tv.TypeCode = DxfCode.ExtendedDataRegAppName Then
-                    cur = New List(Of TypedValue) From {tv}
-                    groups(CStr(tv.Value)) = cur
-                ElseIf cur IsNot Nothing Then
-                    cur.Add(tv)
-                End If
-            Next
-            Return groups
-        End Function
-
         Public Sub [Erase]()
             [Erase](True)
         End Sub
@@ -307,22 +248,20 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         ''' <summary>A copy that is in no database.</summary>
-        Public Overridable Function Clone() As Object
+        Friend Overridable Function Clone() As Object
             Dim c = DirectCast(MemberwiseClone(), DBObject)
             c._db = Nothing
             c._handle = 0
             c._ownerId = ObjectId.Null
             c._extDict = ObjectId.Null
             c._erased = False
-            If _xdata IsNot Nothing Then c._xdata = New List(Of TypedValue)(_xdata)
             c.CloneFields()
             Return c
         End Function
 
         ''' <summary>Lets a clone take its own copies of lists it holds.</summary>
-        Protected Friend Overridable Sub CloneFields()
+        Friend Overridable Sub CloneFields()
         End Sub
-
     End Class
 
     ''' <summary>An object with geometry, on a layer, owned by a block.</summary>
@@ -331,7 +270,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Friend _layer As String = "0"
         Friend _color As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
-        Friend _linetype As String = "ByLayer"
         Friend _visible As Boolean = True
 
         Public Property Layer As String
@@ -351,7 +289,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return lt.IdOf(_layer)
             End Get
             Set(value As ObjectId)
-                _layer = DirectCast(value.Target, LayerTableRecord).Name
+                Dim ltr = TryCast(value.Target, LayerTableRecord)
+                If ltr Is Nothing Then Throw New Exception(ErrorStatus.InvalidInput, "Not a layer: " & value.ToString())
+                _layer = ltr.Name
             End Set
         End Property
 
@@ -402,15 +342,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Sub Unhighlight()
         End Sub
 
-        Public Property Linetype As String
-            Get
-                Return _linetype
-            End Get
-            Set(value As String)
-                _linetype = value
-            End Set
-        End Property
-
         Public Property Visible As Boolean
             Get
                 Return _visible
@@ -418,12 +349,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Set(value As Boolean)
                 _visible = value
             End Set
-        End Property
-
-        Public ReadOnly Property BlockId As ObjectId
-            Get
-                Return OwnerId
-            End Get
         End Property
 
         ''' <summary>Takes the current layer of the working database.</summary>
@@ -454,16 +379,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             c.TransformBy(transform)
             Return c
         End Function
-
-    End Class
-
-    ''' <summary>An entity that is a path.</summary>
-    Public MustInherit Class Curve
-        Inherits Entity
-
-        Public MustOverride ReadOnly Property StartPoint As Point3d
-        Public MustOverride ReadOnly Property EndPoint As Point3d
-
     End Class
 
     Public NotInheritable Class SymbolUtilityServices
@@ -500,7 +415,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Public Overridable Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
-            Dim o = Database.Open(id, mode, openErased)
+            Dim o = Database.Open(id, openErased)
             If mode = OpenMode.ForWrite Then Touch(o)
             Return o
         End Function
@@ -535,7 +450,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             _manager.Ended(Me)
         End Sub
 
-        Public Overridable Sub Abort()
+        Friend Sub Abort()
             If _ended Then Return
             For Each kv In _touched
                 kv.Key.Restore(kv.Value)
@@ -549,13 +464,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Overrides Sub Dispose()
             Abort()
-        End Sub
-    End Class
-
-    Public Class OpenCloseTransaction
-        Inherits Transaction
-        Friend Sub New(manager As TransactionManager)
-            MyBase.New(manager)
         End Sub
     End Class
 
@@ -575,21 +483,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return t
         End Function
 
-        Public Function StartOpenCloseTransaction() As OpenCloseTransaction
-            Dim t As New OpenCloseTransaction(Me)
-            _open.Add(t)
-            Return t
-        End Function
-
-        Public ReadOnly Property TopTransaction As Transaction
+        Friend ReadOnly Property TopTransaction As Transaction
             Get
                 Return _open.LastOrDefault()
-            End Get
-        End Property
-
-        Public ReadOnly Property NumberOfActiveTransactions As Integer
-            Get
-                Return _open.Count
             End Get
         End Property
 

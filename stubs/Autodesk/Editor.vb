@@ -1,7 +1,7 @@
 ' Stands in for AutoCAD's .NET API (Autodesk.AutoCAD.EditorInput: Editor and its prompts), written from
-' GarbeRen's callers. Every prompt takes the next reply from Editor.Replies (filled by the host example from
-' standard input, by tests directly); with no reply left it answers Cancel. WriteMessage writes to standard
-' output.
+' GarbeRen's callers. Every prompt takes the next reply from Editor.Replies (filled by tests directly), or else
+' from ReplySource (the host example's standard input); with no reply left it answers Cancel. WriteMessage
+' writes to standard output.
 Imports System.Globalization
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
@@ -30,6 +30,9 @@ Namespace Autodesk.AutoCAD.EditorInput
         ''' <summary>The replies waiting for prompts, shared by all documents (one command line).</summary>
         Public Shared ReadOnly Property Replies As New Queue(Of String)
 
+        ''' <summary>Set by the host example: the next reply when the queue is empty (its next input line; Nothing at the end).</summary>
+        Public Shared Property ReplySource As Func(Of String)
+
         Private ReadOnly _doc As Document
         Private _implied As ObjectId() = {}
         Private _view As ViewTableRecord
@@ -37,12 +40,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Friend Sub New(doc As Document)
             _doc = doc
         End Sub
-
-        Public ReadOnly Property Document As Document
-            Get
-                Return _doc
-            End Get
-        End Property
 
         Public Sub WriteMessage(message As String, ParamArray parameter As Object())
             If parameter IsNot Nothing AndAlso parameter.Length > 0 Then message = String.Format(message, parameter)
@@ -53,14 +50,18 @@ Namespace Autodesk.AutoCAD.EditorInput
 
         ''' <summary>Shows the prompt and takes the next reply; Nothing when none is left (Cancel).</summary>
         Private Function NextReply(opts As PromptOptions) As String
-            If opts IsNot Nothing Then WriteMessage(opts.Message & If(opts.Keywords.Count > 0, " [" & String.Join("/", opts.Keywords.Names) & "]", "") & ": ")
-            If Replies.Count = 0 Then
+            If opts IsNot Nothing Then WriteMessage(opts.Message & If(opts.Keywords.Names.Count > 0, " [" & String.Join("/", opts.Keywords.Names) & "]", "") & ": ")
+            Dim r As String = Nothing
+            If Replies.Count > 0 Then
+                r = Replies.Dequeue()
+            ElseIf ReplySource IsNot Nothing Then
+                r = ReplySource.Invoke()
+            End If
+            If r Is Nothing OrElse r = "*Cancel*" Then
                 WriteMessage("*Cancel*" & vbLf)
                 Return Nothing
             End If
-            Dim r = Replies.Dequeue()
             WriteMessage(r & vbLf)
-            If r = "*Cancel*" Then Return Nothing
             Return r
         End Function
 
@@ -135,10 +136,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             Loop
         End Function
 
-        Public Function GetPoint(message As String) As PromptPointResult
-            Return GetPoint(New PromptPointOptions(message))
-        End Function
-
         Public Function GetCorner(options As PromptCornerOptions) As PromptPointResult
             Return GetPoint(options)
         End Function
@@ -164,14 +161,9 @@ Namespace Autodesk.AutoCAD.EditorInput
                 ElseIf Not options.AllowObjectOnLockedLayer AndAlso OnLockedLayer(e) Then
                     WriteMessage("The object is on a locked layer." & vbLf)
                 Else
-                    Dim picked = If(ParsePoint(r), Point3d.Origin)
-                    Return New PromptEntityResult(PromptStatus.OK) With {.ObjectId = e.ObjectId, .PickedPoint = picked}
+                    Return New PromptEntityResult(PromptStatus.OK) With {.ObjectId = e.ObjectId}
                 End If
             Loop
-        End Function
-
-        Public Function GetEntity(message As String) As PromptEntityResult
-            Return GetEntity(New PromptEntityOptions(message))
         End Function
 
         Public Function GetSelection() As PromptSelectionResult

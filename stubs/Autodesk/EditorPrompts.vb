@@ -12,11 +12,6 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub Add(globalName As String)
             Names.Add(globalName)
         End Sub
-        Public ReadOnly Property Count As Integer
-            Get
-                Return Names.Count
-            End Get
-        End Property
     End Class
 
     Public MustInherit Class PromptOptions
@@ -38,9 +33,7 @@ Namespace Autodesk.AutoCAD.EditorInput
         Inherits PromptPointOptions
         Public Sub New(message As String, basePoint As Point3d)
             MyBase.New(message)
-            Me.BasePoint = basePoint
         End Sub
-        Public Property BasePoint As Point3d
     End Class
 
     Public Class PromptStringOptions
@@ -48,6 +41,8 @@ Namespace Autodesk.AutoCAD.EditorInput
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
+        ''' <summary>A reply is one whole input line here, spaces and all.</summary>
+        Public Property AllowSpaces As Boolean
     End Class
 
     Public Class PromptEntityOptions
@@ -112,7 +107,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             MyBase.New(status)
         End Sub
         Public Property ObjectId As ObjectId
-        Public Property PickedPoint As Point3d
     End Class
 
     Public Class PromptSelectionResult
@@ -155,10 +149,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                 Return _items(index)
             End Get
         End Property
-
-        Public Function GetObjectIds() As ObjectId()
-            Return _items.Select(Function(s) s.ObjectId).ToArray()
-        End Function
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return _items.GetEnumerator()

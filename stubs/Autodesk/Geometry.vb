@@ -4,24 +4,6 @@ Imports System.Globalization
 
 Namespace Autodesk.AutoCAD.Geometry
 
-    Public NotInheritable Class Tolerance
-        Private Shared _global As New Tolerance(0.0000000001, 0.000000000001)
-        Public Sub New(equalVector As Double, equalPoint As Double)
-            Me.EqualVector = equalVector
-            Me.EqualPoint = equalPoint
-        End Sub
-        Public ReadOnly Property EqualVector As Double
-        Public ReadOnly Property EqualPoint As Double
-        Public Shared Property [Global] As Tolerance
-            Get
-                Return _global
-            End Get
-            Set(value As Tolerance)
-                _global = value
-            End Set
-        End Property
-    End Class
-
     Public Structure Point2d
         Public ReadOnly X As Double
         Public ReadOnly Y As Double
@@ -29,32 +11,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Me.X = x
             Me.Y = y
         End Sub
-        Public Shared ReadOnly Property Origin As Point2d
-            Get
-                Return New Point2d(0, 0)
-            End Get
-        End Property
-        Public Function GetDistanceTo(pt As Point2d) As Double
-            Return Math.Sqrt((pt.X - X) ^ 2 + (pt.Y - Y) ^ 2)
-        End Function
-        Public Function GetVectorTo(pt As Point2d) As Vector2d
-            Return New Vector2d(pt.X - X, pt.Y - Y)
-        End Function
-        Public Function IsEqualTo(pt As Point2d) As Boolean
-            Return GetDistanceTo(pt) <= Tolerance.Global.EqualPoint
-        End Function
-        Public Function IsEqualTo(pt As Point2d, tol As Tolerance) As Boolean
-            Return GetDistanceTo(pt) <= tol.EqualPoint
-        End Function
-        Public Shared Operator +(p As Point2d, v As Vector2d) As Point2d
-            Return New Point2d(p.X + v.X, p.Y + v.Y)
-        End Operator
-        Public Shared Operator -(p As Point2d, v As Vector2d) As Point2d
-            Return New Point2d(p.X - v.X, p.Y - v.Y)
-        End Operator
-        Public Shared Operator -(p As Point2d, q As Point2d) As Vector2d
-            Return New Vector2d(p.X - q.X, p.Y - q.Y)
-        End Operator
         Public Shared Operator =(a As Point2d, b As Point2d) As Boolean
             Return a.X = b.X AndAlso a.Y = b.Y
         End Operator
@@ -66,25 +22,13 @@ Namespace Autodesk.AutoCAD.Geometry
         End Function
     End Structure
 
-    Public Structure Vector2d
-        Public ReadOnly X As Double
-        Public ReadOnly Y As Double
-        Public Sub New(x As Double, y As Double)
-            Me.X = x
-            Me.Y = y
-        End Sub
-        Public ReadOnly Property Length As Double
-            Get
-                Return Math.Sqrt(X * X + Y * Y)
-            End Get
-        End Property
-        Public ReadOnly Property Angle As Double
-            Get
-                Dim a = Math.Atan2(Y, X)
-                Return If(a < 0, a + 2 * Math.PI, a)
-            End Get
-        End Property
-    End Structure
+    Friend Module PlanAngle
+        ''' <summary>The angle of the direction (x, y) in the XY plane, 0 to 2 pi.</summary>
+        Friend Function AngleOf(x As Double, y As Double) As Double
+            Dim a = Math.Atan2(y, x)
+            Return If(a < 0, a + 2 * Math.PI, a)
+        End Function
+    End Module
 
     Public Structure Point3d
         Public ReadOnly X As Double
@@ -106,12 +50,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function GetVectorTo(pt As Point3d) As Vector3d
             Return pt - Me
         End Function
-        Public Function IsEqualTo(pt As Point3d) As Boolean
-            Return DistanceTo(pt) <= Tolerance.Global.EqualPoint
-        End Function
-        Public Function IsEqualTo(pt As Point3d, tol As Tolerance) As Boolean
-            Return DistanceTo(pt) <= tol.EqualPoint
-        End Function
         Public Function Add(v As Vector3d) As Point3d
             Return Me + v
         End Function
@@ -121,12 +59,7 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function TransformBy(m As Matrix3d) As Point3d
             Return m.Apply(Me)
         End Function
-        Public Function Convert2d(pl As Plane) As Point2d
-            Dim v = Me - pl.PointOnPlane
-            Dim cs = pl.Axes()
-            Return New Point2d(v.DotProduct(cs.Item1), v.DotProduct(cs.Item2))
-        End Function
-        Public Function GetAsVector() As Vector3d
+        Friend Function GetAsVector() As Vector3d
             Return New Vector3d(X, Y, Z)
         End Function
         Public Shared Operator +(p As Point3d, v As Vector3d) As Point3d
@@ -191,30 +124,19 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Function MultiplyBy(f As Double) As Vector3d
             Return New Vector3d(X * f, Y * f, Z * f)
         End Function
-        Public Function DotProduct(v As Vector3d) As Double
+        Friend Function DotProduct(v As Vector3d) As Double
             Return X * v.X + Y * v.Y + Z * v.Z
         End Function
-        Public Function CrossProduct(v As Vector3d) As Vector3d
+        Friend Function CrossProduct(v As Vector3d) As Vector3d
             Return New Vector3d(Y * v.Z - Z * v.Y, Z * v.X - X * v.Z, X * v.Y - Y * v.X)
         End Function
-        Public Function GetAngleTo(v As Vector3d) As Double
-            Dim d = Length * v.Length
-            If d = 0 Then Return 0
-            Return Math.Acos(Math.Max(-1, Math.Min(1, DotProduct(v) / d)))
-        End Function
-        Public Function GetPerpendicularVector() As Vector3d
+        Friend Function GetPerpendicularVector() As Vector3d
             Dim n = GetNormal()
             Dim a = If(Math.Abs(n.X) < 1 / 64 AndAlso Math.Abs(n.Y) < 1 / 64, YAxis, ZAxis)
             Return a.CrossProduct(n).GetNormal()
         End Function
-        Public Function IsParallelTo(v As Vector3d) As Boolean
-            Return CrossProduct(v).Length <= Tolerance.Global.EqualVector * Length * v.Length
-        End Function
         Public Function TransformBy(m As Matrix3d) As Vector3d
             Return m.Apply(Me)
-        End Function
-        Public Function Convert2d() As Vector2d
-            Return New Vector2d(X, Y)
         End Function
         Public Shared Operator +(a As Vector3d, b As Vector3d) As Vector3d
             Return New Vector3d(a.X + b.X, a.Y + b.Y, a.Z + b.Z)
@@ -267,17 +189,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Return New Double() {1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1}
         End Function
 
-        Public Default ReadOnly Property Item(row As Integer, col As Integer) As Double
-            Get
-                Return M(row * 4 + col)
-            End Get
-        End Property
-
-        Public Shared ReadOnly Property Identity As Matrix3d
-            Get
-                Return New Matrix3d(IdentityArray())
-            End Get
-        End Property
 
         Friend Function Apply(p As Point3d) As Point3d
             Dim a = M
@@ -328,9 +239,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Return left * Me
         End Function
 
-        Public Function PostMultiplyBy(right As Matrix3d) As Matrix3d
-            Return Me * right
-        End Function
 
         Public Function Inverse() As Matrix3d
             ' Gauss-Jordan on the 4x4
@@ -368,7 +276,7 @@ Namespace Autodesk.AutoCAD.Geometry
             Return New Matrix3d(New Double() {1, 0, 0, v.X, 0, 1, 0, v.Y, 0, 0, 1, v.Z, 0, 0, 0, 1})
         End Function
 
-        Public Shared Function Scaling(factor As Double, center As Point3d) As Matrix3d
+        Friend Shared Function Scaling(factor As Double, center As Point3d) As Matrix3d
             Dim c = center.GetAsVector()
             Return New Matrix3d(New Double() {factor, 0, 0, c.X * (1 - factor), 0, factor, 0, c.Y * (1 - factor), 0, 0, factor, c.Z * (1 - factor), 0, 0, 0, 1})
         End Function
@@ -387,7 +295,7 @@ Namespace Autodesk.AutoCAD.Geometry
         End Function
 
         ''' <summary>Reflection in the plane.</summary>
-        Public Shared Function Mirroring(pl As Plane) As Matrix3d
+        Friend Shared Function Mirroring(pl As Plane) As Matrix3d
             Dim n = pl.Normal.GetNormal()
             Dim d = pl.PointOnPlane.GetAsVector().DotProduct(n)
             Return New Matrix3d(New Double() {
@@ -397,7 +305,7 @@ Namespace Autodesk.AutoCAD.Geometry
                 0, 0, 0, 1})
         End Function
 
-        ''' <summary>Reflection in the line through a and b, perpendicular to the XY plane.</summary>
+        ''' <summary>Reflection in the vertical plane through the line (a mirror line drawn in plan).</summary>
         Public Shared Function Mirroring(line As Line3d) As Matrix3d
             Dim dir = line.Direction
             Dim n = dir.CrossProduct(Vector3d.ZAxis)
@@ -410,15 +318,12 @@ Namespace Autodesk.AutoCAD.Geometry
             Return PlaneToWorld(New Plane(Point3d.Origin, normal))
         End Function
 
-        Public Shared Function PlaneToWorld(pl As Plane) As Matrix3d
+        Friend Shared Function PlaneToWorld(pl As Plane) As Matrix3d
             Dim ax = pl.Axes()
             Dim xa = ax.Item1, ya = ax.Item2, za = pl.Normal.GetNormal(), o = pl.PointOnPlane
             Return New Matrix3d(New Double() {xa.X, ya.X, za.X, o.X, xa.Y, ya.Y, za.Y, o.Y, xa.Z, ya.Z, za.Z, o.Z, 0, 0, 0, 1})
         End Function
 
-        Public Shared Function WorldToPlane(normal As Vector3d) As Matrix3d
-            Return PlaneToWorld(normal).Inverse()
-        End Function
 
         Public Shared Operator =(a As Matrix3d, b As Matrix3d) As Boolean
             Dim x = a.M, y = b.M
@@ -457,7 +362,7 @@ Namespace Autodesk.AutoCAD.Geometry
                 Return _max
             End Get
         End Property
-        Public Sub AddPoint(p As Point3d)
+        Friend Sub AddPoint(p As Point3d)
             _min = New Point3d(Math.Min(_min.X, p.X), Math.Min(_min.Y, p.Y), Math.Min(_min.Z, p.Z))
             _max = New Point3d(Math.Max(_max.X, p.X), Math.Max(_max.Y, p.Y), Math.Max(_max.Z, p.Z))
         End Sub
@@ -498,9 +403,6 @@ Namespace Autodesk.AutoCAD.Geometry
     End Structure
 
     Public Class Plane
-        Public Sub New()
-            Me.New(Point3d.Origin, Vector3d.ZAxis)
-        End Sub
         Public Sub New(origin As Point3d, normal As Vector3d)
             PointOnPlane = origin
             Me.Normal = normal.GetNormal()
@@ -523,7 +425,7 @@ Namespace Autodesk.AutoCAD.Geometry
         ''' <summary>The line where two planes meet; Nothing when they are parallel.</summary>
         Public Function IntersectWith(other As Plane) As Line3d
             Dim dir = Normal.CrossProduct(other.Normal)
-            If dir.Length <= Tolerance.Global.EqualVector Then Return Nothing
+            If dir.Length <= 0.0000000001 Then Return Nothing
             Dim d1 = Normal.DotProduct(PointOnPlane.GetAsVector())
             Dim d2 = other.Normal.DotProduct(other.PointOnPlane.GetAsVector())
             ' point = (d1 * (n2 x dir) + d2 * (dir x n1)) / |dir|^2

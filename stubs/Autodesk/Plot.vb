@@ -113,10 +113,7 @@ Namespace Autodesk.AutoCAD.PlottingServices
         Implements IDisposable
 
         Public Sub New(isPreview As Boolean, numberOfSheets As Integer, showCancelSheetButton As Boolean)
-            Me.NumberOfSheets = numberOfSheets
         End Sub
-
-        Friend ReadOnly Property NumberOfSheets As Integer
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub

@@ -11,9 +11,6 @@ Namespace Autodesk.AutoCAD.Runtime
     <Flags>
     Public Enum CommandFlags
         Modal = 0
-        Transparent = 1
-        UsePickSet = 2
-        Redraw = 4
         Session = &H200000
     End Enum
 
@@ -25,10 +22,8 @@ Namespace Autodesk.AutoCAD.Runtime
         End Sub
         Public Sub New(globalName As String, flags As CommandFlags)
             Me.GlobalName = globalName
-            Me.Flags = flags
         End Sub
         Public ReadOnly Property GlobalName As String
-        Public ReadOnly Property Flags As CommandFlags
     End Class
 
     <AttributeUsage(AttributeTargets.Assembly, AllowMultiple:=True)>
@@ -41,18 +36,14 @@ Namespace Autodesk.AutoCAD.Runtime
     End Class
 
     Public Enum ErrorStatus
-        OK = 0
         NotApplicable = 3
         InvalidInput = 5
         KeyNotFound = 28
         DuplicateKey = 29
-        InvalidKey = 30
         NullObjectId = 56
         WasErased = 84
-        NotOpenForWrite = 86
         FileNotFound = 300
         InvalidDwgVersion = 302
-        UserBreak = 1001
     End Enum
 
     Public Class Exception
@@ -77,14 +68,14 @@ Namespace Autodesk.AutoCAD.Runtime
             Type = t
         End Sub
         Friend ReadOnly Property Type As Type
-        Public ReadOnly Property Name As String
-            Get
-                Return "AcDb" & Type.Name
-            End Get
-        End Property
+        ''' <summary>The entity type name that selection filters use (e.g. "TEXT", "MTEXT", "MULTILEADER").</summary>
         Public ReadOnly Property DxfName As String
             Get
-                Return Type.Name.ToUpperInvariant()
+                Select Case Type.Name
+                    Case "DBText" : Return "TEXT"
+                    Case "MLeader" : Return "MULTILEADER"
+                    Case Else : Return Type.Name.ToUpperInvariant()
+                End Select
             End Get
         End Property
         Public Function IsDerivedFrom(other As RXClass) As Boolean

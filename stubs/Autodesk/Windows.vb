@@ -20,13 +20,9 @@ Namespace Autodesk.AutoCAD.Windows
 
         Public Sub New(name As String, cmd As String, toolId As Guid)
             Me.Name = name
-            Me.Command = cmd
-            Me.Id = toolId
         End Sub
 
         Public Property Name As String
-        Public ReadOnly Property Command As String
-        Public ReadOnly Property Id As Guid
         Public Property Visible As Boolean
 
         ''' <summary>Adds a tab holding the control (a WPF visual).</summary>
@@ -46,7 +42,6 @@ Namespace Autodesk.AutoCAD.Windows
     Public Class OpenFileDialog
         <Flags>
         Public Enum OpenFileDialogFlags
-            DefaultIsFolder = &H8
             ForceDefaultFolder = &H10
             NoUrls = &H40
             AllowMultiple = &H100
@@ -69,6 +64,27 @@ Namespace Autodesk.AutoCAD.Windows
 
         Public Function GetFilenames() As String()
             Return _dialog.FileNames
+        End Function
+    End Class
+
+    ''' <summary>The colour picker (only WPF code shows it): a plain system colour dialog.</summary>
+    Public Class ColorDialog
+        Public Enum ColorTabs
+            ACITab = 1
+        End Enum
+
+        Public Property Color As Autodesk.AutoCAD.Colors.Color
+
+        Public Sub SetDialogTabs(tabs As ColorTabs)
+        End Sub
+
+        Public Function ShowDialog() As System.Windows.Forms.DialogResult
+            Using d As New System.Windows.Forms.ColorDialog()
+                If Color IsNot Nothing Then d.Color = Color.ColorValue
+                Dim r = d.ShowDialog()
+                If r = System.Windows.Forms.DialogResult.OK Then Color = Autodesk.AutoCAD.Colors.Color.FromRgb(d.Color.R, d.Color.G, d.Color.B)
+                Return r
+            End Using
         End Function
     End Class
 

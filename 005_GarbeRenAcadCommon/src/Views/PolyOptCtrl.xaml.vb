@@ -91,7 +91,7 @@ Partial Public Class PolyOptCtrl
 
         Dim rbWin As New GarbeRen.Common.Views.RuleBuilder(lspecPath)
         rbWin.Rule = New OptRule(lspecPath, poc.Rule)
-        Dim optGroups As List(Of OptGroup) = GarbeRen.Common.GarbeRenXml.GetOptGroups(GarbeRenDefaults.GetGarbeRenXML(), Nothing, Nothing, True)
+        Dim optGroups As Collections.ObjectModel.ObservableCollection(Of OptGroup) = GarbeRen.Common.GarbeRenXml.GetOptGroups(GarbeRenDefaults.GetGarbeRenXML(), Nothing, Nothing, True)
         rbWin.OptGroups = optGroups
 
         Dim result As Boolean? = Core.Application.ShowModalWindow(rbWin)

@@ -1,0 +1,69 @@
+Imports System.Windows
+
+Namespace Views
+''' <summary>
+''' The solve server palette. Start hooks ServerTools.OnIdle to the host's Idle event, so from then
+''' on each idle moment takes the next job from the dispatch queue; ServerTools sets IsProcessing
+''' while a job runs.
+''' </summary>
+Public Class ucServer
+
+    Public Shared ReadOnly IsProcessingProperty As DependencyProperty = DependencyProperty.Register(
+               "IsProcessing", GetType(Boolean), GetType(ucServer))
+    Public Property IsProcessing As Boolean
+        Get
+            Return GetValue(IsProcessingProperty)
+        End Get
+        Set(value As Boolean)
+            SetValue(IsProcessingProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly IsRunningProperty As DependencyProperty = DependencyProperty.Register(
+               "IsRunning", GetType(Boolean), GetType(ucServer))
+    Public Property IsRunning As Boolean
+        Get
+            Return GetValue(IsRunningProperty)
+        End Get
+        Set(value As Boolean)
+            SetValue(IsRunningProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly DispatchQueueProperty As DependencyProperty = DependencyProperty.Register(
+               "DispatchQueue", GetType(String), GetType(ucServer))
+    Public Property DispatchQueue As String
+        Get
+            Return GetValue(DispatchQueueProperty)
+        End Get
+        Set(value As String)
+            SetValue(DispatchQueueProperty, value)
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Also called directly (with Nothing, Nothing) by psServer.StartServer. The handler is added
+    ''' once; later calls do nothing.
+    ''' </summary>
+    Public Sub Start_Click(sender As Object, e As RoutedEventArgs)
+        If IsRunning Then Return
+        AddHandler Autodesk.AutoCAD.ApplicationServices.Core.Application.Idle, AddressOf ServerTools.OnIdle
+        IsRunning = True
+        btnStart.IsEnabled = False
+    End Sub
+
+    ''' <summary>
+    ''' Re-reads the dispatch queue folder from the server settings.
+    ''' </summary>
+    Public Sub RefreshAll()
+        DispatchQueue = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DispatchQueueFolderSettingName)
+    End Sub
+
+    Public Sub New()
+        InitializeComponent()
+        DataContext = Me
+        RefreshAll()
+    End Sub
+
+End Class
+End Namespace
