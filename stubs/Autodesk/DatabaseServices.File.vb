@@ -70,7 +70,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Private Shared Function FindType(token As String) As Type
             If token.StartsWith("List<") Then Return GetType(List(Of)).MakeGenericType(FindType(token.Substring(5, token.Length - 6)))
             If Not token.Contains(".") Then Return Type.GetType("System." & token, True)
-            Return GetType(DrawingFile).Assembly.GetType("Autodesk.AutoCAD." & token, True)
+            ' Aec types keep their full name; AutoCAD's are written without "Autodesk.AutoCAD.".
+            Return If(GetType(DrawingFile).Assembly.GetType(token), GetType(DrawingFile).Assembly.GetType("Autodesk.AutoCAD." & token, True))
         End Function
 
 #Region "Writing"
