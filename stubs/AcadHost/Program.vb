@@ -61,6 +61,8 @@ Module Program
         Catch ex As ReflectionTypeLoadException
             types = ex.Types.Where(Function(t) t IsNot Nothing).ToArray()
         End Try
+        ' A type that can't load here (one holding WPF fields under Mono) is neither an application nor a command class.
+        types = types.Where(Function(x) Loads(x)).ToArray()
         For Each t In types.Where(Function(x) GetType(IExtensionApplication).IsAssignableFrom(x) AndAlso Not x.IsAbstract)
             Dim app = CType(Activator.CreateInstance(t), IExtensionApplication)
             Try
@@ -85,6 +87,15 @@ Module Program
         Next
         Console.WriteLine(asm.GetName().Name & ": " & count & " commands registered.")
     End Sub
+
+    Private Function Loads(t As Type) As Boolean
+        Try
+            t.GetMethods()
+            Return GetType(Object).IsAssignableFrom(t)
+        Catch ex As System.Exception
+            Return False
+        End Try
+    End Function
 
     ''' <summary>Runs a registered command (instance commands on one object of their class); False if there is none.</summary>
     Private Function RunCommand(name As String) As Boolean
