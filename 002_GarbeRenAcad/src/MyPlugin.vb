@@ -13,7 +13,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports WpfAnimatedGif
 
-<Assembly: CommandClass(GetType(GarbeRen.Acad.MyPlugin))> 
+<Assembly: CommandClass(GetType(GarbeRen.Acad.Commands))> 
 
 
 Public Class MyPlugin
