@@ -27,6 +27,7 @@ Partial Public Module DwgTools
 
             For Each oid In objIds
                 Dim ent = DirectCast(trx.GetObject(oid, OpenMode.ForRead), Entity)
+                If ent.ExtensionDictionary.IsNull Then Continue For
                 Dim entxD = DirectCast(trx.GetObject(ent.ExtensionDictionary, OpenMode.ForRead), DBDictionary)
                 If entxD.Contains(GarbeRenDefaults.OldLayerDictName) Then
                     Dim oldDictId = entxD.GetAt(GarbeRenDefaults.OldLayerDictName)
@@ -147,7 +148,7 @@ Partial Public Module DwgTools
             For Each oid In objIds
 
                 Dim ent = trx.GetObject(oid, OpenMode.ForRead)
-
+                If ent.ExtensionDictionary.IsNull Then Continue For
                 Dim entxD = DirectCast(trx.GetObject(ent.ExtensionDictionary, OpenMode.ForRead), DBDictionary)
 
 

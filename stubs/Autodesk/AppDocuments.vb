@@ -128,8 +128,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         ''' <summary>
         ''' Runs text as typed at the command line: a space or Enter ends each input. The first input
         ''' names the command, the rest answer its prompts. The stand-in itself knows the project
-        ''' command (_AECSETCURRENTPROJECT), _AECREFRESHPROJECT (projects are read from disk each time)
-        ''' and MIRROR; other names go to the host's CommandRunner.
+        ''' command (_AECSETCURRENTPROJECT), _AECREFRESHPROJECT (projects are read from disk each time),
+        ''' MIRROR and STRETCH; other names go to the host's CommandRunner.
         ''' </summary>
         Friend Sub RunCommandLine(text As String)
             _editor.WriteMessage(vbLf & "Command: " & text.TrimEnd() & vbLf)
@@ -153,6 +153,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 Case "AECREFRESHPROJECT"
                 Case "MIRROR"
                     Mirror(tokens)
+                Case "STRETCH"
+                    Stretch(tokens)
                 Case Else
                     Dim replies = Editor.Replies
                     Dim before = replies.Count
@@ -227,6 +229,55 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             End Using
         End Sub
 
+        ''' <summary>
+        ''' STRETCH: objects by a crossing polygon (CP, its points, an empty input closing it; an empty
+        ''' input ending the selection), then the base point and the second point. Of lines and
+        ''' polylines the points inside the polygon move; other objects move when they lie inside it.
+        ''' </summary>
+        Private Sub Stretch(tokens As Queue(Of String))
+            Dim poly As New List(Of Point3d)
+            Do
+                If tokens.Count = 0 Then Return
+                Dim t = tokens.Dequeue().ToUpperInvariant()
+                If t = "" Then Exit Do
+                If t = "CP" Then
+                    While tokens.Count > 0 AndAlso tokens.Peek() <> ""
+                        poly.Add(Editor.ParsePoint(tokens.Dequeue()).Value)
+                    End While
+                    If tokens.Count > 0 Then tokens.Dequeue()
+                End If
+            Loop
+            If tokens.Count < 2 OrElse poly.Count < 3 Then Return
+            Dim p1 = Editor.ParsePoint(tokens.Dequeue())
+            Dim p2 = Editor.ParsePoint(tokens.Dequeue())
+            If p1 Is Nothing OrElse p2 Is Nothing Then Return
+            Dim m = Matrix3d.Displacement(p1.Value.GetVectorTo(p2.Value))
+            Using tr = _db.TransactionManager.StartTransaction()
+                Dim space = DirectCast(tr.GetObject(_db.CurrentSpaceId, OpenMode.ForRead), BlockTableRecord)
+                For Each id In space.Cast(Of ObjectId)().ToList()
+                    Dim e = DirectCast(tr.GetObject(id, OpenMode.ForRead), Entity)
+                    If e.IsErased Then Continue For
+                    If TypeOf e Is Line Then
+                        Dim l = DirectCast(e, Line)
+                        e.UpgradeOpen()
+                        If PointInPolygon(l._start, poly) Then l._start = m.Apply(l._start)
+                        If PointInPolygon(l._end, poly) Then l._end = m.Apply(l._end)
+                    ElseIf TypeOf e Is Polyline Then
+                        Dim pl = DirectCast(e, Polyline)
+                        e.UpgradeOpen()
+                        For i = 0 To pl._points.Count - 1
+                            Dim q = m.Apply(New Point3d(pl._points(i).X, pl._points(i).Y, pl._elevation))
+                            If PointInPolygon(New Point3d(pl._points(i).X, pl._points(i).Y, 0), poly) Then pl._points(i) = New Point2d(q.X, q.Y)
+                        Next
+                    ElseIf InsidePolygon(e, poly) Then
+                        e.UpgradeOpen()
+                        e.TransformBy(m)
+                    End If
+                Next
+                tr.Commit()
+            End Using
+        End Sub
+
         ''' <summary>Whether the entity's extents lie inside the polygon (in plan).</summary>
         Private Shared Function InsidePolygon(e As Entity, poly As List(Of Point3d)) As Boolean
             If poly.Count < 3 Then Return False
@@ -237,16 +288,21 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 Return False
             End Try
             For Each p In {ext.MinPoint, ext.MaxPoint, New Point3d(ext.MinPoint.X, ext.MaxPoint.Y, 0), New Point3d(ext.MaxPoint.X, ext.MinPoint.Y, 0)}
-                Dim inside = False
-                Dim j = poly.Count - 1
-                For i = 0 To poly.Count - 1
-                    If (poly(i).Y > p.Y) <> (poly(j).Y > p.Y) AndAlso
-                        p.X < (poly(j).X - poly(i).X) * (p.Y - poly(i).Y) / (poly(j).Y - poly(i).Y) + poly(i).X Then inside = Not inside
-                    j = i
-                Next
-                If Not inside Then Return False
+                If Not PointInPolygon(p, poly) Then Return False
             Next
             Return True
+        End Function
+
+        ''' <summary>Whether the point lies inside the polygon (in plan).</summary>
+        Private Shared Function PointInPolygon(p As Point3d, poly As List(Of Point3d)) As Boolean
+            Dim inside = False
+            Dim j = poly.Count - 1
+            For i = 0 To poly.Count - 1
+                If (poly(i).Y > p.Y) <> (poly(j).Y > p.Y) AndAlso
+                    p.X < (poly(j).X - poly(i).X) * (p.Y - poly(i).Y) / (poly(j).Y - poly(i).Y) + poly(i).X Then inside = Not inside
+                j = i
+            Next
+            Return inside
         End Function
 
 #End Region

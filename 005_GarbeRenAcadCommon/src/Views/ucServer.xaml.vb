@@ -53,6 +53,25 @@ Public Class ucServer
     End Sub
 
     ''' <summary>
+    ''' The mail account the server sends its job mail from (ServerTools reads these settings);
+    ''' saved when the dialog closes with OK.
+    ''' </summary>
+    Private Sub EmailSettings_Click(sender As Object, e As RoutedEventArgs)
+        Dim sect As String = GarbeRenDefaults.ServerSectionName
+        Dim ssl As Boolean = False
+        Boolean.TryParse(GarbeRenDefaults.GetAcadSetting(sect, GarbeRenDefaults.EmailUseSSLSettingName), ssl)
+        Dim dlg As New GarbeRen.Common.Views.EmailSettings(GarbeRenDefaults.GetAcadSetting(sect, GarbeRenDefaults.EmailServerNameSettingName), GarbeRenDefaults.GetAcadSetting(sect, GarbeRenDefaults.EmailPortSettingName),
+                                                        GarbeRenDefaults.GetAcadSetting(sect, GarbeRenDefaults.EmailAddressSettingName), GarbeRenDefaults.GetAcadSetting(sect, GarbeRenDefaults.EmailPasswordSettingName), ssl)
+        If Autodesk.AutoCAD.ApplicationServices.Core.Application.ShowModalWindow(dlg) = True Then
+            GarbeRenDefaults.SaveAcadSetting(sect, GarbeRenDefaults.EmailServerNameSettingName, dlg.ServerName)
+            GarbeRenDefaults.SaveAcadSetting(sect, GarbeRenDefaults.EmailPortSettingName, dlg.Port)
+            GarbeRenDefaults.SaveAcadSetting(sect, GarbeRenDefaults.EmailAddressSettingName, dlg.EmailAddress)
+            GarbeRenDefaults.SaveAcadSetting(sect, GarbeRenDefaults.EmailPasswordSettingName, dlg.EmailPassword)
+            GarbeRenDefaults.SaveAcadSetting(sect, GarbeRenDefaults.EmailUseSSLSettingName, dlg.UseSSL.ToString)
+        End If
+    End Sub
+
+    ''' <summary>
     ''' Re-reads the dispatch queue folder from the server settings.
     ''' </summary>
     Public Sub RefreshAll()
