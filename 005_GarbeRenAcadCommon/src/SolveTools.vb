@@ -778,7 +778,7 @@ Public Module SolveTools
 
             'Make sure all xrefs are loaded for save layer data
             If f1.FileCategory = FileCategory.Data Then
-                LoadXrefs(True)
+                LoadXrefs()
                 FreezeXrefs(lId)
             Else
                 ShowAllLayers()
@@ -912,7 +912,7 @@ Public Module SolveTools
             If f1.FileCategory = FileCategory.Data Then
                 Dim vf As ProjectView = f1
                 ' Undoes the xref loading done for Data drawings before the save.
-                DwgTools.LoadXrefs(False)
+                DwgTools.LoadXrefs(True)
                 DwgTools.RestoreOldLayers()
             End If
             'Update Section Results

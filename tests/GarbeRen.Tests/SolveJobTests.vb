@@ -75,18 +75,35 @@ Public Class SolveJobTests
         Assert.Equal(3, CType(ents(3), Circle).Radius, 6)
     End Sub
 
-    ''' <summary>A view's solve restores saved layers over every object, also those with no extension dictionary.</summary>
+    ''' <summary>
+    ''' A view's solve loads its xrefs for the layer data and unloads them before the save; it restores
+    ''' saved layers over every object, also those with no extension dictionary.
+    ''' </summary>
     <Fact>
-    Public Sub SolveOfAViewPassesObjectsWithoutOptions()
+    Public Sub SolveOfAViewUnloadsItsXrefsAndPassesObjectsWithoutOptions()
         Dim spec As String = NewProject()
         Dim doc As Document = NewDocument()
+        Dim xref As New BlockTableRecord With {.Name = "Plan", .PathName = "..\Elements\Plan.dwg"}
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
+            Dim bt As BlockTable = tr.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite)
+            bt.Add(xref)
+            tr.AddNewlyCreatedDBObject(xref, True)
+            tr.Commit()
+        End Using
         Dim plain As New Line(New Point3d(0, 0, 0), New Point3d(1, 0, 0))
-        AddEntities(doc.Database, plain)
+        AddEntities(doc.Database, plain, New BlockReference(Point3d.Origin, xref.ObjectId))
         Dim dwg As String = SaveInProject(spec, "Views", "Front")
 
         SolveTools.Solve(Sels("A"), dwg, False)
 
-        Assert.Equal({plain.Handle}, ReadBack(dwg).Select(Function(e) e.Handle))
+        Assert.Equal(plain.Handle, ReadBack(dwg)(0).Handle)
+        Using db As New Database(False, True)
+            db.ReadDwgFile(dwg, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+            Using tr As Transaction = db.TransactionManager.StartTransaction
+                Dim bt As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+                Assert.Equal(XrefStatus.Unloaded, CType(tr.GetObject(bt("Plan"), OpenMode.ForRead), BlockTableRecord).XrefStatus)
+            End Using
+        End Using
     End Sub
 
     ''' <summary>A datum block reference (the origin or destination of a move) at x,y; returns its handle.</summary>
