@@ -244,15 +244,14 @@ Partial Public Module DwgTools
                     Dim rb As New ResultBuffer
                     Dim xData As New Xrecord
 
-                    ' A condition whose origin or destination handle does not resolve still
-                    ' gets an empty record, which keeps the numbering continuous.
-                    If GetObjectIdByHandle(data.OriginHandle).IsValid And GetObjectIdByHandle(data.DestinationHandle).IsValid Then
+                    ' A condition whose origin or destination handle does not resolve keeps its
+                    ' rule with a null id there, which the readers pass over (the solve then
+                    ' leaves the object where it is); every record keeps the rule at 0.
                         rb = New ResultBuffer(
                             New TypedValue(1, data.Rule),
                             New TypedValue(330, GetObjectIdByHandle(data.OriginHandle)),
                             New TypedValue(330, GetObjectIdByHandle(data.DestinationHandle))
                             )
-                    End If
 
                     xData.Data = rb
 

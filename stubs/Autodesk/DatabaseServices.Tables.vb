@@ -117,6 +117,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function AppendEntity(ent As Entity) As ObjectId
             If _db Is Nothing Then Throw New Exception(ErrorStatus.NotApplicable, "The block is not in a database.")
             _db.Add(ent, ObjectId)
+            ' An entity given no layer goes on the current one (our code sets CLAYER before drawing: DrawOptionDatum, AutoDim).
+            If ent._layer Is Nothing Then ent.SetDatabaseDefaults()
             _entities.Add(ent.ObjectId)
             Return ent.ObjectId
         End Function

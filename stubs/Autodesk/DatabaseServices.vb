@@ -268,13 +268,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     Public MustInherit Class Entity
         Inherits DBObject
 
-        Friend _layer As String = "0"
+        ''' <summary>Nothing until set: a new entity takes the current layer when it is appended (AppendEntity).</summary>
+        Friend _layer As String
         Friend _color As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
         Friend _visible As Boolean = True
 
         Public Property Layer As String
             Get
-                Return _layer
+                Return If(_layer, "0")
             End Get
             Set(value As String)
                 _layer = value
@@ -286,7 +287,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim db = If(_db, HostApplicationServices.WorkingDatabase)
                 If db Is Nothing Then Return ObjectId.Null
                 Dim lt = DirectCast(db.LayerTableId.Target, LayerTable)
-                Return lt.IdOf(_layer)
+                Return lt.IdOf(Layer)
             End Get
             Set(value As ObjectId)
                 Dim ltr = TryCast(value.Target, LayerTableRecord)

@@ -115,6 +115,13 @@ Public Class PropertyOptCond
         End Get
         Set(value As PropertyModel)
             _SelProperty = value
+            ' A property picked in the editor starts from the object's current value; while the
+            ' caller matches stored conditions to the property list (IsLoading), the stored value stays.
+            If value IsNot Nothing AndAlso PropertyOpt IsNot Nothing AndAlso Not PropertyOpt.IsLoading Then
+                OptValue = value.Value
+                OptValueAsObjectIdModel = value.ValueAsObjectIdModel
+                If value.IsColor Then OptValueAsColor = CallByName(PropertyOpt.Ent, value.Name, CallType.Get)
+            End If
             RaisePropertyChanged("SelProperty")
         End Set
     End Property
