@@ -71,11 +71,34 @@ Public Class ucServer
         End If
     End Sub
 
+    Public Shared ReadOnly DefaultProjectProperty As DependencyProperty = DependencyProperty.Register(
+               "DefaultProject", GetType(String), GetType(ucServer))
+    Public Property DefaultProject As String
+        Get
+            Return GetValue(DefaultProjectProperty)
+        End Get
+        Set(value As String)
+            SetValue(DefaultProjectProperty, value)
+        End Set
+    End Property
+
     ''' <summary>
-    ''' Re-reads the dispatch queue folder from the server settings.
+    ''' The project (.apj) the server makes current after each lot job (ServerTools.OpenDefaultProject).
+    ''' </summary>
+    Private Sub DefaultProject_Click(sender As Object, e As RoutedEventArgs)
+        Dim ofd As New Microsoft.Win32.OpenFileDialog With {.Filter = "Project (*.apj)|*.apj", .FileName = DefaultProject}
+        If ofd.ShowDialog() = True Then
+            GarbeRenDefaults.SaveAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DefaultProjectSettingName, ofd.FileName)
+            RefreshAll()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Re-reads the dispatch queue folder and the default project from the server settings.
     ''' </summary>
     Public Sub RefreshAll()
         DispatchQueue = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DispatchQueueFolderSettingName)
+        DefaultProject = GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.DefaultProjectSettingName)
     End Sub
 
     Public Sub New()
