@@ -198,10 +198,9 @@ Partial Public Module GarbeRenXml
         Try
             If ValRootElem(path, "Drawings", True) = False Then Exit Function
             Dim xDoc As XDocument = XDocument.Load(path)
-            ' The match compares the element's Value, which is the joined text of all its
-            ' descendants, with dwgPath. The Path attribute is not used, and only the first match
+            ' The drawing is matched by the Path attribute AddDwg writes, and only the first match
             ' is used.
-            Dim xDwgList As List(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Value = dwgPath).ToList()
+            Dim xDwgList As List(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Attribute("Path").Value = dwgPath).ToList()
             If xDwgList.Count < 1 Then Exit Function
             Dim xDwg As XElement = xDwgList(0)
             Dim xElems As List(Of XElement) = xDwg.Elements.Where(Function(xDwgXelem) xDwgXelem.Name = "OptSets").ToList()
@@ -247,7 +246,7 @@ Partial Public Module GarbeRenXml
         Try
             If ValRootElem(path, "Drawings", False) = False Then Exit Function
             Dim xDoc As XDocument = XDocument.Load(path)
-            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Value = dwgPath)
+            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Attribute("Path").Value = dwgPath)
             If xDwgList.Count > 0 Then Return True Else Return False
         Catch ex As Exception
             Return False
@@ -257,7 +256,7 @@ Partial Public Module GarbeRenXml
         Try
             If ValRootElem(path, "Drawings", False) = False Then Exit Function
             Dim xDoc As XDocument = XDocument.Load(path)
-            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Value = dwgPath)
+            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Attribute("Path").Value = dwgPath)
             If xDwgList.Count > 0 Then
                 Dim dwgOptSets As New ObservableCollection(Of OptSet)
                 ' If the drawing has no OptSets child, this throws and Nothing is returned. A
@@ -285,7 +284,7 @@ Partial Public Module GarbeRenXml
         Try
             If ValRootElem(path, "Drawings", False) = False Then Exit Function
             Dim xDoc As XDocument = XDocument.Load(path)
-            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Value = dwgPath)
+            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Attribute("Path").Value = dwgPath)
             If xDwgList.Count > 0 Then
                 Dim dwgOptSels As New ObservableCollection(Of OptSel)
                 Dim xDwg As XElement = xDwgList(0)
@@ -313,7 +312,7 @@ Partial Public Module GarbeRenXml
         Try
             If ValRootElem(path, "Drawings", False) = False Then Exit Function
             Dim xDoc As XDocument = XDocument.Load(path)
-            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Value = dwgPath)
+            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Attribute("Path").Value = dwgPath)
 
             If xDwgList.Count > 0 Then
                 Dim xDwg As XElement = xDwgList(0)
@@ -345,7 +344,7 @@ Partial Public Module GarbeRenXml
         Try
             If ValRootElem(path, "Drawings", False) = False Then Exit Function
             Dim xDoc As XDocument = XDocument.Load(path)
-            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Value = dwgPath)
+            Dim xDwgList As IEnumerable(Of XElement) = xDoc.Root.Element("Drawings").Elements("Drawing").Where(Function(xDwgXelem) xDwgXelem.Attribute("Path").Value = dwgPath)
 
             If xDwgList.Count > 0 Then
                 Dim xDwg As XElement = xDwgList(0)

@@ -325,7 +325,7 @@ Public Module Tools
                 DirectoryProp = diCat.Name
             Else
                 DirectoryProp = GetRelativePath(di.FullName, diCat.FullName)
-                DirectoryProp = DirectoryProp.TrimStart(".\")
+                DirectoryProp = DirectoryProp.TrimStart("."c, "\"c)
             End If
 
             Dim fmNew As New FileModel(FileName, DirectoryProp, fiDwg.FullName, FileCat, True)
