@@ -789,11 +789,11 @@ Public Class Commands
                     If index = 1 OrElse starting.Y < yMin Then yMin = starting.Y
                     If index = 1 OrElse ending.X > xMax Then xMax = ending.X
                     If index = 1 OrElse ending.Y > yMax Then yMax = ending.Y
+                    index += 1
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                     ' An entity whose extents throw is reported and left out of the bounds.
                     MsgBox(ex.Message, vbOKOnly, "Error")
                 End Try
-                index += 1
             Next
             Dim extentsBoundary As Polyline = New Polyline
             extentsBoundary.AddVertexAt(0, New Point2d(xMin, yMin), 0, 0, 0)
