@@ -70,7 +70,9 @@ Module Program
                 Apps.Add(app)
             Catch ex As System.Exception
                 Dim inner = If(TypeOf ex Is TargetInvocationException AndAlso ex.InnerException IsNot Nothing, ex.InnerException, ex)
-                Console.WriteLine(asm.GetName().Name & ": Initialize of " & t.FullName & " failed (" & inner.GetType().FullName & ": " & inner.Message & "); its commands are not registered.")
+                ' Names the plug-in's innermost method on the way, e.g. the licence check that stopped it.
+                Dim where = If(inner.StackTrace, "").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim()).FirstOrDefault(Function(l) l.StartsWith("at GarbeRen."))
+                Console.WriteLine(asm.GetName().Name & ": Initialize of " & t.FullName & " failed" & If(where Is Nothing, "", " " & where.Split("("c)(0).TrimEnd()) & " (" & inner.GetType().FullName & ": " & inner.Message & "); its commands are not registered.")
                 Return
             End Try
         Next
