@@ -51,6 +51,14 @@ Public Class EditOptSet
         Close()
     End Sub
 
+    ''' <summary>
+    ''' The caller seeds tmpOptSet with the code and name only; the description is taken from the
+    ''' set as it was, so OK keeps it unless it is edited.
+    ''' </summary>
+    Private Sub Window_Loaded(sender As Object, e As RoutedEventArgs)
+        If OriginalOptSet IsNot Nothing AndAlso tmpOptSet IsNot Nothing Then tmpOptSet.Description = OriginalOptSet.Description
+    End Sub
+
     Public lspecFile As String
     Public Sub New()
         Me.InitializeComponent()
