@@ -2,6 +2,7 @@ Imports System.IO
 Imports Autodesk.AutoCAD.ApplicationServices
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
+Imports Autodesk.AutoCAD.Geometry
 
 ''' <summary>
 ''' What the tests of the drawing jobs share: a new active drawing on the stand-in, entities added to
@@ -28,6 +29,16 @@ Friend Module AcadFixture
             tr.Commit()
         End Using
         Return ids.ToArray
+    End Function
+
+    ''' <summary>A closed polyline through the corners (x1,y1) and (x2,y2), added to model space.</summary>
+    Friend Function AddRectangle(db As Database, x1 As Double, y1 As Double, x2 As Double, y2 As Double) As Polyline
+        Dim pl As New Polyline With {.Closed = True}
+        For Each p In {New Point2d(x1, y1), New Point2d(x2, y1), New Point2d(x2, y2), New Point2d(x1, y2)}
+            pl.AddVertexAt(pl.NumberOfVertices, p, 0, 0, 0)
+        Next
+        AddEntities(db, pl)
+        Return pl
     End Function
 
     ''' <summary>Queues replies for the next prompts, as typed at the command line.</summary>

@@ -71,12 +71,7 @@ Public Class AcadOptionStoreTests
     <Fact>
     Public Sub PolyOptRoundTripAndErrorListing()
         Dim ln = LinesInProject(2)
-        Dim pl As New Polyline
-        For Each p In {New Point2d(0, 0), New Point2d(4, 0), New Point2d(4, 2), New Point2d(0, 2)}
-            pl.AddVertexAt(pl.NumberOfVertices, p, 0, 0, 0)
-        Next
-        pl.Closed = True
-        AddEntities(HostApplicationServices.WorkingDatabase, pl)
+        Dim pl As Polyline = AddRectangle(HostApplicationServices.WorkingDatabase, 0, 0, 4, 2)
         Dim po As New PolyOpt With {.Stretch = True}
         po.Conditions.Add(New PolyOptCond(po, Bad))
         po.Conditions.Add(New PolyOptCond(po, Good) With {.OriginHandle = ln(0).Handle.ToString, .DestinationHandle = ln(1).Handle.ToString})
@@ -207,12 +202,7 @@ Public Class AcadOptionStoreTests
     <Fact>
     Public Sub AddOrSelectClosedPolylineEditTakesSmallClosedPolyline()
         Dim db = NewDocument().Database
-        Dim small As New Polyline
-        For Each p In {New Point2d(0, 0), New Point2d(0.5, 0), New Point2d(0.5, 0.5), New Point2d(0, 0.5)}
-            small.AddVertexAt(small.NumberOfVertices, p, 0, 0, 0)
-        Next
-        small.Closed = True
-        AddEntities(db, small)
+        Dim small As Polyline = AddRectangle(db, 0, 0, 0.5, 0.5)
         Reply("Edit", small.Handle.ToString)
         Assert.Same(small, A.UserInput.AddOrSelectClosedPolyline(A.DwgTools.GetLayerId(db, "0")))
     End Sub

@@ -30,16 +30,6 @@ Public Class OptionJobTests
         Return ln
     End Function
 
-    Private Shared Function NewRectangle(x1 As Double, y1 As Double, x2 As Double, y2 As Double) As Polyline
-        Dim pl As New Polyline
-        For Each p In {New Point2d(x1, y1), New Point2d(x2, y1), New Point2d(x2, y2), New Point2d(x1, y2)}
-            pl.AddVertexAt(pl.NumberOfVertices, p, 0, 0, 0)
-        Next
-        pl.Closed = True
-        AddEntities(Db, pl)
-        Return pl
-    End Function
-
     ''' <summary>A datum block placed at a point, as the option windows place one (Set Origin / Set Destination).</summary>
     Private Shared Function Datum(x As Double, y As Double) As String
         Dim blockId = A.DwgTools.GetBlockId(A.GarbeRenDefaults.DatumBlockName)
@@ -178,7 +168,7 @@ Public Class OptionJobTests
     <Fact>
     Public Sub PolyOptionLabelAndTitleShowRules()
         NewDrawing()
-        Dim pl = NewRectangle(0, 0, 100, 60)
+        Dim pl = AddRectangle(Db, 0, 0, 100, 60)
         Dim po As New PolyOpt With {.Polyline = pl}
         po.Conditions.Add(New PolyOptCond(po, "G2") With {.OriginHandle = Datum(10, 10), .DestinationHandle = Datum(80, 50)})
         po.Conditions.Add(New PolyOptCond(po, "B"))

@@ -113,16 +113,6 @@ Public Class SolveJobTests
         Return AddEntities(db, New BlockReference(New Point3d(x, y, 0), blk))(0).Handle.ToString
     End Function
 
-    ''' <summary>A closed polyline through the corners (x1,y1) and (x2,y2), added to model space.</summary>
-    Private Shared Function Square(db As Database, x1 As Double, y1 As Double, x2 As Double, y2 As Double) As Polyline
-        Dim pl As New Polyline With {.Closed = True}
-        For Each p In {New Point2d(x1, y1), New Point2d(x2, y1), New Point2d(x2, y2), New Point2d(x1, y2)}
-            pl.AddVertexAt(pl.NumberOfVertices, p, 0, 0, 0)
-        Next
-        AddEntities(db, pl)
-        Return pl
-    End Function
-
     <Fact>
     Public Sub SolveMovesLocationsStretchesAndClearsRegions()
         Dim spec As String = NewProject()
@@ -144,13 +134,13 @@ Public Class SolveJobTests
         DwgTools.SaveLocationOpt(dropped, lo2)
         Dim stretch As New PolyOpt With {.Stretch = True}
         stretch.Conditions.Add(New PolyOptCond(stretch, "A") With {.OriginHandle = o, .DestinationHandle = s})
-        DwgTools.SavePolyOpt(Square(db, 8, 38, 12, 42), stretch)
+        DwgTools.SavePolyOpt(AddRectangle(db, 8, 38, 12, 42), stretch)
         Dim regionB As New PolyOpt
         regionB.Conditions.Add(New PolyOptCond(regionB, "B") With {.OriginHandle = o, .DestinationHandle = d})
-        DwgTools.SavePolyOpt(Square(db, 50, 50, 60, 60), regionB)
+        DwgTools.SavePolyOpt(AddRectangle(db, 50, 50, 60, 60), regionB)
         Dim regionA As New PolyOpt
         regionA.Conditions.Add(New PolyOptCond(regionA, "A") With {.OriginHandle = o, .DestinationHandle = d})
-        DwgTools.SavePolyOpt(Square(db, 70, 50, 80, 60), regionA)
+        DwgTools.SavePolyOpt(AddRectangle(db, 70, 50, 80, 60), regionA)
         Dim dwg As String = SaveInProject(spec, "Elements", "Plan")
 
         SolveTools.Solve(Sels("A", "G2"), dwg, False)
@@ -170,7 +160,7 @@ Public Class SolveJobTests
         Dim flipped As New Line(New Point3d(10, 0, 0), New Point3d(20, 5, 0))
         Dim kept As New Line(New Point3d(52, 52, 0), New Point3d(58, 58, 0))
         AddEntities(doc.Database, flipped, kept)
-        Dim area As Polyline = Square(doc.Database, 50, 50, 60, 60)
+        Dim area As Polyline = AddRectangle(doc.Database, 50, 50, 60, 60)
         ' marked as lspcDontMirror marks it
         Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
             tr.GetObject(area.ObjectId, OpenMode.ForWrite)
