@@ -199,11 +199,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                         Case "A"
                             removing = False
                         Case "WP"
-                            Dim poly As New List(Of Point3d)
-                            While tokens.Count > 0 AndAlso tokens.Peek() <> ""
-                                poly.Add(Editor.ParsePoint(tokens.Dequeue()).Value)
-                            End While
-                            If tokens.Count > 0 Then tokens.Dequeue()
+                            Dim poly = ReadPolygon(tokens)
                             For Each e In all.Where(Function(x) InsidePolygon(x, poly))
                                 If removing Then selected.Remove(e) Else If Not selected.Contains(e) Then selected.Add(e)
                             Next
@@ -240,12 +236,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 If tokens.Count = 0 Then Return
                 Dim t = tokens.Dequeue().ToUpperInvariant()
                 If t = "" Then Exit Do
-                If t = "CP" Then
-                    While tokens.Count > 0 AndAlso tokens.Peek() <> ""
-                        poly.Add(Editor.ParsePoint(tokens.Dequeue()).Value)
-                    End While
-                    If tokens.Count > 0 Then tokens.Dequeue()
-                End If
+                If t = "CP" Then poly.AddRange(ReadPolygon(tokens))
             Loop
             If tokens.Count < 2 OrElse poly.Count < 3 Then Return
             Dim p1 = Editor.ParsePoint(tokens.Dequeue())
@@ -277,6 +268,16 @@ Namespace Autodesk.AutoCAD.ApplicationServices
                 tr.Commit()
             End Using
         End Sub
+
+        ''' <summary>The points of a window or crossing polygon, up to and taking the empty input that closes it.</summary>
+        Private Shared Function ReadPolygon(tokens As Queue(Of String)) As List(Of Point3d)
+            Dim poly As New List(Of Point3d)
+            While tokens.Count > 0 AndAlso tokens.Peek() <> ""
+                poly.Add(Editor.ParsePoint(tokens.Dequeue()).Value)
+            End While
+            If tokens.Count > 0 Then tokens.Dequeue()
+            Return poly
+        End Function
 
         ''' <summary>Whether the entity's extents lie inside the polygon (in plan).</summary>
         Private Shared Function InsidePolygon(e As Entity, poly As List(Of Point3d)) As Boolean
