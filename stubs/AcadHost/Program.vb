@@ -92,7 +92,7 @@ Module Program
 
     Private Function Loads(t As Type) As Boolean
         Try
-            t.GetMethods()
+            ' Asking for assignability makes the runtime lay the type out, which fails for such a type.
             Return GetType(Object).IsAssignableFrom(t)
         Catch ex As System.Exception
             Return False
