@@ -50,6 +50,7 @@ Public Class Commands
                     PM.SetLimit(sheets.Count)
 
                     Dim Dc As New DsdEntryCollection
+                    Try
                     'Validate Layouts
                     For Each sm In sheets
                         PM.MeterProgress()
@@ -88,7 +89,9 @@ Public Class Commands
                             ErrorLog.Add("")
                         End If
                     Next
-                    PM.Stop()
+                    Finally
+                        PM.Stop()
+                    End Try
 
                     ' A single failing sheet cancels the publish for every sheet.
                     If ErrorLog.Count > 0 Then
@@ -246,6 +249,7 @@ Public Class Commands
                     sm.SheetName = Dce.Title
                     sheets.Add(sm)
                     If IO.File.Exists(sm.FilePath) Then
+                        Try
                         Using Db As New Database(False, True)
                             Db.ReadDwgFile(sm.FilePath, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
                             Using Tx As Transaction = Db.TransactionManager.StartTransaction
@@ -260,6 +264,11 @@ Public Class Commands
                                 End If
                             End Using
                         End Using
+                        Catch ex As System.Exception
+                            ErrorLog.Add("Sheet: " & sm.SheetName)
+                            ErrorLog.Add("ERROR: '" & sm.FilePath & "' could not be read: " & ex.Message)
+                            ErrorLog.Add("")
+                        End Try
                     Else
                         ErrorLog.Add("Sheet: " & sm.SheetName)
                         ErrorLog.Add("ERROR: '" & sm.FilePath & "' not found.")
