@@ -2,6 +2,7 @@ Imports GarbeRen.Common.Controls
 Imports GarbeRen.Common.Models
 Imports GarbeRen.Common.Controls.CommonControls
 Imports System.IO
+Imports System.Globalization
 
 Partial Public Module GarbeRenXml
 
@@ -20,7 +21,7 @@ Partial Public Module GarbeRenXml
             Dim xarrays = xdoc.Root.Element("FileOptions")
             Dim xarray = (From el In xarrays.Elements()
                           Where _
-                              el.Attribute("FilePath").Value = fo.FileModel.FilePath).ToList()
+                              el.Attribute("FilePath").Value = shortPath).ToList()
             'Удаляем запись 
             For Each xelem As XElement In xarray
                 xelem.Remove()
@@ -149,7 +150,7 @@ Partial Public Module GarbeRenXml
         Try
             Dim xdoc = XDocument.Load(path)
             Dim xlotsheets = From xelem In xdoc.Root.Element("LotSheets").Elements
-                             Order By xelem.Attribute("Sort").Value
+                             Order By Val(xelem.Attribute("Sort").Value), xelem.Attribute("Sort").Value
             For Each xelem In xlotsheets
                 Dim ls As New LotSheet(Nothing)
                 ls.Sort = xelem.Attribute("Sort").Value
@@ -266,13 +267,13 @@ Partial Public Module GarbeRenXml
             End Try
 
             Try
-                result.CenterLabelMaxObjectExtents = CDbl(xdoc.Root.Attribute("CenterLabelMaxObjectExtents").Value)
+                result.CenterLabelMaxObjectExtents = Double.Parse(xdoc.Root.Attribute("CenterLabelMaxObjectExtents").Value, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 result.CenterLabelMaxObjectExtents = GarbeRenDefaults.CenterLabelMaxObjectExtents
             End Try
 
             Try
-                result.GroupLabelsMaxObjectDistance = CDbl(xdoc.Root.Attribute("GroupLabelsMaxObjectDistance").Value)
+                result.GroupLabelsMaxObjectDistance = Double.Parse(xdoc.Root.Attribute("GroupLabelsMaxObjectDistance").Value, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 result.GroupLabelsMaxObjectDistance = GarbeRenDefaults.GroupLabelsMaxObjectDistance
             End Try
@@ -316,19 +317,24 @@ Partial Public Module GarbeRenXml
             End Try
 
             Try
-                result.CenterLabelMaxObjectExtents = CDbl(xdoc.Root.Attribute("CenterLabelMaxObjectExtents").Value)
+                result.CenterLabelMaxObjectExtents = Double.Parse(xdoc.Root.Attribute("CenterLabelMaxObjectExtents").Value, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 result.CenterLabelMaxObjectExtents = GarbeRenDefaults.CenterLabelMaxObjectExtents
             End Try
 
             Try
-                result.GroupLabelsMaxObjectDistance = CDbl(xdoc.Root.Attribute("GroupLabelsMaxObjectDistance").Value)
+                result.GroupLabelsMaxObjectDistance = Double.Parse(xdoc.Root.Attribute("GroupLabelsMaxObjectDistance").Value, CultureInfo.InvariantCulture)
             Catch ex As Exception
                 result.GroupLabelsMaxObjectDistance = GarbeRenDefaults.GroupLabelsMaxObjectDistance
             End Try
 
             Try
                 result.IgnoreWarningsWithoutResolutions = CType(xdoc.Root.Attribute("IgnoreWarningsWithoutResolutions").Value, Boolean)
+            Catch ex As Exception
+            End Try
+
+            Try
+                result.ExportDrawings = CType(xdoc.Root.Attribute("ExportDrawings").Value, Boolean)
             Catch ex As Exception
             End Try
 
@@ -367,14 +373,14 @@ Partial Public Module GarbeRenXml
             If yatt Is Nothing Then
                 xdoc.Root.Add(New XAttribute("CenterLabelMaxObjectExtents", ps.CenterLabelMaxObjectExtents))
             Else
-                yatt.Value = CType(ps.CenterLabelMaxObjectExtents, String)
+                yatt.Value = ps.CenterLabelMaxObjectExtents.ToString(CultureInfo.InvariantCulture)
             End If
 
             Dim zatt = xdoc.Root.Attribute("GroupLabelsMaxObjectDistance")
             If zatt Is Nothing Then
                 xdoc.Root.Add(New XAttribute("GroupLabelsMaxObjectDistance", ps.GroupLabelsMaxObjectDistance))
             Else
-                zatt.Value = CType(ps.GroupLabelsMaxObjectDistance, String)
+                zatt.Value = ps.GroupLabelsMaxObjectDistance.ToString(CultureInfo.InvariantCulture)
             End If
 
             Dim iatt = xdoc.Root.Attribute("IgnoreWarningsWithoutResolutions")
