@@ -90,8 +90,7 @@ Partial Public Module GarbeRenXml
             xdoc.Root.Element("SolveRoutines").Add(newsr)
             SaveXdoc(xdoc, path, True)
         Catch ex As Exception
-            ' Only adding reports failures to the user. Edit and delete fail silently, so
-            ' callers cannot tell whether the file changed.
+            ' Adding, editing and deleting all report failures to the user.
             MsgBox(ex.Message)
         End Try
     End Sub
@@ -130,7 +129,7 @@ Partial Public Module GarbeRenXml
             If Not ValRootElem(path, "SolveRoutines", False) Then Exit Sub
             Dim xdoc As XDocument = XDocument.Load(path)
             ' Any routine element without a GUID attribute throws here, and the edit is
-            ' silently abandoned. If several routines share the GUID, only the first in
+            ' abandoned with a message. If several routines share the GUID, only the first in
             ' document order is edited.
             Dim xElems = From xe In xdoc.Root.Element("SolveRoutines").Elements() Where xe.Attribute("GUID").Value = id
             If xElems.Count < 1 Then Exit Sub
@@ -140,12 +139,13 @@ Partial Public Module GarbeRenXml
             xElem.Attribute("ActionString").SetValue(CStr(sr.ActionString))
             ' Files that lack ExecutePostMirror get the attribute added here. Trigger, Action,
             ' ActionString, Rule and IsEnabled must already exist. Otherwise the exception is
-            ' swallowed and nothing is saved.
+            ' shown and nothing is saved.
             If xElem.Attribute("ExecutePostMirror") Is Nothing Then xElem.Add(New XAttribute("ExecutePostMirror", CBool(sr.ExecutePostMirror))) Else xElem.Attribute("ExecutePostMirror").SetValue(CBool(sr.ExecutePostMirror))
             xElem.Attribute("Rule").SetValue(CStr(sr.Rule))
             xElem.Attribute("IsEnabled").SetValue(CBool(sr.IsEnabled))
             SaveXdoc(xdoc, path, True)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -153,13 +153,14 @@ Partial Public Module GarbeRenXml
         Try
             If Not ValRootElem(path, "SolveRoutines", False) Then Exit Sub
             Dim xdoc As XDocument = XDocument.Load(path)
-            ' Any element without a GUID throws and the delete is silently skipped. With
+            ' Any element without a GUID throws and the delete is skipped with a message. With
             ' duplicate GUIDs only the first match is removed.
             Dim xElems = From xelem In xdoc.Root.Element("SolveRoutines").Elements() Where xelem.Attribute("GUID").Value = sr.GUID
             If xElems.Count < 1 Then Exit Sub
             xElems(0).Remove()
             SaveXdoc(xdoc, path, True)
         Catch ex As Exception
+            MsgBox(ex.Message)
         End Try
     End Sub
 
