@@ -232,8 +232,8 @@ Partial Public Module GarbeRenXml
 
             If ValRootElem(path, "OptGroups", False) = True Then
 
-                ' Sort is compared as text, so "10" comes before "2".
-                Dim xOptGroups = From node In xdoc.Root.Element("OptGroups").Elements Order By node.Attribute("Sort").Value
+                ' Sort is compared as a number, so "2" comes before "10"; equal numbers go by text.
+                Dim xOptGroups = From node In xdoc.Root.Element("OptGroups").Elements Order By Val(node.Attribute("Sort").Value), node.Attribute("Sort").Value
 
                 For Each xOptGroup In xOptGroups
 
@@ -298,7 +298,7 @@ Partial Public Module GarbeRenXml
 
             If ValRootElem(path, "OptGroups", False) = True Then
 
-                Dim xOptGroups = From node In olXdoc.Root.Element("OptGroups").Elements Order By node.Attribute("Sort").Value
+                Dim xOptGroups = From node In olXdoc.Root.Element("OptGroups").Elements Order By Val(node.Attribute("Sort").Value), node.Attribute("Sort").Value
 
                 For Each xOptGroup In xOptGroups
 
