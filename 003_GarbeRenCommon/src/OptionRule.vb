@@ -11,7 +11,7 @@ Public Module OptionRule
         Next
         Dim ORS() As String = OptRule.Split(" ")
         For Each s As String In ORS
-            If Not s = "not" And Not s = "(" And Not s = ")" And Not s = "and" And Not s = "or" And Not s = "1=1" Then
+            If Not s = "" And Not s = "not" And Not s = "(" And Not s = ")" And Not s = "and" And Not s = "or" And Not s = "1=1" Then
                 OptRule = Replace(OptRule, " " & s & " ", " 0=1 ")
             End If
         Next

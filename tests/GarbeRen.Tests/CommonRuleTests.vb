@@ -13,6 +13,7 @@ Public Class CommonRuleTests
     <InlineData("not B", True)>
     <InlineData("! A", False)>
     <InlineData("A and G2", True)>
+    <InlineData("A  and G2 ", True)>
     <InlineData("a AND b", False)>
     <InlineData("B or G2", True)>
     <InlineData("B or A and not G2", False)>
