@@ -78,11 +78,12 @@ Public Class AddOptSetWizard : Inherits Window
     End Sub
     ''' <summary>
     ''' Builds every combination of one selected option per tree. For example, 2 selected options in
-    ''' tree 0 and 3 in tree 1 give 6 sets. There must be at least one tree. Each run replaces
+    ''' tree 0 and 3 in tree 1 give 6 sets. With no tree, no sets are built. Each run replaces
     ''' OptSets with a new collection, so earlier ticks are lost and every new set starts ticked.
     ''' </summary>
     Private Sub GenerateOptSets()
         OptSets = New ObservableCollection(Of OptSet)
+        If OptSelTrees.Count > 0 Then
         Dim tree As OptSelTreeCtrl = OptSelTrees(0)
         For Each og As OptGroup In tree.OptGroups
             For Each optsel As OptSel In og.GetSelOpts
@@ -105,6 +106,7 @@ Public Class AddOptSetWizard : Inherits Window
                 End If
             Next
         Next
+        End If
         ' The grouped view is rebuilt from the new list, so it follows every regeneration.
         OptSetsGrouped.BuildOptSetTree(OptSets.ToList, OptSetGroups.ToList, True)
     End Sub
