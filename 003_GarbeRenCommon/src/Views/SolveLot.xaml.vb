@@ -309,16 +309,20 @@ Namespace Views
                 End Try
 
                 If IsNothing(fiApj) = False Then
-                    Dim doc As XDocument = XDocument.Load(fiApj.FullName)
-                    ' Categories are sorted by their Name attribute. A Details element without
-                    ' Name throws here, and nothing in this method catches it.
-                    For Each xeInfo In doc.Element("Project").Elements("Details").OrderBy(Function(xelem) xelem.Attribute("Name").Value)
-                        Dim pdc As New Models.ProjectDetailsCategory(xeInfo.Attribute("Name").Value)
-                        For Each xeEntry In xeInfo.Elements
-                            pdc.Entries.Add(New Models.ProjectDetailsEntry(xeEntry.Attribute("Name").Value, xeEntry.Attribute("Value").Value))
+                    Try
+                        Dim doc As XDocument = XDocument.Load(fiApj.FullName)
+                        ' Categories are sorted by their Name attribute. A Details element without
+                        ' Name throws here; the catch below reports it and stops loading details.
+                        For Each xeInfo In doc.Element("Project").Elements("Details").OrderBy(Function(xelem) xelem.Attribute("Name").Value)
+                            Dim pdc As New Models.ProjectDetailsCategory(xeInfo.Attribute("Name").Value)
+                            For Each xeEntry In xeInfo.Elements
+                                pdc.Entries.Add(New Models.ProjectDetailsEntry(xeEntry.Attribute("Name").Value, xeEntry.Attribute("Value").Value))
+                            Next
+                            ProjectDetails.Add(pdc)
                         Next
-                        ProjectDetails.Add(pdc)
-                    Next
+                    Catch ex As Exception
+                        MessageBox.Show(ex.Message, "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Error)
+                    End Try
                 End If
             End If
         End Sub
@@ -431,7 +435,7 @@ Namespace Views
                 Try
                     'Does a job with this name already exist?
                     Dim qq = From di As DirectoryInfo In diTarget.GetDirectories
-                             Where di.Name = JobName
+                             Where String.Equals(di.Name, JobName, StringComparison.OrdinalIgnoreCase)
                     If qq.Count > 0 Then
                         ' We have a duplicate job name, get a legit one and show the user.
                         Dim cnt As Integer = 2
@@ -440,7 +444,7 @@ Namespace Views
                         ' exist, the job becomes "Lot(3)".
                         Do
                             Dim qq2 = From di2 As DirectoryInfo In diTarget.GetDirectories()
-                                      Where di2.Name = JobName & "(" & cnt & ")"
+                                      Where String.Equals(di2.Name, JobName & "(" & cnt & ")", StringComparison.OrdinalIgnoreCase)
                             If qq2.Count < 1 Then
                                 ' Found a good name
                                 JobName = JobName & "(" & cnt & ")"
@@ -493,10 +497,8 @@ DoCopyFolder:
                     End If
                 Else
 
-                    ' Setting DialogResult here, before the job file is written, means the caller
-                    ' gets True even if writing the file below fails. That failure only shows up
-                    ' in the message box at the catch.
-                    DialogResult = True
+                    ' DialogResult is set to True only after the job file below is saved. A
+                    ' failure shows up in the message box at the catch.
 
                     ' -----------------------
                     ' LOG THIS JOBs FILE
@@ -585,6 +587,7 @@ DoCopyFolder:
                         changesDoc.Add(xeJob)
                         ' Save overwrites; the file name is unique to this JobId.
                         changesDoc.Save(fiJob.FullName)
+                        DialogResult = True
                     Catch ex As Exception
                         MessageBox.Show(ex.Message, "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Error)
                     End Try
