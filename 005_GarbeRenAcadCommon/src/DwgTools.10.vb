@@ -232,6 +232,12 @@ Partial Public Module DwgTools
                     d2.SetAt(GarbeRenDefaults.PolyOptionLabelDictName, dict1)
                     tr.AddNewlyCreatedDBObject(dict1, True)
 
+                    lnTest.Dispose()
+                    lna.Dispose()
+                    lnb.Dispose()
+                    lnptrn.Dispose()
+                    CAarc.Dispose()
+
                 End If
 
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
@@ -422,6 +428,7 @@ Partial Public Module DwgTools
                     ld1.AppendVertex(point1)
                     ld1.HasArrowHead = True
                     ld1.IsSplined = True
+                    ld1.LayerId = LabelLayerId
 
                     ' The leader goes into the drawing before its extension dictionary is created,
                     ' and it carries the label tag in place of an arc.
@@ -482,6 +489,12 @@ Partial Public Module DwgTools
                     Dim dict1 As New DBDictionary()
                     d2.SetAt(GarbeRenDefaults.PolyOptionLabelDictName, dict1)
                     tr.AddNewlyCreatedDBObject(dict1, True)
+
+                    cc.Dispose()
+                    lnTest.Dispose()
+                    lna.Dispose()
+                    lnb.Dispose()
+                    lnptrn.Dispose()
 
                 End If
 

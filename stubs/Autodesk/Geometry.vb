@@ -456,6 +456,7 @@ Namespace Autodesk.AutoCAD.Geometry
 
     ''' <summary>A circular arc through three points.</summary>
     Public Class CircularArc3d
+        Implements IDisposable
         Public Sub New(p1 As Point3d, p2 As Point3d, p3 As Point3d)
             StartPoint = p1
             EndPoint = p3
@@ -474,6 +475,8 @@ Namespace Autodesk.AutoCAD.Geometry
         Public ReadOnly Property Center As Point3d
         Public ReadOnly Property Radius As Double
         Public ReadOnly Property Normal As Vector3d
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
 End Namespace
