@@ -303,7 +303,7 @@ Partial Public Module DwgTools
 
                 If objIds IsNot Nothing AndAlso objIds.Count > 0 Then
                     For Each oid As ObjectId In objIds
-                        Dim br As BlockReference = tr.GetObject(oid, OpenMode.ForWrite)
+                        Dim br As BlockReference = tr.GetObject(oid, OpenMode.ForWrite, False, True)
                         ' Read before SetLayerId so the previous layer is what gets recorded.
                         Dim currLayerId As ObjectId = br.LayerId
                         br.SetLayerId(LayerId, True)
@@ -316,8 +316,8 @@ Partial Public Module DwgTools
                         Dim doc As DBDictionary = DirectCast(tr.GetObject(br.ExtensionDictionary, OpenMode.ForWrite),
                                                      DBDictionary)
                         ' Any earlier record is dropped, so only the most recent previous layer is
-                        ' kept; a second call therefore records LayerId itself when the reference
-                        ' is already on it.
+                        ' kept; a reference already on LayerId keeps its existing record.
+                        If currLayerId = LayerId AndAlso doc.Contains(GarbeRenDefaults.OldLayerDictName) Then Continue For
                         If doc.Contains(GarbeRenDefaults.OldLayerDictName) Then
                             doc.Remove(doc.GetAt(GarbeRenDefaults.OldLayerDictName))
                         End If

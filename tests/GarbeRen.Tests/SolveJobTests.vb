@@ -106,6 +106,31 @@ Public Class SolveJobTests
         End Using
     End Sub
 
+    ''' <summary>References that a view's solve moved onto its layer once already still go back to their own.</summary>
+    <Fact>
+    Public Sub XrefsMovedTwiceGoBackToTheirLayer()
+        Dim doc As Document = NewDocument()
+        Dim xref As New BlockTableRecord With {.Name = "Plan", .PathName = "..\Elements\Plan.dwg"}
+        Dim target As New LayerTableRecord With {.Name = "GarbeRen Xrefs"}
+        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
+            CType(tr.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable).Add(xref)
+            tr.AddNewlyCreatedDBObject(xref, True)
+            CType(tr.GetObject(doc.Database.LayerTableId, OpenMode.ForWrite), LayerTable).Add(target)
+            tr.AddNewlyCreatedDBObject(target, True)
+            tr.Commit()
+        End Using
+        Dim ref As New BlockReference(Point3d.Origin, xref.ObjectId)
+        AddEntities(doc.Database, ref)
+        Dim ownLayer As ObjectId = ref.LayerId
+
+        DwgTools.FreezeXrefs(target.ObjectId)
+        DwgTools.FreezeXrefs(target.ObjectId)
+        Assert.Equal(target.ObjectId, ref.LayerId)
+        DwgTools.RestoreOldLayers()
+
+        Assert.Equal(ownLayer, ref.LayerId)
+    End Sub
+
     ''' <summary>A datum block reference (the origin or destination of a move) at x,y; returns its handle.</summary>
     Private Shared Function Datum(db As Database, x As Double, y As Double) As String
         Dim blk As ObjectId = DwgTools.GetBlockId(GarbeRenDefaults.DatumBlockName)
