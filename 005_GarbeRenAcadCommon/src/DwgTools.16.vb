@@ -347,7 +347,7 @@ Partial Public Module DwgTools
             ' succeeded; a missing name or a failed set gives False.
             For Each LayerID As ObjectId In lt
                 Dim lr As LayerTableRecord = th1.GetObject(LayerID, OpenMode.ForRead)
-                If lr.Name = LayerName Then
+                If String.Equals(lr.Name, LayerName, StringComparison.OrdinalIgnoreCase) Then
                     Try
                         HostApplicationServices.WorkingDatabase.Clayer = LayerID
                         rv = True
@@ -401,8 +401,7 @@ Partial Public Module DwgTools
                         nLine.BasePoint = New Point3d(nLine.BasePoint.X, nLine.BasePoint.Y, 0)
                         nLine.SecondPoint = New Point3d(nLine.SecondPoint.X, nLine.SecondPoint.Y, 0)
 
-                        Dim btrTran As Transaction
-                        btrTran = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+                        Using btrTran As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
                         Dim btr As BlockTableRecord = btrTran.GetObject(HostApplicationServices.WorkingDatabase.CurrentSpaceId, OpenMode.ForWrite)
 
                         ' The line must be in the database before CreateExtensionDictionary can
@@ -423,6 +422,7 @@ Partial Public Module DwgTools
                         ' Each line commits in its own transaction, so a failure on one pair does
                         ' not undo lines already drawn.
                         btrTran.Commit()
+                        End Using
                     Catch exc As System.Exception
 
                     End Try
@@ -462,8 +462,8 @@ Partial Public Module DwgTools
             For Each ent As Entity In RoofLines
                 ' Each entity is opened for write in this transaction before Erase. All the
                 ' erasures take effect together on commit.
-                trans.GetObject(ent.ObjectId, OpenMode.ForWrite)
-                ent.Erase()
+                Dim wEnt As Entity = trans.GetObject(ent.ObjectId, OpenMode.ForWrite)
+                wEnt.Erase()
             Next
 
             trans.Commit()
