@@ -74,6 +74,10 @@ Partial Public Module DwgTools
                         Dim cond As New LocationOptCond(opt, "")
                         Dim xId As ObjectId = ptDict.GetAt(GarbeRenDefaults.LocationOptConditionXrecName & i)
                         Dim xRec As Xrecord = CType(tx.GetObject(xId, OpenMode.ForRead), Xrecord)
+                        If xRec.Data Is Nothing OrElse xRec.Data.AsArray().Length = 0 Then
+                            scl.Add(cond)
+                            Continue For
+                        End If
                         ' Each condition record holds the rule text, then the origin id, then
                         ' the destination id.
                         cond.Rule = CStr(xRec.Data.AsArray().ElementAt(0).Value)
@@ -157,6 +161,10 @@ Partial Public Module DwgTools
                     Dim cond As New LocationOptCond(opt, "")
                     Dim xId As ObjectId = ptDict.GetAt(GarbeRenDefaults.LocationOptConditionXrecName & i)
                     Dim xRec As Xrecord = CType(tx.GetObject(xId, OpenMode.ForRead), Xrecord)
+                    If xRec.Data Is Nothing OrElse xRec.Data.AsArray().Length = 0 Then
+                        scl.Add(cond)
+                        Continue For
+                    End If
                     cond.Rule = CStr(xRec.Data.AsArray().ElementAt(0).Value)
 
                     Try
