@@ -219,7 +219,11 @@ Partial Public Module DwgTools
 
                 ' The whole condition dictionary is dropped and rebuilt. This ensures no old
                 ' numbered record survives when fewer conditions are saved.
-                If ed.Contains(PropertyOptDictName) Then ed.Remove(ed.GetAt(PropertyOptDictName))
+                If ed.Contains(PropertyOptDictName) Then
+                    Dim oldDictId As ObjectId = ed.GetAt(PropertyOptDictName)
+                    ed.Remove(oldDictId)
+                    tr.GetObject(oldDictId, OpenMode.ForWrite).Erase()
+                End If
 
                 Dim pod As New DBDictionary
                 ' Entries are owned by hard reference, so they stay with the dictionary when
