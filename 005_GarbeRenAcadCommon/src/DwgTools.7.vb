@@ -193,6 +193,7 @@ Partial Public Module DwgTools
                 Loop
             End Using
 
+            bt.Commit()
 
         End Using
 
