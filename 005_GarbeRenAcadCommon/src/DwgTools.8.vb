@@ -127,9 +127,18 @@ Partial Public Module DwgTools
 
             'find multiobject entityExtents
             Dim minX As Double, minY As Double, maxX As Double, maxY As Double
-            ' Unlike the single-entity branch, extents here are read without a Try, so an
-            ' entity without geometric extents throws out of this method. An empty ents list
-            ' also lands here, and ents(0) fails, so callers must pass at least one entity.
+            ' Entities without geometric extents are left out of the group, as in the
+            ' single-entity branch. If none remain, no label is made.
+            Dim withExtents As New List(Of Entity)
+            For Each ent In ents
+                Try
+                    Dim probe = ent.GeometricExtents
+                    withExtents.Add(ent)
+                Catch ex As Autodesk.AutoCAD.Runtime.Exception
+                End Try
+            Next
+            If withExtents.Count = 0 Then Exit Sub
+            ents = withExtents
             Dim extents = ents(0).GeometricExtents
             minX = extents.MinPoint.X
             minY = extents.MinPoint.Y
