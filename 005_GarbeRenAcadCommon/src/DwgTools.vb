@@ -105,7 +105,7 @@ Partial Public Module DwgTools
                     tx.Commit()
                 End Using
             Catch ex As Rt.Exception
-
+                MsgBox(ex.Message)
             End Try
         End Using
     End Sub
@@ -186,7 +186,7 @@ Partial Public Module DwgTools
                     trans.Commit()
                 End Using
             Catch ex As Rt.Exception
-
+                MsgBox(ex.Message)
             End Try
         End Using
     End Sub
