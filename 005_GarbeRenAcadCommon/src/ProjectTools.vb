@@ -270,34 +270,34 @@ Public Module ProjectTools
                ' path text against the project's files instead.
                If xstatus = XrefStatus.FileNotFound Or xstatus = XrefStatus.Unreferenced Then
                   'check to see if path contains solved category
-                  If xrhPath.IndexOf(GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\") < 0 Then
+                  If xrhPath.IndexOf(GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\") >= 0 Then
                      'replace solved folder and dwg
                      xrhPath = Microsoft.VisualBasic.Replace(xrhPath, GarbeRen.Common.GarbeRenDefaults.SolvedCategory & "\", "")
                      xrhPath = Microsoft.VisualBasic.Replace(xrhPath, GarbeRen.Common.GarbeRenDefaults.SolvedExtension & ".dwg", ".dwg")
-                     'trim path
-                     xrhPath = xrhPath.TrimStart("."c, "\"c)
-                     'get project files, filter files
-                     Dim fxCategory As FileCategory = prj.GetCategory(xrhPath)
-                     If fxCategory = FileCategory.Element Or fxCategory = FileCategory.Construct Or fxCategory = FileCategory.View Then
-                        Dim pfsTemp As ProjectFile() = prj.GetFiles(fxCategory)
-                        ' Case-sensitive substring match; the first project file whose path
-                        ' contains the xref path is taken.
-                        Dim xfiles = From xFile In pfsTemp Where xFile.DrawingFullPath.IndexOf(xrhPath) >= 0
-                        If xfiles.Count > 0 Then
-                           Dim xFoundFile As ProjectFile = xfiles(0)
-                           Dim xFileModel As New FileModel(xFoundFile.Name, xFoundFile.Category, xFoundFile.DrawingFullPath, xFoundFile.FileCategory, False)
-                           fmXrefs.Add(xFileModel)
-                        End If
-                     Else 'get all files
-                        ' When the path falls in no drawing category, every project file is
-                        ' searched, still limited to the three drawing categories.
-                        Dim pfsTemp As ProjectFile() = prj.GetAllFiles(False)
-                        Dim xfiles = From xFile In pfsTemp Where xFile.DrawingFullPath.IndexOf(xrhPath) >= 0 And (xFile.FileCategory = FileCategory.Element Or xFile.FileCategory = FileCategory.Construct Or xFile.FileCategory = FileCategory.View)
-                        If xfiles.Count > 0 Then
-                           Dim xFoundFile As ProjectFile = xfiles(0)
-                           Dim xFileModel As New FileModel(xFoundFile.Name, xFoundFile.Category, xFoundFile.DrawingFullPath, xFoundFile.FileCategory, False)
-                           fmXrefs.Add(xFileModel)
-                        End If
+                  End If
+                  'trim path
+                  xrhPath = xrhPath.TrimStart("."c, "\"c)
+                  'get project files, filter files
+                  Dim fxCategory As FileCategory = prj.GetCategory(xrhPath)
+                  If fxCategory = FileCategory.Element Or fxCategory = FileCategory.Construct Or fxCategory = FileCategory.View Then
+                     Dim pfsTemp As ProjectFile() = prj.GetFiles(fxCategory)
+                     ' Case-sensitive substring match; the first project file whose path
+                     ' contains the xref path is taken.
+                     Dim xfiles = From xFile In pfsTemp Where xFile.DrawingFullPath.IndexOf(xrhPath) >= 0
+                     If xfiles.Count > 0 Then
+                        Dim xFoundFile As ProjectFile = xfiles(0)
+                        Dim xFileModel As New FileModel(xFoundFile.Name, xFoundFile.Category, xFoundFile.DrawingFullPath, xFoundFile.FileCategory, False)
+                        fmXrefs.Add(xFileModel)
+                     End If
+                  Else 'get all files
+                     ' When the path falls in no drawing category, every project file is
+                     ' searched, still limited to the three drawing categories.
+                     Dim pfsTemp As ProjectFile() = prj.GetAllFiles(False)
+                     Dim xfiles = From xFile In pfsTemp Where xFile.DrawingFullPath.IndexOf(xrhPath) >= 0 And (xFile.FileCategory = FileCategory.Element Or xFile.FileCategory = FileCategory.Construct Or xFile.FileCategory = FileCategory.View)
+                     If xfiles.Count > 0 Then
+                        Dim xFoundFile As ProjectFile = xfiles(0)
+                        Dim xFileModel As New FileModel(xFoundFile.Name, xFoundFile.Category, xFoundFile.DrawingFullPath, xFoundFile.FileCategory, False)
+                        fmXrefs.Add(xFileModel)
                      End If
                   End If
                Else 'loaded or unloaded
@@ -578,6 +578,7 @@ Public Module ProjectTools
          Loop
          sm.Stop()
       End Using
+      ProjectBaseServices.Service.ProjectManager.CloseProject(curProj, False)
       MessageBox.Show("(" & FilesDeleted & ") project files deleted." & vbCrLf & vbCrLf & "(" & BakDeleted & ") backup files deleted." & vbCrLf & vbCrLf & "(" & DirsDeleted & ") folders deleted.", "Purge results", MessageBoxButton.OK, MessageBoxImage.Information)
    End Sub
    ''' <summary>
@@ -662,6 +663,7 @@ Public Module ProjectTools
          End Try
       Next
       sm.Stop()
+      ProjectBaseServices.Service.ProjectManager.CloseProject(prj, False)
 
       Return allSolveItems
    End Function
@@ -816,6 +818,8 @@ Public Module ProjectTools
             End If
          Next
       Next
+
+      pbmgr.CloseProject(prj, False)
 
       If DeletedOptSetFolder = True Then
          RefreshActiveProject()
