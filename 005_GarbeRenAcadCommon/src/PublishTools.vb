@@ -59,6 +59,7 @@ Public Module PublishTools
                 Dim layoutDict As DBDictionary = ts.GetObject(db.LayoutDictionaryId, OpenMode.ForRead)
                 If Not layoutDict.Contains(xLayout) Then
                   ErrMsg = "Missing layout: '" & xLayout & "' in " & xFilePath
+                  pm.Stop()
                   Return ""
                 End If
               End Using
@@ -72,6 +73,7 @@ Public Module PublishTools
             dsdCollection.Add(dsdEntry)
           Else
             ErrMsg = "File not found: " & xFilePath
+            pm.Stop()
             Return ""
           End If
         Next
