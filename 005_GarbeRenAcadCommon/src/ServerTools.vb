@@ -144,7 +144,7 @@ Public Module ServerTools
         Dim dwg = dm.Add("")
         dm.MdiActiveDocument = dwg
         ' The vbCr acts as Enter to run the command.
-        Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT " & ProjectPath & vbCr)
+        Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT """ & ProjectPath & """" & vbCr)
       End If
     End If
   End Sub

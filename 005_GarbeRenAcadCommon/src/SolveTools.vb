@@ -1804,7 +1804,7 @@ Public Module SolveTools
             Next
 
             ' Load Makes it the activeproject as well
-            Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT " & apjfile.FullName & vbCr)
+            Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT """ & apjfile.FullName & """" & vbCr)
 
             Dim pbm As Autodesk.Aec.Project.ProjectBaseManager = Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager
             Dim accaddb As Database = HostApplicationServices.WorkingDatabase
@@ -2086,7 +2086,7 @@ Public Module SolveTools
             End If
 
             ' Load Makes it the activeproject as well
-            Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT " & apjfile.FullName & vbCr)
+            Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT """ & apjfile.FullName & """" & vbCr)
 
             Dim pbm As Autodesk.Aec.Project.ProjectBaseManager = Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager
             Dim accaddb As Database = HostApplicationServices.WorkingDatabase

@@ -141,12 +141,12 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             Dim name = tokens.Dequeue().TrimStart("_"c, "."c).ToUpperInvariant()
             Select Case name
                 Case "AECSETCURRENTPROJECT"
-                    ' The file name runs to the Enter, spaces included.
+                    ' The file name runs to the Enter, spaces included; quotes around it are dropped.
                     Dim rest = text.Substring(text.IndexOf(" "c) + 1)
                     Dim cr = rest.IndexOfAny({ChrW(13), ChrW(10)})
                     If cr >= 0 Then rest = rest.Substring(0, cr)
                     Try
-                        Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.SetCurrentProject(rest.Trim())
+                        Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.SetCurrentProject(rest.Trim().Trim(""""c))
                     Catch ex As Autodesk.AutoCAD.Runtime.Exception
                         _editor.WriteMessage(ex.Message & vbLf)
                     End Try
