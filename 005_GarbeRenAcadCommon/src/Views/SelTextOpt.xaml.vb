@@ -126,7 +126,7 @@ Namespace Views
         ''' be removed.
         ''' </summary>
         Private Function DeleteCommand_CanExecute(obj As Object) As Boolean
-            If SelOpt.Conditions.Count < 1 Then
+            If SelOpt Is Nothing OrElse SelOpt.Conditions.Count < 1 Then
                 Return False
             End If
             Return True
