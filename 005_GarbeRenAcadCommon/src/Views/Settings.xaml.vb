@@ -501,7 +501,7 @@ Partial Public Class Settings
                 If layerOpt IsNot Nothing Then
                     If Not String.IsNullOrEmpty(layerOpt.Rule) Then
                         desc = "Keep If: " & layerOpt.Rule
-                        If Not (String.IsNullOrEmpty(layerOpt.ElseIfRule) OrElse String.IsNullOrEmpty(layerOpt.ElseIfLayer.Name)) Then
+                        If Not (String.IsNullOrEmpty(layerOpt.ElseIfRule) OrElse layerOpt.ElseIfLayer Is Nothing OrElse String.IsNullOrEmpty(layerOpt.ElseIfLayer.Name)) Then
                             desc &= " Else If: " & layerOpt.ElseIfRule & " Then: "
                             If Not String.IsNullOrEmpty(layerOpt.ElseIfLayer.Name) Then
                                 desc &= layerOpt.ElseIfLayer.Name
@@ -829,7 +829,7 @@ Partial Public Class Settings
     End Function
 
     ''' <summary>
-    ''' A folder counts only if its path, ignoring case, contains the lspec file's folder and is not
+    ''' A folder counts only if its path, ignoring case, lies inside the lspec file's folder and is not
     ''' that folder itself. For example, with the lspec in Jobs\A, Jobs\A\Old is kept and Jobs\A is
     ''' dropped without a message. The same folder can be added more than once. The list lives only
     ''' in LotExcludeFolders, and nothing is written to disk here.
@@ -840,7 +840,7 @@ Partial Public Class Settings
         fbd.ShowNewFolderButton = False
         fbd.SelectedPath = projFile.DirectoryName
         If fbd.ShowDialog = Windows.Forms.DialogResult.OK Then
-            If fbd.SelectedPath.ToLower.Contains(projFile.DirectoryName.ToLower) AndAlso fbd.SelectedPath.ToLower <> projFile.DirectoryName.ToLower Then
+            If fbd.SelectedPath.ToLower.StartsWith(projFile.DirectoryName.ToLower.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar) AndAlso fbd.SelectedPath.ToLower <> projFile.DirectoryName.ToLower Then
                 Me.LotExcludeFolders.Add(New DirectoryInfo(fbd.SelectedPath))
             End If
         End If
