@@ -76,6 +76,7 @@ Public Class ucEditOptions
         ' nothing.
         OptGroups = New ObservableCollection(Of GarbeRen.Common.Models.OptGroup)
         OptSets = New ObservableCollection(Of OptSet)
+        lspecFile = Nothing
         If Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.HasCurrentProject Then
             ' Project Directory
             Dim fi As New FileInfo(Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
