@@ -85,6 +85,7 @@ Partial Public Class ucOptionSets
         OptSetsGrouped = New CommonLib.Models.OptSetGroup
         OptGroups = New ObservableCollection(Of CommonLib.Models.OptGroup)
         OptSets = New ObservableCollection(Of CommonLib.Models.OptSet)
+        lspecFile = Nothing
         If ProjectBaseServices.Service.ProjectManager.HasCurrentProject Then
             Dim fi As System.IO.FileInfo = New System.IO.FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
             ' The spec file is expected beside the project file. A project at
@@ -216,6 +217,7 @@ Partial Public Class ucOptionSets
                     End If
 
                 Catch ex As Exception
+                    MsgBox(ex.Message)
                 End Try
 
             Else
@@ -769,13 +771,17 @@ Partial Public Class ucOptionSets
     ''' reloaded however it closes.
     ''' </summary>
     Private Sub OptSetWizard()
-        Dim xdoc As XDocument = XDocument.Load(lspecFile)
-        Dim win As CommonLib.Views.AddOptSetWizard = New CommonLib.Views.AddOptSetWizard
-        win.lspecFile = lspecFile
-        win.tmpOptGroups = CommonLib.GarbeRenXml.GetOptGroups(xdoc, Nothing, True)
-        win.ShowDialog()
-        ReloadOptSets()
-        win.DataContext = Nothing
+        Try
+            Dim xdoc As XDocument = XDocument.Load(lspecFile)
+            Dim win As CommonLib.Views.AddOptSetWizard = New CommonLib.Views.AddOptSetWizard
+            win.lspecFile = lspecFile
+            win.tmpOptGroups = CommonLib.GarbeRenXml.GetOptGroups(xdoc, Nothing, True)
+            win.ShowDialog()
+            ReloadOptSets()
+            win.DataContext = Nothing
+        Catch ex As Exception
+            MsgBox(ex.Message)
+        End Try
     End Sub
 
 #End Region
@@ -1043,7 +1049,7 @@ Partial Public Class ucOptionSets
             Dim tmpostList = (From ost As CommonLib.Models.OptSet In OptSets Where ost.IsSelected = True).ToList
             BatchEditAddRemoveOption(tmpostList, False)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
@@ -1091,7 +1097,7 @@ Partial Public Class ucOptionSets
             Dim tmpostList = (From ost As CommonLib.Models.OptSet In OptSets Where ost.IsSelected = True).ToList
             BatchEditFindReplaceOption(tmpostList)
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
     End Sub
 
