@@ -73,6 +73,17 @@ Public Class CommonXmlTests
     End Sub
 
     <Fact>
+    Public Sub OptionGroupsOrderBySortNumber()
+        Dim f As String = NewSpec()
+        GarbeRenXml.AddOptGroup(f, New OptGroup("10", "Lot", "", False, False))
+        GarbeRenXml.AddOptGroup(f, New OptGroup("2", "Garage", "", False, False))
+        AddSel(f, "Lot", "L1", "Lot 1", "")
+        AddSel(f, "Garage", "G2", "Garage 2", "")
+        Assert.Equal({"Garage", "Lot"}, GarbeRenXml.GetOptGroups(f).Select(Function(og) og.Name))
+        Assert.Equal({"Garage", "Lot"}, GarbeRenXml.GetOptGroups(GarbeRenXml.GetXdoc(f), Nothing, True).Select(Function(og) og.Name))
+    End Sub
+
+    <Fact>
     Public Sub OptSelLookupsReadGroupSortAttribute()
         Dim f As String = SpecWithOptions()
         Assert.Equal("2", GarbeRenXml.GetOptSel(f, New OptSel("G2")).OptGroup.Sort)
