@@ -62,7 +62,9 @@ Partial Public Module DwgTools
                     ' The old subdictionary is dropped so each save replaces the whole record
                     ' rather than merging with stale entries.
                     If dict.Contains(GarbeRenDefaults.LayerOptDictName) Then
-                        dict.Remove(dict.GetAt(GarbeRenDefaults.LayerOptDictName))
+                        Dim oldDictId As ObjectId = dict.GetAt(GarbeRenDefaults.LayerOptDictName)
+                        dict.Remove(oldDictId)
+                        tr.GetObject(oldDictId, OpenMode.ForWrite).Erase()
                     End If
 
                     Dim soDict = New DBDictionary
@@ -217,7 +219,9 @@ Partial Public Module DwgTools
 
                 Dim dict = CType(tr.GetObject(ent.ExtensionDictionary, OpenMode.ForWrite), DBDictionary)
                 If dict.Contains(GarbeRenDefaults.ObjectOptDictName) Then
-                    dict.Remove(dict.GetAt(GarbeRenDefaults.ObjectOptDictName))
+                    Dim oldDictId As ObjectId = dict.GetAt(GarbeRenDefaults.ObjectOptDictName)
+                    dict.Remove(oldDictId)
+                    tr.GetObject(oldDictId, OpenMode.ForWrite).Erase()
                 End If
 
                 Dim soDict = New DBDictionary

@@ -223,7 +223,9 @@ Partial Public Module DwgTools
                 If extDict.Contains(GarbeRenDefaults.LocationOptDictName) Then
                     ' Removing the old dictionary drops every old condition, so a shorter list
                     ' leaves no stale numbered records behind.
-                    extDict.Remove(extDict.GetAt(GarbeRenDefaults.LocationOptDictName))
+                    Dim oldDictId As ObjectId = extDict.GetAt(GarbeRenDefaults.LocationOptDictName)
+                    extDict.Remove(oldDictId)
+                    tx.GetObject(oldDictId, OpenMode.ForWrite).Erase()
                 End If
                 ' now we create our location optimization dictionary
                 Dim ptDict As New DBDictionary

@@ -229,7 +229,9 @@ Partial Public Module DwgTools
                     ' The whole inner dictionary is replaced rather than edited entry by
                     ' entry. Otherwise numbered xrecords left over from a longer earlier list
                     ' would still be read back as conditions.
-                    itemDict.Remove(itemDict.GetAt(GarbeRenDefaults.TextOptDictName))
+                    Dim oldDictId As AcDb.ObjectId = itemDict.GetAt(GarbeRenDefaults.TextOptDictName)
+                    itemDict.Remove(oldDictId)
+                    trans.GetObject(oldDictId, AcDb.OpenMode.ForWrite).Erase()
                 End If
                 Dim innerDict As New AcDb.DBDictionary
                 ' The dictionary holds its xrecords as hard references.

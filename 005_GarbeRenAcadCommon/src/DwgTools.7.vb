@@ -99,7 +99,9 @@ Partial Public Module DwgTools
                 ' The whole options dictionary is rebuilt, so condition records from an earlier
                 ' save with more conditions do not linger.
                 If ed.Contains(GarbeRenDefaults.PolyOptDictName) Then
-                    ed.Remove(ed.GetAt(GarbeRenDefaults.PolyOptDictName))
+                    Dim oldDictId As ObjectId = ed.GetAt(GarbeRenDefaults.PolyOptDictName)
+                    ed.Remove(oldDictId)
+                    bt.GetObject(oldDictId, OpenMode.ForWrite).Erase()
                 End If
 
                 Dim cpd As New DBDictionary
