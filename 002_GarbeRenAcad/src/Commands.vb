@@ -19,8 +19,7 @@ Public Class Commands
 
     <CommandMethod("lspcAbout", CommandFlags.Session)>
     Public Sub lspcAbout()
-        Dim version As String = ""
-        version = Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
+        Dim version As String = Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
         version = version.Substring(0, version.LastIndexOf("."))
         Dim av As C.Views.About = New C.Views.About(MyPlugin.thisApp.lv, version, MyPlugin.thisApp.QlmSettingsFilePath, "https://help.vendor.example/garberen/release-notes/", True)
         av.ShowDialog()
@@ -208,7 +207,6 @@ Public Class Commands
                 Exit While
             End If
             If objSelection.Count > 1 Then 'multiple objects were selected
-                Dim objOpts As New List(Of A.Models.ObjectOpt)
                 Dim tmpOpts As New List(Of A.Models.ObjectOpt)
                 For Each obj As Entity In objSelection
                     Dim tmpOpt As A.Models.ObjectOpt = DwgTools.GetObjectOpt(obj)
@@ -225,7 +223,6 @@ Public Class Commands
                     Else
                         foundOpt.Ents.Add(obj)
                     End If
-                    objOpts.Add(tmpOpt)
                 Next
                 If tmpOpts.Count < 1 Then
                 ElseIf tmpOpts.Count = 1 Then
@@ -240,8 +237,8 @@ Public Class Commands
                     ' Options with the most entities are listed first.
                     tmpOpts = tmpOpts.OrderByDescending(Function(opt) opt.Ents.Count).ToList
                     selOptView.ObjectOpts = New ObjectModel.ObservableCollection(Of A.Models.ObjectOpt)(tmpOpts)
-                    Dim eu As Nullable(Of Boolean) = Application.ShowModalWindow(selOptView)
-                    If eu = True Then
+                    Dim chooserResult As Nullable(Of Boolean) = Application.ShowModalWindow(selOptView)
+                    If chooserResult = True Then
                         ad.ObjectOpt = selOptView.SelObjOpt
                     Else
 
@@ -360,7 +357,6 @@ Public Class Commands
             layers.Add(A.DwgTools.GetLayerModel(HostApplicationServices.WorkingDatabase, polyOptLayerId))
         End If
         A.DwgTools.LockLayers(layers, False)
-        Dim edit As Editor = Application.DocumentManager.MdiActiveDocument.Editor
         Dim polyOptLayerId1 As ObjectId
         If Not ProjectBaseServices.Service.ProjectManager.HasCurrentProject Then
             MessageBox.Show("Please open a project.", "No active project.", MessageBoxButton.OK, MessageBoxImage.Exclamation)
@@ -574,7 +570,6 @@ Public Class Commands
     <CommandMethod("lspcSolveProject", CommandFlags.Session)>
     Public Sub lspcSolveProject()
         Dim curProj As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
-        Dim db As Database = HostApplicationServices.WorkingDatabase
         If curProj.HasCurrentProject Then
             Dim proj As Project = curProj.OpenProject(OpenMode.ForRead, curProj.CurrentProjectFileName.Path)
             Dim lspecFi As New IO.FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
@@ -671,8 +666,7 @@ Public Class Commands
                 Next
                 C.GarbeRenXml.SaveUserFileSels(lspecFile, se)
                 'run PreProject solve routines
-                Dim solveRoutines As List(Of C.Models.AcadSolveRoutine) = New List(Of C.Models.AcadSolveRoutine)
-                solveRoutines = C.GarbeRenXml.GetSolveRoutines(lspecFile)
+                Dim solveRoutines As List(Of C.Models.AcadSolveRoutine) = C.GarbeRenXml.GetSolveRoutines(lspecFile)
                 ' GetSolveRoutines can return Nothing. Nothing and an empty list both skip the
                 ' routines.
                 If Not solveRoutines Is Nothing AndAlso solveRoutines.Count > 0 Then
@@ -727,7 +721,6 @@ Public Class Commands
             layers.Add(A.DwgTools.GetLayerModel(HostApplicationServices.WorkingDatabase, dontMirrorId))
         End If
         A.DwgTools.LockLayers(layers, False)
-        Dim edit As Editor = Application.DocumentManager.MdiActiveDocument.Editor
         Dim dontMirrorId1 As ObjectId
         If Not ProjectBaseServices.Service.ProjectManager.HasCurrentProject Then
             MessageBox.Show("Please open a project.", "No active project.", MessageBoxButton.OK, MessageBoxImage.Exclamation)
@@ -817,7 +810,6 @@ Public Class Commands
             layers.Add(A.DwgTools.GetLayerModel(HostApplicationServices.WorkingDatabase, datumLayerId))
         End If
         A.DwgTools.LockLayers(layers, False)
-        Dim edit As Editor = Application.DocumentManager.MdiActiveDocument.Editor
         If Not ProjectBaseServices.Service.ProjectManager.HasCurrentProject Then
             MessageBox.Show("Please open a project.", "No active project.", MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Exit Sub
@@ -880,7 +872,6 @@ Public Class Commands
 
             End If
             If selEnts.Count > 1 Then 'multiple objects were selected
-                Dim propOpts As List(Of A.Models.PropertyOpt) = New List(Of A.Models.PropertyOpt)
                 Dim tmpOpts As List(Of A.Models.PropertyOpt) = New List(Of A.Models.PropertyOpt)
                 For Each obj As Entity In selEnts
                     Dim tmpOpt As A.Models.PropertyOpt = A.DwgTools.GetPropertyOpt(obj)
@@ -898,7 +889,6 @@ Public Class Commands
                     Else
                         foundOpt.Ents.Add(obj)
                     End If
-                    propOpts.Add(tmpOpt)
                 Next
                 If tmpOpts.Count < 1 Then
                 ElseIf tmpOpts.Count = 1 Then
@@ -913,8 +903,8 @@ Public Class Commands
                     ' first.
                     tmpOpts = tmpOpts.OrderBy(Function(opt) opt.Ent.GetType.ToString).ThenByDescending(Function(opt) opt.Ents.Count).ToList
                     selOptView.PropertyOpts = New ObjectModel.ObservableCollection(Of A.Models.PropertyOpt)(tmpOpts)
-                    Dim eu As Nullable(Of Boolean) = Application.ShowModalWindow(selOptView)
-                    If eu = True Then
+                    Dim chooserResult As Nullable(Of Boolean) = Application.ShowModalWindow(selOptView)
+                    If chooserResult = True Then
                         ad.PropertyOpt = selOptView.SelPropertyOpt
                     Else
                         DwgTools.DeleteOptionLabels(GarbeRenDefaults.PropertyOptionLabelDictName, Nothing)
@@ -1007,10 +997,10 @@ Public Class Commands
                     Dim propOptLabels As List(Of A.Models.PropertyOpt) = New List(Of A.Models.PropertyOpt)
                     ' Labels are rebuilt from what was actually saved on the first entity, applied
                     ' to all of the entities.
-                    Dim tmp As A.Models.PropertyOpt = A.DwgTools.GetPropertyOpt(ad.PropertyOpt.Ents(0))
-                    If Not tmp Is Nothing Then
-                        tmp.Ents = ad.PropertyOpt.Ents
-                        propOptLabels.Add(tmp)
+                    Dim savedOpt As A.Models.PropertyOpt = A.DwgTools.GetPropertyOpt(ad.PropertyOpt.Ents(0))
+                    If Not savedOpt Is Nothing Then
+                        savedOpt.Ents = ad.PropertyOpt.Ents
+                        propOptLabels.Add(savedOpt)
                     End If
                     A.DwgTools.RefreshPropertyOptLabels(propOptLabels)
                 End If
@@ -1044,7 +1034,6 @@ Public Class Commands
                 Exit While
             End If
             If selEnts.Count > 1 Then 'multiple objects were selected
-                Dim Opts As List(Of A.Models.TextOpt) = New List(Of A.Models.TextOpt)
                 Dim tmpOpts As List(Of A.Models.TextOpt) = New List(Of A.Models.TextOpt)
                 For Each obj As Entity In selEnts
                     Dim tmpOpt As A.Models.TextOpt = A.DwgTools.GetTextOpt(obj)
@@ -1062,7 +1051,6 @@ Public Class Commands
                     Else
                         foundOpt.Ents.Add(obj)
                     End If
-                    Opts.Add(tmpOpt)
                 Next
                 If tmpOpts.Count < 1 Then
                 ElseIf tmpOpts.Count = 1 Then
@@ -1076,8 +1064,8 @@ Public Class Commands
                     ' Options with the fewest entities are listed first.
                     tmpOpts = tmpOpts.OrderBy(Function(opt) opt.Ents.Count).ToList
                     selOptView.Opts = New ObjectModel.ObservableCollection(Of A.Models.TextOpt)(tmpOpts)
-                    Dim eu As Nullable(Of Boolean) = Application.ShowModalWindow(selOptView)
-                    If eu = True Then
+                    Dim chooserResult As Nullable(Of Boolean) = Application.ShowModalWindow(selOptView)
+                    If chooserResult = True Then
                         ad.EditOpt = selOptView.SelOpt
                     Else
                         DwgTools.DeleteOptionLabels(GarbeRenDefaults.TextOptionLabelDictName, Nothing)
@@ -1118,9 +1106,9 @@ Public Class Commands
                             A.DwgTools.SaveTextOpt(ent, ad.EditOpt)
                         End If
                     Next
-                    Dim strOptLabels As List(Of A.Models.TextOpt) = New List(Of A.Models.TextOpt)
-                    strOptLabels.Add(ad.EditOpt)
-                    A.DwgTools.RefreshTextOptLabels(strOptLabels)
+                    Dim textOptLabels As List(Of A.Models.TextOpt) = New List(Of A.Models.TextOpt)
+                    textOptLabels.Add(ad.EditOpt)
+                    A.DwgTools.RefreshTextOptLabels(textOptLabels)
                 End If
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
 
@@ -1488,7 +1476,6 @@ Public Class Commands
     <CommandMethod("lspcSolveOptionSets", CommandFlags.Session)>
     Public Sub lspcSolveOptionSets()
         Dim curProj As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
-        Dim db As Database = HostApplicationServices.WorkingDatabase
         If curProj.HasCurrentProject Then
             Dim proj As Project = curProj.OpenProject(OpenMode.ForRead, curProj.CurrentProjectFileName.Path)
 
@@ -1679,7 +1666,6 @@ Public Class Commands
         ' then stay unset.
         Dim solveLot As C.Views.SolveLot = New C.Views.SolveLot(False, False)
         Dim curProj As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
-        Dim db As Database = HostApplicationServices.WorkingDatabase
         If curProj.HasCurrentProject Then
             Dim proj As Project = curProj.OpenProject(OpenMode.ForRead, curProj.CurrentProjectFileName.Path)
             Dim prjFi As New IO.FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
@@ -1712,7 +1698,7 @@ Public Class Commands
 
     <CommandMethod("lspcFindSourceObject", CommandFlags.Session)>
     Public Sub lspcFindSourceObject()
-        Dim pathTmp As String = ""
+        Dim sourceDwgPath As String = ""
         Dim curProj As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
         If Not curProj.HasCurrentProject Then
             MessageBox.Show("Please open a project.", "No active project.", MessageBoxButton.OK, MessageBoxImage.Exclamation)
@@ -1726,46 +1712,45 @@ Public Class Commands
                 Dim projFileName As String = projFile.FileName.ToLower
                 Dim Solved As String = "\" & C.GarbeRenDefaults.SolvedCategory.ToLower & "\"
                 Dim optSets As String = "\" & C.GarbeRenDefaults.OptionSetsCategory.ToLower & "\"
-                pathTmp = ""
                 ' Solved drawings map back by dropping the solved folder segment and the solved
                 ' suffix. For example, "...\elements\<solved>\" plus "plan1<suffix>" gives
                 ' "...\elements\plan1.dwg". Replace removes every occurrence, not only the last.
                 If projFileCat.Contains(Solved) AndAlso projFileName.EndsWith(C.GarbeRenDefaults.SolvedExtension.ToLower) Then
                     Dim sourcePath As String = projFileCat.Replace(Solved, "\")
                     Dim sourcename As String = projFileName.Replace(C.GarbeRenDefaults.SolvedExtension.ToLower, "")
-                    pathTmp = sourcePath & sourcename & ".dwg"
+                    sourceDwgPath = sourcePath & sourcename & ".dwg"
                 ElseIf projFileCat.Contains(optSets) Then
                     ' Takes the path from the option-sets segment onward. After the Replace it
                     ' starts with "\", so element 0 of the split is empty and element 1 is the set
                     ' folder. For example, "\<option sets>\a12\" gives "a12".
-                    Dim optSetCode As String = projFileCat.Substring(projFileCat.IndexOf(optSets, 0))
-                    optSetCode = Replace(optSetCode, optSets, "\")
-                    Dim optSetNumber As String = optSetCode.Split("\"c)(1)
-                    ' With an empty set folder, pathTmp stays "" and the GetFile check below
+                    Dim optSetsTail As String = projFileCat.Substring(projFileCat.IndexOf(optSets, 0))
+                    optSetsTail = Replace(optSetsTail, optSets, "\")
+                    Dim optSetNumber As String = optSetsTail.Split("\"c)(1)
+                    ' With an empty set folder, sourceDwgPath stays "" and the GetFile check below
                     ' reports the source as not found.
                     If Not String.IsNullOrEmpty(optSetNumber) Then
                         Dim sourcePath As String = projFileCat.Replace(optSets & optSetNumber & "\", "\")
                         ' Option-set copies carry "-<set>" in the file name. For example,
                         ' "plan1-a12" becomes "plan1" and resolves to "...\elements\plan1.dwg".
                         Dim sourceName As String = projFileName.Replace("-" & optSetNumber, "")
-                        pathTmp = sourcePath & sourceName & ".dwg"
+                        sourceDwgPath = sourcePath & sourceName & ".dwg"
 
                     End If
                 Else
                     MessageBox.Show("Active drawing must be a valid Solved drawing.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Exit Sub
                 End If
-                Dim sourceProjFile As ProjectFile = proj.GetFile(pathTmp)
+                Dim sourceProjFile As ProjectFile = proj.GetFile(sourceDwgPath)
                 If sourceProjFile Is Nothing Then
                     MessageBox.Show("Unable to locate source drawing.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Exclamation)
                     Exit Sub
                 End If
                 ' The object is picked in the solved drawing before switching to the source.
-                Dim sourcePropertyOpt As Entity = A.UserInput.SelectEntity("Select object:", True)
-                If sourcePropertyOpt Is Nothing Then
+                Dim pickedEnt As Entity = A.UserInput.SelectEntity("Select object:", True)
+                If pickedEnt Is Nothing Then
                     Exit Sub
                 End If
-                Dim sourceDwgOpen As IEnumerable(Of Document) = From docTmp As Document In Application.DocumentManager Where docTmp.Name.ToLower = pathTmp.ToLower Select docTmp
+                Dim sourceDwgOpen As IEnumerable(Of Document) = From docTmp As Document In Application.DocumentManager Where docTmp.Name.ToLower = sourceDwgPath.ToLower Select docTmp
 
                 If sourceDwgOpen.Count > 0 Then
                     ' WorkingDatabase is read after this switch, so the active document must be
@@ -1774,17 +1759,17 @@ Public Class Commands
                     Application.DocumentManager.MdiActiveDocument = sourceDwgOpen.ElementAtOrDefault(0)
                 Else
                     ' The source drawing is opened writable when it is not already open.
-                    Application.DocumentManager.MdiActiveDocument = Application.DocumentManager.Open(pathTmp, False)
+                    Application.DocumentManager.MdiActiveDocument = Application.DocumentManager.Open(sourceDwgPath, False)
                 End If
                 Try
 
-                    Dim opts As List(Of ObjectId) = New List(Of ObjectId)
+                    Dim sourceIds As List(Of ObjectId) = New List(Of ObjectId)
                     ' The object was picked in the solved drawing, but its handle is looked up in
                     ' the source drawing. This only finds it when the solved copy kept the source
                     ' handle. An unknown handle raises the runtime exception caught below.
-                    opts.Add(HostApplicationServices.WorkingDatabase.GetObjectId(False, New Handle(sourcePropertyOpt.Handle.Value), 0))
-                    Autodesk.AutoCAD.Internal.Utils.SelectObjects(opts.ToArray)
-                    A.DwgTools.ZoomObjects(New ObjectIdCollection(opts.ToArray))
+                    sourceIds.Add(HostApplicationServices.WorkingDatabase.GetObjectId(False, New Handle(pickedEnt.Handle.Value), 0))
+                    Autodesk.AutoCAD.Internal.Utils.SelectObjects(sourceIds.ToArray)
+                    A.DwgTools.ZoomObjects(New ObjectIdCollection(sourceIds.ToArray))
                 Catch ex As Autodesk.AutoCAD.Runtime.Exception
                     MessageBox.Show("Unable to locate source object.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Information)
 

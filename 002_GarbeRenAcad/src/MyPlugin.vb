@@ -100,8 +100,8 @@ Public Class MyPlugin
                                     ' Stretch stays on only if every condition has both an origin
                                     ' and a destination handle.
                                     If epov.PolyOpt.Stretch Then
-                                        For Each pocx As PolyOptCond In epov.PolyOpt.Conditions
-                                            If String.IsNullOrEmpty(pocx.OriginHandle) OrElse String.IsNullOrEmpty(pocx.DestinationHandle) Then
+                                        For Each cond As PolyOptCond In epov.PolyOpt.Conditions
+                                            If String.IsNullOrEmpty(cond.OriginHandle) OrElse String.IsNullOrEmpty(cond.DestinationHandle) Then
                                                 epov.PolyOpt.Stretch = False
                                                 Exit For
                                             End If
