@@ -150,9 +150,8 @@ Public Class Commands
                             ' on first use.
                             If QueueDirectory.Exists = False Then QueueDirectory.Create()
                             Dim JobId As String = Guid.NewGuid.ToString
-                            Dim xdoc As New XDocument
-                            xdoc = New XDocument(New XDeclaration("1.0", Nothing, Nothing))
-                            Dim DispatchNote As New XElement("GarbeRenDispatchNote")
+                            Dim xdoc As New XDocument(New XDeclaration("1.0", Nothing, Nothing))
+                            Dim DispatchNote As New XElement(GarbeRen.Common.DispatchTools.DispatchNoteRootElemName)
                             DispatchNote.Add(New XAttribute("Source", "GarbeRen"))
                             DispatchNote.Add(New XAttribute("JobId", JobId))
                             DispatchNote.Add(New XAttribute("JobName", dlg.PublishName))
@@ -181,7 +180,7 @@ Public Class Commands
                             xdoc.Add(DispatchNote)
                             ' The job GUID in the file name keeps concurrent jobs from
                             ' overwriting each other's notes.
-                            xdoc.Save(QueueFolder & "\garberen.dispatch.note." & JobId & ".xml")
+                            xdoc.Save(QueueFolder & "\" & GarbeRen.Common.DispatchTools.DispatchNotePrefix & JobId & ".xml")
                             MessageBox.Show("Publish job sent to server.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Information)
                         Else
                             'Check for existing output and increment
@@ -222,9 +221,8 @@ Public Class Commands
             ofd.InitialDirectory = acpFile.DirectoryName
         End If
         If ofd.ShowDialog = Forms.DialogResult.OK Then
-            ' ProjectFile is the chosen DSD file here, so the error log and the default
-            ' publish folder and name come from the DSD's location.
-            Dim ProjectFile As New IO.FileInfo(ofd.FileName)
+            ' The error log and the default publish folder and name come from the DSD's location.
+            Dim DsdFile As New IO.FileInfo(ofd.FileName)
             Dim sheets As New List(Of SheetModel)
             Dim ErrorLog As New List(Of String)
 
@@ -280,7 +278,7 @@ Public Class Commands
 
             If ErrorLog.Count > 0 Then
                 'Publish Error Log
-                Dim logfilepath As String = ProjectFile.DirectoryName & "\GarbeRen Plot Error Log " & Date.Now.ToString("M-dd-yy HH-mm-ss") & ".txt"
+                Dim logfilepath As String = DsdFile.DirectoryName & "\GarbeRen Plot Error Log " & Date.Now.ToString("M-dd-yy HH-mm-ss") & ".txt"
                 If IO.File.Exists(logfilepath) = False Then
                     Using writer As IO.StreamWriter = IO.File.CreateText(logfilepath)
                         writer.WriteLine("User = " & Environment.UserName)
@@ -298,8 +296,8 @@ Public Class Commands
             End If
             ' NotifyEmailAddress is not preset here, unlike the selected-sheets command.
             Dim dlg As New PublishDialog(sheets)
-            dlg.PublishLocation = ProjectFile.DirectoryName
-            dlg.PublishName = IO.Path.GetFileNameWithoutExtension(ProjectFile.Name)
+            dlg.PublishLocation = DsdFile.DirectoryName
+            dlg.PublishName = IO.Path.GetFileNameWithoutExtension(DsdFile.Name)
             If Autodesk.AutoCAD.ApplicationServices.Core.Application.ShowModalWindow(dlg) Then
 
                 Dim FileExt As String = ""
@@ -320,9 +318,8 @@ Public Class Commands
                     Dim QueueDirectory As New IO.DirectoryInfo(QueueFolder)
                     If QueueDirectory.Exists = False Then QueueDirectory.Create()
                     Dim JobId As String = Guid.NewGuid.ToString
-                    Dim xdoc As New XDocument
-                    xdoc = New XDocument(New XDeclaration("1.0", Nothing, Nothing))
-                    Dim DispatchNote As New XElement("GarbeRenDispatchNote")
+                    Dim xdoc As New XDocument(New XDeclaration("1.0", Nothing, Nothing))
+                    Dim DispatchNote As New XElement(GarbeRen.Common.DispatchTools.DispatchNoteRootElemName)
                     DispatchNote.Add(New XAttribute("Source", "GarbeRen"))
                     DispatchNote.Add(New XAttribute("JobId", JobId))
                     DispatchNote.Add(New XAttribute("JobName", dlg.PublishName))
@@ -336,10 +333,10 @@ Public Class Commands
                     Output.Add(New XElement("PDF", dlg.OutputPDF))
                     ' Instead of listing sheets, the note points at the DSD file, so the
                     ' server reads the same file path.
-                    Output.Add(New XElement("DSD", ProjectFile.FullName))
+                    Output.Add(New XElement("DSD", DsdFile.FullName))
                     DispatchNote.Add(Output)
                     xdoc.Add(DispatchNote)
-                    xdoc.Save(QueueFolder & "\garberen.dispatch.note." & JobId & ".xml")
+                    xdoc.Save(QueueFolder & "\" & GarbeRen.Common.DispatchTools.DispatchNotePrefix & JobId & ".xml")
                     MessageBox.Show("Publish job sent to server.", "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Information)
                 Else
                     'Check for existing output and increment

@@ -125,8 +125,6 @@ Public Module SheetTools
 
     End Function
     Public Sub RecursiveGetSheets(ByVal xdoc As XDocument, ByVal iter As SSMCOMP.IAcSmEnumComponent, ByVal ss As Models.SubsetModel, ByVal prj As Autodesk.Aec.Project.Project, ByVal IncludeXrefs As Boolean, ByVal pm As ProgressMeter)
-        Dim fi = New FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
-        Dim xmlpath = fi.DirectoryName & "\garberen.xml"
         Dim g_comp As SSMCOMP.IAcSmComponent = iter.Next
         Do Until g_comp Is Nothing
             Dim tn As String = g_comp.GetTypeName
@@ -191,11 +189,9 @@ Public Module SheetTools
                                                         ' Split always returns at least one element, so
                                                         ' path_parts(0) never fails. If no backslash
                                                         ' remains, the whole remainder is used as the code.
-                                                        ' The "Common" default is always overwritten.
-                                                        Dim u_code As String = "Common"
-                                                        u_code = path_parts(0)
+                                                        Dim optSetCode As String = path_parts(0)
                                                         Dim ost As New GarbeRen.Common.Models.OptSet
-                                                        ost.Code = u_code
+                                                        ost.Code = optSetCode
                                                         ' GetOptSet can return Nothing for a code that is
                                                         ' not in the XML. A bare OptSet carrying only the
                                                         ' code is then used, so the sheet still lists the
@@ -203,7 +199,7 @@ Public Module SheetTools
                                                         ost = GarbeRen.Common.GarbeRenXml.GetOptSet(xdoc, ost, True)
                                                         If ost Is Nothing Then
                                                             ost = New GarbeRen.Common.Models.OptSet
-                                                            ost.Code = u_code
+                                                            ost.Code = optSetCode
                                                         End If
                                                         '----------------------------------
                                                         '-Use a relative path
@@ -384,7 +380,7 @@ Public Module SheetTools
         If LockDatabase(m_db, True) Then
 
             For Each shtm In shts
-                Dim UnremoveOptSets = New List(Of GarbeRen.Common.Models.OptSet)
+                Dim unreplacedOptSets = New List(Of GarbeRen.Common.Models.OptSet)
                 Dim m_db2 As New Database(False, True)
                 Dim m_doc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
                 Dim m_doclock As DocumentLock = Nothing
@@ -418,7 +414,7 @@ Public Module SheetTools
                 Dim xgraph As XrefGraph = m_db2.GetHostDwgXrefGraph(True)
                 Dim m_bt As BlockTable = CType(m_tr.GetObject(m_db2.BlockTableId, OpenMode.ForWrite), BlockTable)
                 For i As Integer = 0 To FindOptSets.Count - 1
-                    Dim rename As Boolean = False
+                    Dim renameFailed As Boolean = False
                     Dim fcode As String = FindOptSets(i).Code
                     Dim rcode As String = ReplaceOptSets(i).Code
                     For j As Integer = 1 To xgraph.NumNodes - 1
@@ -446,14 +442,14 @@ Public Module SheetTools
                             Catch ex As Autodesk.AutoCAD.Runtime.Exception
                                 ' A failed xref rename marks this code as not replaced. Layers and
                                 ' views for this code are then skipped, and its sheet set view
-                                ' titles are skipped later through UnremoveOptSets. Other xrefs in
+                                ' titles are skipped later through unreplacedOptSets. Other xrefs in
                                 ' the loop are still processed.
-                                rename = True
-                                UnremoveOptSets.Add(FindOptSets(i))
+                                renameFailed = True
+                                unreplacedOptSets.Add(FindOptSets(i))
                             End Try
                         End If
                     Next
-                    If rename Then Continue For
+                    If renameFailed Then Continue For
 
                     'Check Layers
                     Dim m_lt As LayerTable = m_tr.GetObject(m_db2.LayerTableId, OpenMode.ForRead)
@@ -490,7 +486,6 @@ Public Module SheetTools
 
                     'Check Views
                     Dim m_vt As ViewTable = m_tr.GetObject(m_db2.ViewTableId, OpenMode.ForRead)
-                    Dim counter As Integer = 1
                     For Each vt_id As ObjectId In m_vt
                         Dim view_tr As ViewTableRecord = m_tr.GetObject(vt_id, OpenMode.ForRead)
                         If view_tr.Name.Length > fcode.Length Then
@@ -515,7 +510,6 @@ Public Module SheetTools
                                 End Try
                             End If
                         End If
-                        counter += 1
                     Next
                 Next
 
@@ -552,7 +546,7 @@ Public Module SheetTools
                                 ' Codes whose xref rename failed are left untouched in the sheet
                                 ' set views as well, so view titles stay consistent with the
                                 ' drawing. Matching is by Code only.
-                                If (From ost In UnremoveOptSets Where ost.Code = fcode).Count > 0 Then Continue For
+                                If (From ost In unreplacedOptSets Where ost.Code = fcode).Count > 0 Then Continue For
                                 If m_view.GetTitle.Length > fcode.Length Then
                                     If m_view.GetTitle.Contains("-" & fcode) Then
                                         Try
@@ -633,26 +627,26 @@ Public Module SheetTools
                     newShtM.Name = Path.GetFileNameWithoutExtension(fi.FullName)
                     newShtM.LayoutName = newShtM.Name
 
-                    Dim m_hasdupdwg As FileInfo
+                    Dim targetDwg As FileInfo
                     ' With no target subset, the sheet set's own new-sheet location is used and
                     ' the copy goes to the root.
                     If ssPaste Is Nothing Then
-                        m_hasdupdwg = New FileInfo(m_db.GetSheetSet.GetNewSheetLocation.GetFileName & "\" & fi.Name)
+                        targetDwg = New FileInfo(m_db.GetSheetSet.GetNewSheetLocation.GetFileName & "\" & fi.Name)
                     Else
-                        m_hasdupdwg = New FileInfo(ssPaste.GetNewSheetLocation.GetFileName & "\" & fi.Name)
+                        targetDwg = New FileInfo(ssPaste.GetNewSheetLocation.GetFileName & "\" & fi.Name)
                     End If
                     ' Example: if A101.dwg already exists at the target, the first free name of
                     ' A101(1).dwg, A101(2).dwg and so on is used. The title gets the same suffix,
                     ' e.g. "Plan(1)", and the sheet name is rebuilt as "<number> Plan(1)".
-                    If m_hasdupdwg.Exists Then
+                    If targetDwg.Exists Then
                         For i As Integer = 1 To Integer.MaxValue
-                            Dim nfi As String = m_hasdupdwg.Directory.FullName & "\" & Path.GetFileNameWithoutExtension(m_hasdupdwg.FullName) & "(" & i & ").dwg"
+                            Dim nfi As String = targetDwg.Directory.FullName & "\" & Path.GetFileNameWithoutExtension(targetDwg.FullName) & "(" & i & ").dwg"
                             If File.Exists(nfi) = False Then
                                 newShtM.SheetTitle = shtm.SheetTitle & "(" & i & ")"
                                 newShtM.SheetName = newShtM.SheetNumber & " " & newShtM.SheetTitle
                                 newShtM.Name = Path.GetFileNameWithoutExtension(nfi)
                                 newShtM.LayoutName = newShtM.Name
-                                m_hasdupdwg = New FileInfo(nfi)
+                                targetDwg = New FileInfo(nfi)
                                 Exit For
                             End If
                         Next
@@ -675,7 +669,7 @@ Public Module SheetTools
 
                         'determine if layout needs to be changed
                         Using tsdb = New Database(False, True)
-                            tsdb.ReadDwgFile(m_hasdupdwg.FullName, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+                            tsdb.ReadDwgFile(targetDwg.FullName, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
                             Using tr = tsdb.TransactionManager.StartTransaction
                                 Dim lyts = CType(tr.GetObject(tsdb.LayoutDictionaryId, OpenMode.ForWrite), DBDictionary)
                                 ' The sheet is added to the sheet set only if the copied drawing
@@ -688,7 +682,7 @@ Public Module SheetTools
                                 End If
                                 tr.Commit()
                             End Using
-                            tsdb.SaveAs(m_hasdupdwg.FullName, DwgVersion.AC1027)
+                            tsdb.SaveAs(targetDwg.FullName, DwgVersion.AC1027)
                         End Using
 
                         If addsheet Then
@@ -699,7 +693,7 @@ Public Module SheetTools
                             'Add the new sheet to the sheet set
                             If ssPaste Is Nothing Then
                                 layRef.InitNew(m_db.GetSheetSet)
-                                layRef.SetFileName(m_hasdupdwg.FullName)
+                                layRef.SetFileName(targetDwg.FullName)
                                 layRef.SetName(newShtM.Name)
                                 newsheet = m_db.GetSheetSet.ImportSheet(layRef)
                                 newsheet.SetNumber(newShtM.SheetNumber)
@@ -716,7 +710,7 @@ Public Module SheetTools
 
                             Else
                                 layRef.InitNew(ssPaste)
-                                layRef.SetFileName(m_hasdupdwg.FullName)
+                                layRef.SetFileName(targetDwg.FullName)
                                 layRef.SetName(newShtM.Name)
                                 newsheet = ssPaste.ImportSheet(layRef)
                                 newsheet.SetNumber(newShtM.SheetNumber)
@@ -772,11 +766,11 @@ Public Module SheetTools
                             ' RemoveSheet has to be called on the owner: either a subset or the
                             ' sheet set root.
                             If owner.GetTypeName = "AcSmSubset" Then
-                                Dim mm_ss As SSMCOMP.IAcSmSubset = CType(sheet.GetOwner, SSMCOMP.IAcSmSubset)
-                                mm_ss.RemoveSheet(sheet)
+                                Dim ownerSubset As SSMCOMP.IAcSmSubset = CType(sheet.GetOwner, SSMCOMP.IAcSmSubset)
+                                ownerSubset.RemoveSheet(sheet)
                             Else
-                                Dim mm_sset As SSMCOMP.AcSmSheetSet = CType(owner, SSMCOMP.AcSmSheetSet)
-                                mm_sset.RemoveSheet(sheet)
+                                Dim ownerSheetSet As SSMCOMP.AcSmSheetSet = CType(owner, SSMCOMP.AcSmSheetSet)
+                                ownerSheetSet.RemoveSheet(sheet)
                             End If
                         Catch ex As Autodesk.AutoCAD.Runtime.Exception
                             MsgBox(ex.Message)
