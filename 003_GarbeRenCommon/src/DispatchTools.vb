@@ -268,9 +268,9 @@ Public Module DispatchTools
 
             'num failed
             Dim numFailed As Integer = 0
-            Dim Failedttr As XAttribute = root.Attribute("Failed")
+            Dim FailedAttr As XAttribute = root.Attribute("Failed")
             ' A non-numeric Failed value throws and drops the note.
-            If Failedttr IsNot Nothing Then numFailed = CInt(Failedttr.Value)
+            If FailedAttr IsNot Nothing Then numFailed = CInt(FailedAttr.Value)
 
             'failed msgs
             Dim FailedMessages As New List(Of FailureMessage)
@@ -344,7 +344,6 @@ Public Module DispatchTools
                 DispatchNote.NotifyEmailAddress = NotifyEmailAddress
                 DispatchNote.NumFailed = numFailed
                 DispatchNote.FailureMessages = New ObservableCollection(Of FailureMessage)(FailedMessages)
-                Dim SessionFile As String = JobDir.FullName & "\garberen.xml"
                 DispatchNote.CreatedBy = CreatedBy
                 DispatchNote.DateCreated = fiDispatchNote.CreationTime.ToString("g")
 
@@ -452,8 +451,7 @@ Public Module DispatchTools
             If dn.JobFile.Exists Then dn.JobFile.Delete()
 
             'create new xml
-            Dim doc As New XDocument
-            doc = New XDocument(New XDeclaration("1.0", Nothing, Nothing))
+            Dim doc As New XDocument(New XDeclaration("1.0", Nothing, Nothing))
 
             'root
             Dim root As New XElement(JobRootElemName)
@@ -639,12 +637,11 @@ Public Module DispatchTools
         'make a random jobname
         Dim JobId As String = Guid.NewGuid.ToString
 
-        Dim doc As New XDocument
         ' The saved note must start with "<?xml", or GetDispatchNote rejects it.
-        doc = New XDocument(New XDeclaration("1.0", Nothing, Nothing))
+        Dim doc As New XDocument(New XDeclaration("1.0", Nothing, Nothing))
 
         'root
-        Dim elemRoot As New XElement("GarbeRenDispatchNote")
+        Dim elemRoot As New XElement(DispatchNoteRootElemName)
         ' Must parse as JobSource.GarbeRen when read back.
         elemRoot.Add(New XAttribute("Source", "GarbeRen"))
         elemRoot.Add(New XAttribute("JobId", JobId))
@@ -669,7 +666,7 @@ Public Module DispatchTools
 
         ' Written straight into the queue; readers skip it while it is locked during the write.
         ' The name carries DispatchNotePrefix so GetDispatchNote accepts it.
-        doc.Save(DispatchQueue & "\garberen.dispatch.note." & JobId & ".xml")
+        doc.Save(DispatchQueue & "\" & DispatchNotePrefix & JobId & ".xml")
 
     End Sub
 

@@ -85,8 +85,7 @@ Public Class EditOptionLink
     Private Sub tvOptions_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs)
         Dim tv As TreeView = sender
         ' SelectedItem is Nothing when nothing is selected, and EditOpt then only refreshes.
-        Dim obj = tv.SelectedItem
-        EditOpt(obj)
+        EditOpt(tv.SelectedItem)
     End Sub
 
     Private Sub EditOpt(ByVal obj As Object)

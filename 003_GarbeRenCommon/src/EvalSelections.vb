@@ -113,12 +113,11 @@ Public Module EvalSelections
         If SelOpts.Count > 0 Then
             For Each og In OptGroups
                 For Each os In og.OptSels
-                    Dim OS1 = os
-                    Dim tmpOSs = (From tmpOS In SelOpts Where tmpOS.Code = OS1.Code)
+                    Dim tmpOSs = (From tmpOS In SelOpts Where tmpOS.Code = os.Code)
                     If tmpOSs.Count > 0 Then
-                        OS1.IsSelected = True
+                        os.IsSelected = True
                     Else
-                        OS1.IsSelected = False
+                        os.IsSelected = False
                     End If
                 Next
             Next

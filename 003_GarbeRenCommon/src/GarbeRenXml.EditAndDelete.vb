@@ -170,8 +170,8 @@ Partial Public Module GarbeRenXml
 				End Try
 
 				Dim xOptSels As New XElement("OptSels")
-				For Each oselc In tost.OptSels
-					xOptSels.Add(New XElement("OptSel", oselc.Code))
+				For Each sel In tost.OptSels
+					xOptSels.Add(New XElement("OptSel", sel.Code))
 				Next
 
 				xOptSet.Add(xOptSels)
@@ -421,12 +421,12 @@ Partial Public Module GarbeRenXml
 
 			Dim xdoc = XDocument.Load(path)
 
-			For Each ostc In ostList
+			For Each ost In ostList
 
 				' Every set carrying each listed code is removed, and codes that are not found are
 				' skipped.
 				Dim lOptSet = (From xOptSet1 In xdoc.Root.Element("OptSets").Elements("OptSet")
-							   Where xOptSet1.Attribute("Code").Value = ostc.Code).ToList
+							   Where xOptSet1.Attribute("Code").Value = ost.Code).ToList
 
 				For Each xOptSet In lOptSet
 					xOptSet.Remove()

@@ -362,53 +362,53 @@ Partial Public Module GarbeRenXml
             'Проверка на существование файла
             CreateNewFileIfDontExist(path)
             Dim xdoc = XDocument.Load(path)
-            Dim xatt = xdoc.Root.Attribute("IsRotatedPlan")
-            If xatt Is Nothing Then
+            Dim rotatedPlanAtt = xdoc.Root.Attribute("IsRotatedPlan")
+            If rotatedPlanAtt Is Nothing Then
                 xdoc.Root.Add(New XAttribute("IsRotatedPlan", ps.IsRotatedPlan))
             Else
-                xatt.Value = CType(ps.IsRotatedPlan, String)
+                rotatedPlanAtt.Value = CType(ps.IsRotatedPlan, String)
             End If
 
-            Dim yatt = xdoc.Root.Attribute("CenterLabelMaxObjectExtents")
-            If yatt Is Nothing Then
+            Dim centerLabelAtt = xdoc.Root.Attribute("CenterLabelMaxObjectExtents")
+            If centerLabelAtt Is Nothing Then
                 xdoc.Root.Add(New XAttribute("CenterLabelMaxObjectExtents", ps.CenterLabelMaxObjectExtents))
             Else
-                yatt.Value = ps.CenterLabelMaxObjectExtents.ToString(CultureInfo.InvariantCulture)
+                centerLabelAtt.Value = ps.CenterLabelMaxObjectExtents.ToString(CultureInfo.InvariantCulture)
             End If
 
-            Dim zatt = xdoc.Root.Attribute("GroupLabelsMaxObjectDistance")
-            If zatt Is Nothing Then
+            Dim groupLabelsAtt = xdoc.Root.Attribute("GroupLabelsMaxObjectDistance")
+            If groupLabelsAtt Is Nothing Then
                 xdoc.Root.Add(New XAttribute("GroupLabelsMaxObjectDistance", ps.GroupLabelsMaxObjectDistance))
             Else
-                zatt.Value = ps.GroupLabelsMaxObjectDistance.ToString(CultureInfo.InvariantCulture)
+                groupLabelsAtt.Value = ps.GroupLabelsMaxObjectDistance.ToString(CultureInfo.InvariantCulture)
             End If
 
-            Dim iatt = xdoc.Root.Attribute("IgnoreWarningsWithoutResolutions")
-            If iatt Is Nothing Then
+            Dim ignoreWarningsAtt = xdoc.Root.Attribute("IgnoreWarningsWithoutResolutions")
+            If ignoreWarningsAtt Is Nothing Then
                 xdoc.Root.Add(New XAttribute("IgnoreWarningsWithoutResolutions", ps.IgnoreWarningsWithoutResolutions))
             Else
-                iatt.Value = CType(ps.IgnoreWarningsWithoutResolutions, String)
+                ignoreWarningsAtt.Value = CType(ps.IgnoreWarningsWithoutResolutions, String)
             End If
 
-            Dim jatt = xdoc.Root.Attribute("ExportDrawings")
-            If jatt Is Nothing Then
+            Dim exportDrawingsAtt = xdoc.Root.Attribute("ExportDrawings")
+            If exportDrawingsAtt Is Nothing Then
                 xdoc.Root.Add(New XAttribute("ExportDrawings", ps.ExportDrawings))
             Else
-                jatt.Value = CType(ps.ExportDrawings, String)
+                exportDrawingsAtt.Value = CType(ps.ExportDrawings, String)
             End If
 
-            Dim katt = xdoc.Root.Attribute("XrayDatabase")
-            If katt Is Nothing Then
+            Dim xrayDatabaseAtt = xdoc.Root.Attribute("XrayDatabase")
+            If xrayDatabaseAtt Is Nothing Then
                 xdoc.Root.Add(New XAttribute("XrayDatabase", ps.XrayDatabase))
             Else
-                katt.Value = ps.XrayDatabase
+                xrayDatabaseAtt.Value = ps.XrayDatabase
             End If
 
-            Dim matt = xdoc.Root.Attribute("ReloadLinkedDrawingsAfterSolve")
-            If matt Is Nothing Then
+            Dim reloadLinkedAtt = xdoc.Root.Attribute("ReloadLinkedDrawingsAfterSolve")
+            If reloadLinkedAtt Is Nothing Then
                 xdoc.Root.Add(New XAttribute("ReloadLinkedDrawingsAfterSolve", ps.ReloadLinkedDrawingsAfterSolve))
             Else
-                matt.Value = CType(ps.ReloadLinkedDrawingsAfterSolve, String)
+                reloadLinkedAtt.Value = CType(ps.ReloadLinkedDrawingsAfterSolve, String)
             End If
 
             SaveXdoc(xdoc, path, True)

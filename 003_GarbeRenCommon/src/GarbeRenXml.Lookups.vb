@@ -189,15 +189,15 @@ Partial Public Module GarbeRenXml
             Dim xdoc As XDocument = XDocument.Load(path)
 
             'read from current file
-            Dim os = xdoc.Root.Element("OptGroups").Elements("OptGroup").Where(Function(xa) xa.Attribute("Name").Value = og.Name)
+            Dim xOptGroups = xdoc.Root.Element("OptGroups").Elements("OptGroup").Where(Function(x) x.Attribute("Name").Value = og.Name)
             ' If several groups share the name, only the first is used.
-            If os.Count > 0 Then                      'found it-- build OptGrp and Return
+            If xOptGroups.Count > 0 Then              'found it-- build OptGrp and Return
                 'A = "Hdw", B = "Hardware", C = "B-B.1", D = "Train", E = True, F = Nothing)
-                Dim optGrp As New OptGroup(os(0).Attribute("Sort"), os(0).Attribute("Name"), os(0).Attribute("Rule").Value, os(0).Attribute("MultiSel").Value, os(0).Attribute("RequireSel").Value, Nothing)
-                Dim xa As XAttribute = os(0).Attribute("Code")
+                Dim optGrp As New OptGroup(xOptGroups(0).Attribute("Sort"), xOptGroups(0).Attribute("Name"), xOptGroups(0).Attribute("Rule").Value, xOptGroups(0).Attribute("MultiSel").Value, xOptGroups(0).Attribute("RequireSel").Value, Nothing)
+                Dim xa As XAttribute = xOptGroups(0).Attribute("Code")
                 If xa IsNot Nothing Then optGrp.Code = xa.Value
                 optGrp.OptSels = New ObservableCollection(Of OptSel)
-                For Each xelem As XElement In os(0).Element("OptSels").Elements
+                For Each xelem As XElement In xOptGroups(0).Element("OptSels").Elements
                     Dim optsel As New OptSel(xelem.Attribute("Code").Value, xelem.Attribute("Name").Value, xelem.Attribute("Rule").Value, xelem.Attribute("Abbr").Value, CBool(xelem.Attribute("IsDefault").Value), optGrp)
                     optGrp.OptSels.Add(optsel)
                     ' DefaultSel is set only for groups with RequireSel. If several choices are
@@ -325,12 +325,12 @@ Partial Public Module GarbeRenXml
             Dim xdoc As XDocument = XDocument.Load(path)
 
             'read from current file
-            Dim os = From xelem In xdoc.Root.Element("OptSets").Elements("OptSet").Where(Function(xa) xa.Attribute("Code").Value = ost.Code)
+            Dim xOptSets = From xelem In xdoc.Root.Element("OptSets").Elements("OptSet").Where(Function(x) x.Attribute("Code").Value = ost.Code)
             ' Several OptSets may share a Code; only the first is used.
-            If os.Count > 0 Then
+            If xOptSets.Count > 0 Then
                 'found it-- build OptSet and Return
-                Dim _ret As New OptSet(os(0).Attribute("Code"), os(0).Attribute("Name"))
-                Dim xa As XAttribute = os(0).Attribute("Description")
+                Dim _ret As New OptSet(xOptSets(0).Attribute("Code"), xOptSets(0).Attribute("Name"))
+                Dim xa As XAttribute = xOptSets(0).Attribute("Description")
                 If xa IsNot Nothing Then _ret.Description = xa.Value
 
                 ' With IncludeOptSels False, OptSels is left as the OptSet constructor sets it.
@@ -338,7 +338,7 @@ Partial Public Module GarbeRenXml
                     _ret.OptSels = New ObservableCollection(Of OptSel)
 
                     'build OptSel objects from current document
-                    For Each xelem As XElement In os(0).Element("OptSels").Elements
+                    For Each xelem As XElement In xOptSets(0).Element("OptSels").Elements
                         ' Each child's text is taken as an OptSel code, and the new OptSel serves
                         ' only to carry that code into the search. Members are resolved against
                         ' this document and its links. Codes that resolve to nothing are dropped

@@ -59,22 +59,22 @@ Partial Public Module GarbeRenXml
                     'Add the OptGroups and OptSels for each link
                     For Each xog As OptGroup In ol.OptGroups
                         Dim linkAddOG As OptGroup
-                        Dim addedNewOG As Boolean = False
+                        Dim ogAlreadyListed As Boolean = False
                         'Add the OptGroup if it doesn't exist yet
                         'If the existing OptGroup is not linked, keep using it. If it is linked, remove it and add a new one.
                         Dim ogExisting As IEnumerable(Of OptGroup) = From og As OptGroup In retList Where og.Code = xog.Code AndAlso Not og.IsLinked
                         Dim ogLinkedExisting As IEnumerable(Of OptGroup) = From og As OptGroup In retList Where og.Code = xog.Code AndAlso og.IsLinked
                         ' A linked group already in the list takes precedence over an unlinked one
-                        ' with the same code. In both cases addedNewOG = True means the group is
-                        ' already in retList and must not be added again.
+                        ' with the same code. In both cases ogAlreadyListed = True means the group
+                        ' is already in retList and must not be added again.
                         If ogLinkedExisting.Count > 0 Then
                             'The OptGroup exists already as a linked group, use it in place of the new one that will be added.
                             linkAddOG = ogLinkedExisting.ElementAtOrDefault(0)
-                            addedNewOG = True
+                            ogAlreadyListed = True
                         ElseIf ogExisting.Count > 0 Then
                             'The OptGroup exists already (Not linked) Just use the existing OptGroup
                             linkAddOG = ogExisting.ElementAtOrDefault(0)
-                            addedNewOG = True
+                            ogAlreadyListed = True
                         Else
                             linkAddOG = New OptGroup(xog.Sort, xog.Name, xog.Rule, xog.MultiSel, xog.RequireSel, xog.DefaultSel) With {.Code = xog.Code}
                             'If the link has a Rule, Prepend it to the Link OptGroup Rule
@@ -92,7 +92,7 @@ Partial Public Module GarbeRenXml
                         End If
                         'Add the OptSels (if they aren't already there)
                         For Each xos As OptSel In xog.OptSels
-                            Dim addedNewOS As Boolean = False
+                            Dim osAlreadyListed As Boolean = False
                             'Only add the OptSel if it doesn't exist in the OptGroup
                             For Each og As OptGroup In retList
                                 ' An option is skipped when any group in the list has a code equal
@@ -100,14 +100,14 @@ Partial Public Module GarbeRenXml
                                 ' has an option with that exact code. The check covers every
                                 ' group, not just the target.
                                 If Not String.IsNullOrEmpty(og.Code) AndAlso og.Code.ToLower = xos.Code.ToLower Then
-                                    addedNewOS = True
+                                    osAlreadyListed = True
                                     Exit For
                                 ElseIf og.OptSels.Where(Function(os) os.Code = xos.Code).Count > 0 Then
-                                    addedNewOS = True
+                                    osAlreadyListed = True
                                     Exit For
                                 End If
                             Next
-                            If Not addedNewOS Then
+                            If Not osAlreadyListed Then
                                 'Add the OptSel to the OptGroup
                                 xos.OptGroup = linkAddOG
                                 ' Options merged into an existing unlinked group lose their
@@ -142,7 +142,7 @@ Partial Public Module GarbeRenXml
                         Next
                         ' A new linked group is added only if at least one of its options survived
                         ' the duplicate check.
-                        If Not addedNewOG Then
+                        If Not ogAlreadyListed Then
                             If linkAddOG.OptSels.Count > 0 Then
                                 retList.Add(linkAddOG)
                             End If
@@ -233,8 +233,7 @@ Partial Public Module GarbeRenXml
             Dim mainSorted As New ObservableCollection(Of OptSel)
             ' Options from all groups come back as one flat list ordered only by Code, so group
             ' order is lost.
-            Dim sortedList As IOrderedEnumerable(Of OptSel) = retList.OrderBy(Function(os) os.Code)
-            For Each sortedOS As OptSel In sortedList
+            For Each sortedOS As OptSel In retList.OrderBy(Function(os) os.Code)
                 mainSorted.Add(sortedOS)
             Next
             Return mainSorted
@@ -295,8 +294,7 @@ Partial Public Module GarbeRenXml
             End If
 
             'Sort the Main List 
-            Dim sortedList As IOrderedEnumerable(Of OptSel) = defaultOptSels.OrderBy(Function(os) os.Code)
-            For Each sortedOS As OptSel In sortedList
+            For Each sortedOS As OptSel In defaultOptSels.OrderBy(Function(os) os.Code)
                 retList.Add(sortedOS)
             Next
 

@@ -46,20 +46,20 @@ Partial Public Module GarbeRenXml
                 Dim xdoc = XDocument.Load(path)
                 Dim xelems = From xelem In xdoc.Root.Element("OptSets").Elements("OptSet") Select xelem
                 For Each xelem As XElement In xelems
-                    Dim hasAll As Boolean = False
+                    Dim missingCode As Boolean = False
                     ' Checking the count first means extra or missing codes rule out the set
                     ' before any lookup.
                     If xelem.Element("OptSels").Elements.Count <> OptSels.Count Then Continue For
                     For Each sel In OptSels
                         Dim os = xelem.Element("OptSels").Elements.Where(Function(v) v.Value = sel.Code)
-                        ' hasAll is set to True when a code is missing, so a set is returned only
-                        ' when every requested code is present.
+                        ' missingCode is set to True when a code is missing, so a set is returned
+                        ' only when every requested code is present.
                         If os.Count < 1 Then
-                            hasAll = True
+                            missingCode = True
                             Exit For
                         End If
                     Next
-                    If Not hasAll Then
+                    If Not missingCode Then
                         Dim result = New OptSet(xelem.Attribute("Code"), xelem.Attribute("Name"))
                         If xelem.Attribute("Description") IsNot Nothing Then result.Description = xelem.Attribute("Description")
                         result.OptSels = New ObservableCollection(Of OptSel)
@@ -92,9 +92,9 @@ Partial Public Module GarbeRenXml
                 Dim xdoc = XDocument.Load(path)
                 Dim xelems = From xelem In xdoc.Root.Element("OptSets").Elements("OptSet") Select xelem
                 For Each xelem As XElement In xelems
-                    Dim xelms = From kvp In xelem.Element("OptSels").Elements
-                                Where kvp.Value = os.Code
-                    If xelms.Count > 0 Then
+                    Dim matchingSels = From xOptSel In xelem.Element("OptSels").Elements
+                                       Where xOptSel.Value = os.Code
+                    If matchingSels.Count > 0 Then
                         'optset contains option
                         Dim optset = New OptSet(xelem.Attribute("Code"), xelem.Attribute("Name"))
                         If xelem.Attribute("Description") IsNot Nothing Then optset.Description = xelem.Attribute("Description")
@@ -190,21 +190,21 @@ Partial Public Module GarbeRenXml
                             End If
                             'add optgroup and remaining sels
                             For Each osl In og.OptSels
-                                Dim eseof As Boolean = False
+                                Dim alreadyPresent As Boolean = False
                                 For Each eog In result
                                     ' A linked sel is skipped when its code matches any group code
                                     ' (ignoring case) or an existing sel code (matching case).
                                     If Not String.IsNullOrEmpty(eog.Code) AndAlso eog.Code.ToLower = osl.Code.ToLower Then
-                                        eseof = True
+                                        alreadyPresent = True
                                         Exit For
                                     End If
-                                    Dim eloses = eog.OptSels.Where(Function(xosog) xosog.Code = osl.Code)
-                                    If eloses.Count > 0 Then
-                                        eseof = True
+                                    Dim sameCodeSels = eog.OptSels.Where(Function(s) s.Code = osl.Code)
+                                    If sameCodeSels.Count > 0 Then
+                                        alreadyPresent = True
                                         Exit For
                                     End If
                                 Next
-                                If Not eseof Then
+                                If Not alreadyPresent Then
                                     'add sel to optgroup
                                     osl.OptGroup = ogf
                                     ' Sels merged into a group that is not linked lose their

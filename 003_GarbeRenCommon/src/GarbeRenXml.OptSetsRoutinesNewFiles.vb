@@ -82,11 +82,11 @@ Partial Public Module GarbeRenXml
             ' renumbering an enum changes how existing files read.
             newsr.Add(New XAttribute("Trigger", CInt(sr.Trigger)))
             newsr.Add(New XAttribute("Action", CInt(sr.Action)))
-            newsr.Add(New XAttribute("ActionString", CStr(sr.ActionString)))
-            newsr.Add(New XAttribute("ExecutePostMirror", CBool(sr.ExecutePostMirror)))
-            newsr.Add(New XAttribute("Rule", CStr(sr.Rule)))
-            newsr.Add(New XAttribute("IsEnabled", CBool(sr.IsEnabled)))
-            newsr.Add(New XAttribute("GUID", CStr(sr.GUID)))
+            newsr.Add(New XAttribute("ActionString", sr.ActionString))
+            newsr.Add(New XAttribute("ExecutePostMirror", sr.ExecutePostMirror))
+            newsr.Add(New XAttribute("Rule", sr.Rule))
+            newsr.Add(New XAttribute("IsEnabled", sr.IsEnabled))
+            newsr.Add(New XAttribute("GUID", sr.GUID))
             xdoc.Root.Element("SolveRoutines").Add(newsr)
             SaveXdoc(xdoc, path, True)
         Catch ex As Exception
@@ -100,7 +100,7 @@ Partial Public Module GarbeRenXml
         Try
             If Not ValRootElem(path, "SolveRoutines", False) Then Return solveroutines
             Dim xdoc As XDocument = XDocument.Load(path)
-            Dim xElems As IEnumerable(Of XElement) = xdoc.Root.Element("SolveRoutines").Elements().Select(Function(xelem) xelem)
+            Dim xElems As IEnumerable(Of XElement) = xdoc.Root.Element("SolveRoutines").Elements()
             If xElems.Count < 1 Then Return solveroutines
             For Each xelem As XElement In xElems
                 Dim asr As New AcadSolveRoutine(CType(CInt(xelem.Attribute("Trigger").Value), AcadSolveRoutine.SolveRoutineTrigger),
@@ -136,13 +136,13 @@ Partial Public Module GarbeRenXml
             Dim xElem As XElement = xElems(0)
             xElem.Attribute("Trigger").SetValue(CStr(CInt(sr.Trigger)))
             xElem.Attribute("Action").SetValue(CStr(CInt(sr.Action)))
-            xElem.Attribute("ActionString").SetValue(CStr(sr.ActionString))
+            xElem.Attribute("ActionString").SetValue(sr.ActionString)
             ' Files that lack ExecutePostMirror get the attribute added here. Trigger, Action,
             ' ActionString, Rule and IsEnabled must already exist. Otherwise the exception is
             ' shown and nothing is saved.
-            If xElem.Attribute("ExecutePostMirror") Is Nothing Then xElem.Add(New XAttribute("ExecutePostMirror", CBool(sr.ExecutePostMirror))) Else xElem.Attribute("ExecutePostMirror").SetValue(CBool(sr.ExecutePostMirror))
-            xElem.Attribute("Rule").SetValue(CStr(sr.Rule))
-            xElem.Attribute("IsEnabled").SetValue(CBool(sr.IsEnabled))
+            If xElem.Attribute("ExecutePostMirror") Is Nothing Then xElem.Add(New XAttribute("ExecutePostMirror", sr.ExecutePostMirror)) Else xElem.Attribute("ExecutePostMirror").SetValue(sr.ExecutePostMirror)
+            xElem.Attribute("Rule").SetValue(sr.Rule)
+            xElem.Attribute("IsEnabled").SetValue(sr.IsEnabled)
             SaveXdoc(xdoc, path, True)
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -183,9 +183,8 @@ Partial Public Module GarbeRenXml
     Public Function CreateNewFile(ByVal path As String) As Boolean
         Dim success As Boolean
         Try
-            Dim xdoc As New XDocument()
             'default settings:
-            xdoc = New XDocument(
+            Dim xdoc As New XDocument(
                 New XDeclaration("1.0", Nothing, Nothing),
                 New XElement("GarbeRen")
                 )
@@ -226,9 +225,8 @@ Partial Public Module GarbeRenXml
         ' the file was written.
         Dim new_optionlink As New OptionLink(path, "")
         Try
-            Dim xdoc As New XDocument()
             'default settings:
-            xdoc = New XDocument(
+            Dim xdoc As New XDocument(
                 New XDeclaration("1.0", Nothing, Nothing),
                 New XElement("GarbeRen")
                 )

@@ -46,11 +46,11 @@ Partial Public Module GarbeRenXml
                 ' Deletes the oldest by creation time until ten remain; with 13 files the three
                 ' oldest go. The count drops even when a delete fails, so the loop never runs more
                 ' than the excess.
-                For Each fifi In ordered
+                For Each backupFile In ordered
 
                     Try
 
-                        fifi.Delete()
+                        backupFile.Delete()
 
                     Catch ex As Exception
 

@@ -118,11 +118,9 @@ Public Module Tools
             Next
 
             For Each dPath As String In Directory.GetDirectories(SourceFolderPath)
-                Dim diPath As String = dPath
-
                 ' Solved, option-set and backup folders are skipped by name ignoring case, at
                 ' every depth.
-                Select Case Path.GetFileName(diPath).ToLower
+                Select Case Path.GetFileName(dPath).ToLower
                     Case GarbeRenDefaults.SolvedCategory.ToLower, GarbeRenDefaults.OptionSetsCategory.ToLower, GarbeRenDefaults.OptionSetsXrayCategory.ToLower
                         Continue For
                     Case "backup"
@@ -130,10 +128,10 @@ Public Module Tools
                 End Select
 
                 'Check Exclude Folder List
-                If (From diTmp In ExcludeFolderList Where diTmp.FullName.ToLower = diPath.ToLower).Count > 0 Then Continue For
+                If (From diTmp In ExcludeFolderList Where diTmp.FullName.ToLower = dPath.ToLower).Count > 0 Then Continue For
 
-                Dim NewJobFolderPath As String = Path.Combine(JobFolderPath, Path.GetFileName(diPath))
-                CopyJobFolder(diPath, NewJobFolderPath, ExcludeFolderList, ErrorList)
+                Dim NewJobFolderPath As String = Path.Combine(JobFolderPath, Path.GetFileName(dPath))
+                CopyJobFolder(dPath, NewJobFolderPath, ExcludeFolderList, ErrorList)
             Next
         Catch ex As Exception
             ' Errors creating the folder or listing the source are recorded rather than thrown.
@@ -468,7 +466,7 @@ Public Module Tools
         Try
             ' Each comma-separated part must parse as a MailAddress. An empty part, such as one
             ' left by a trailing comma, throws and returns False, as does a Nothing input.
-            For Each email In EmailAddress.Split(CChar(","))
+            For Each email In EmailAddress.Split(","c)
                 Dim address As New MailAddress(email)
             Next
             Return True

@@ -42,9 +42,9 @@ Public Class AcadSolveRoutine
     ''' on a PostDrawing routine. The callback runs only when Trigger actually changes value.
     ''' </summary>
     Private Shared Sub OnTriggerPropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        Dim arss As AcadSolveRoutine = d
-        If arss.Trigger <> SolveRoutineTrigger.PostDrawing Then
-            arss.ExecutePostMirror = False
+        Dim routine As AcadSolveRoutine = d
+        If routine.Trigger <> SolveRoutineTrigger.PostDrawing Then
+            routine.ExecutePostMirror = False
         End If
     End Sub
 

@@ -163,7 +163,7 @@ Public Class FolderModel
     ''' folder marks that folder but not its ancestors.
     ''' </summary>
     Private Function RecursiveSelFiles(ByVal fldr As FolderModel, ByVal files As List(Of String)) As Boolean
-        Dim subFldrSel As Boolean = False
+        Dim anyFileSelected As Boolean = False
         For Each subFolder As FolderModel In fldr.Folders
             If RecursiveSelFiles(subFolder, files) Then
                 subFolder.IsSelected = True
@@ -177,12 +177,12 @@ Public Class FolderModel
             Dim tmpFiles = From eachFile In files Where eachFile = fl.Category & "\" & fl.Name
             If tmpFiles.Count > 0 Then
                 fl.IsSelected = True
-                subFldrSel = True
+                anyFileSelected = True
             Else
                 fl.IsSelected = False
             End If
         Next
-        Return subFldrSel
+        Return anyFileSelected
     End Function
 
     ''' <summary>

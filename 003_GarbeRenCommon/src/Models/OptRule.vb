@@ -128,14 +128,14 @@ Public Class OptRule : Inherits DependencyObject
 
         ' Only the totals are compared here. On a mismatch the first "(" is reported, or the first
         ' ")" when the rule has no "(".
-        Dim openParenCount As IEnumerable(Of RulePart) = Parts.Where(Function(prt) prt.PartType = RulePart.RulePartType.OpenParen)
-        Dim closeParenCount As IEnumerable(Of RulePart) = Parts.Where(Function(prt) prt.PartType = RulePart.RulePartType.CloseParen)
+        Dim openParens As IEnumerable(Of RulePart) = Parts.Where(Function(prt) prt.PartType = RulePart.RulePartType.OpenParen)
+        Dim closeParens As IEnumerable(Of RulePart) = Parts.Where(Function(prt) prt.PartType = RulePart.RulePartType.CloseParen)
 
-        If openParenCount.Count <> closeParenCount.Count Then
-            If openParenCount.Count > 0 Then
-                Return openParenCount(0)
+        If openParens.Count <> closeParens.Count Then
+            If openParens.Count > 0 Then
+                Return openParens(0)
             Else
-                Return closeParenCount(0)
+                Return closeParens(0)
             End If
         End If
 
@@ -226,14 +226,14 @@ Public Class OptRule : Inherits DependencyObject
             pPart = prt
         Next
 
-        Dim openParenCount As IEnumerable(Of RulePart) = Parts.Where(Function(prt) prt.PartType = RulePart.RulePartType.OpenParen)
-        Dim closeParenCount As IEnumerable(Of RulePart) = Parts.Where(Function(prt) prt.PartType = RulePart.RulePartType.CloseParen)
+        Dim openParens As IEnumerable(Of RulePart) = Parts.Where(Function(prt) prt.PartType = RulePart.RulePartType.OpenParen)
+        Dim closeParens As IEnumerable(Of RulePart) = Parts.Where(Function(prt) prt.PartType = RulePart.RulePartType.CloseParen)
 
-        If openParenCount.Count <> closeParenCount.Count Then
-            If openParenCount.Count > 0 Then
-                Return openParenCount(0)
+        If openParens.Count <> closeParens.Count Then
+            If openParens.Count > 0 Then
+                Return openParens(0)
             Else
-                Return closeParenCount(0)
+                Return closeParens(0)
             End If
         End If
 
@@ -297,7 +297,6 @@ Public Class OptRule : Inherits DependencyObject
                 ElseIf t.ToLower = "always" Or t.ToLower = "never" Or t.ToLower = "mirror" Then
                     ' Keywords become code parts in upper case, with no lookup.
                     prt.PartType = RulePart.RulePartType.OptSel
-                    Dim os As New OptSel(t.ToUpper, "")
                     prt.OptSel = New OptSel(t.ToUpper, "")
                     prt.DisplayText = t.ToUpper
 
@@ -365,7 +364,6 @@ Public Class OptRule : Inherits DependencyObject
 
                 ElseIf t.ToLower = "always" Or t.ToLower = "never" Or t.ToLower = "mirror" Then
                     prt.PartType = RulePart.RulePartType.OptSel
-                    Dim os As New OptSel(t.ToUpper, "")
                     prt.OptSel = New OptSel(t.ToUpper, "")
                     prt.DisplayText = t.ToUpper
 

@@ -186,19 +186,19 @@ Public Class AddOptSetWizard : Inherits Window
             Return True
         ElseIf OptSelTrees.Count < tmpOptGroups.Count Then
             For Each tree As OptSelTreeCtrl In OptSelTrees
-                Dim selCheck As Boolean = True
+                Dim noneSelected As Boolean = True
                 For Each og As OptGroup In tree.OptGroups
                     For Each osl As OptSel In og.OptSels
                         If osl.IsSelected Then
-                            selCheck = False
+                            noneSelected = False
                             Exit For
                         End If
                     Next
-                    If selCheck = False Then
+                    If noneSelected = False Then
                         Exit For
                     End If
                 Next
-                If selCheck Then
+                If noneSelected Then
                     Return False
                 End If
             Next
@@ -332,19 +332,19 @@ Public Class AddOptSetWizard : Inherits Window
     Private Function GenerateOptSetsCommand_CanExecute(obj As Object) As Boolean
         'If there is an option not checked (selected), do not allow a complete set to be generated.
         For Each tree As OptSelTreeCtrl In OptSelTrees
-            Dim selCheck As Boolean = True
+            Dim noneSelected As Boolean = True
             For Each og As OptGroup In tree.OptGroups
                 For Each osl As OptSel In og.OptSels
                     If osl.IsSelected Then
-                        selCheck = False
+                        noneSelected = False
                         Exit For
                     End If
                 Next
-                If selCheck = False Then
+                If noneSelected = False Then
                     Exit For
                 End If
             Next
-            If selCheck Then
+            If noneSelected Then
                 Return False
             End If
         Next

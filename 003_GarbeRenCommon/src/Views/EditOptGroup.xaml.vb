@@ -78,8 +78,7 @@ Public Class EditOptGroup
     Private Sub Ok()
 
         ' The typed rule is stored in the form OptRule.GetRuleString produces, not as typed.
-        Dim rule As New Models.OptRule(lspecFile, tmpOptGroup.Rule)
-        tmpOptGroup.Rule = rule.GetRuleString
+        tmpOptGroup.Rule = New Models.OptRule(lspecFile, tmpOptGroup.Rule).GetRuleString
 
         Me.DialogResult = True
         Close()

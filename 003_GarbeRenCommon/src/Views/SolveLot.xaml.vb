@@ -284,7 +284,6 @@ Namespace Views
             fs.Filter = "garberen.xml files (garberen.xml)|garberen.xml"
             If fs.ShowDialog = Forms.DialogResult.OK Then
                 GarbeRenFile = fs.FileName
-                Dim fiGarbeRenFile As New FileInfo(GarbeRenFile)
                 ReloadGarbeRenFile()
             End If
         End Sub
@@ -422,8 +421,8 @@ Namespace Views
             Using New WaitCursor
                 ' -----------------------
                 ' DOES THIS JOB EXIST
-                Dim fiAlpha As New FileInfo(GarbeRenFile)
-                Dim diSource As DirectoryInfo = fiAlpha.Directory
+                Dim fiSource As New FileInfo(GarbeRenFile)
+                Dim diSource As DirectoryInfo = fiSource.Directory
                 Dim diTarget As New DirectoryInfo(JobLocation)
 
                 ' default the job name to the source folder name
@@ -434,18 +433,18 @@ Namespace Views
                 JobName = Trim(JobName)
                 Try
                     'Does a job with this name already exist?
-                    Dim qq = From di As DirectoryInfo In diTarget.GetDirectories
-                             Where String.Equals(di.Name, JobName, StringComparison.OrdinalIgnoreCase)
-                    If qq.Count > 0 Then
+                    Dim sameNameDirs = From di As DirectoryInfo In diTarget.GetDirectories
+                                       Where String.Equals(di.Name, JobName, StringComparison.OrdinalIgnoreCase)
+                    If sameNameDirs.Count > 0 Then
                         ' We have a duplicate job name, get a legit one and show the user.
                         Dim cnt As Integer = 2
                         ' The loop has no upper bound and ends at the first free suffix. The
                         ' folder list is re-read on each pass. Example: if "Lot" and "Lot(2)"
                         ' exist, the job becomes "Lot(3)".
                         Do
-                            Dim qq2 = From di2 As DirectoryInfo In diTarget.GetDirectories()
-                                      Where String.Equals(di2.Name, JobName & "(" & cnt & ")", StringComparison.OrdinalIgnoreCase)
-                            If qq2.Count < 1 Then
+                            Dim sameSuffixedDirs = From di2 As DirectoryInfo In diTarget.GetDirectories()
+                                                   Where String.Equals(di2.Name, JobName & "(" & cnt & ")", StringComparison.OrdinalIgnoreCase)
+                            If sameSuffixedDirs.Count < 1 Then
                                 ' Found a good name
                                 JobName = JobName & "(" & cnt & ")"
                                 Exit Do
@@ -512,11 +511,11 @@ DoCopyFolder:
                         End If
                         Dim diJobTarget As New DirectoryInfo(diTarget.FullName & "\" & JobName)
                         ' delete existing garberen.job.* files
-                        For Each fiDelete As FileInfo In diJobTarget.GetFiles("garberen.job.*")
+                        For Each fiDelete As FileInfo In diJobTarget.GetFiles(DispatchTools.JobPrefix & "*")
                             fiDelete.Delete()
                         Next
                         ' create new garberen.job.x.xml file
-                        fiJob = New FileInfo(diJobTarget.FullName & "\garberen.job." & JobId & ".xml")
+                        fiJob = New FileInfo(diJobTarget.FullName & "\" & DispatchTools.JobPrefix & JobId & ".xml")
                         If fiJob.Exists Then
                             fiJob.Delete()
                         End If
@@ -531,11 +530,10 @@ DoCopyFolder:
                                 OutputLocation += "\" & OutputJobSubfolder
                             End If
                         End If
-                        Dim changesDoc As New XDocument
-                        changesDoc = New XDocument(New XDeclaration("1.0", Nothing, Nothing))
+                        Dim jobDoc As New XDocument(New XDeclaration("1.0", Nothing, Nothing))
 
                         ' JOB
-                        Dim xeJob As New XElement("GarbeRenJob")
+                        Dim xeJob As New XElement(DispatchTools.JobRootElemName)
                         xeJob.Add(New XAttribute("JobId", JobId))
                         xeJob.Add(New XAttribute("JobName", JobName))
                         xeJob.Add(New XAttribute("JobNumber", JobNumber))
@@ -584,9 +582,9 @@ DoCopyFolder:
                             Next
                         Next
                         xeJob.Add(xeProjectDetails)
-                        changesDoc.Add(xeJob)
+                        jobDoc.Add(xeJob)
                         ' Save overwrites; the file name is unique to this JobId.
-                        changesDoc.Save(fiJob.FullName)
+                        jobDoc.Save(fiJob.FullName)
                         DialogResult = True
                     Catch ex As Exception
                         MessageBox.Show(ex.Message, "GarbeRen", MessageBoxButton.OK, MessageBoxImage.Error)
