@@ -29,30 +29,30 @@ Partial Public Module DwgTools
         Dim allPropertyOpts As New List(Of PropertyOpt)
         Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
 
-            Dim ltr As LongTransaction = Nothing
+            Dim longTx As LongTransaction = Nothing
             If ltmId.IsNull = False Then
-                ltr = tr.GetObject(ltmId, OpenMode.ForRead)
+                longTx = tr.GetObject(ltmId, OpenMode.ForRead)
             End If
 
             If btr Is Nothing Then
                 btr = CType(tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForRead), BlockTableRecord)
             End If
 
-            For Each ent In btr
+            For Each entId In btr
                 ' Entities outside the current long transaction's work set are skipped.
-                If ltr IsNot Nothing AndAlso ltr.WorkSetHas(ent, False) = False Then
+                If longTx IsNot Nothing AndAlso longTx.WorkSetHas(entId, False) = False Then
                     Continue For
                 End If
 
-                Dim dbenty As Autodesk.AutoCAD.DatabaseServices.Entity = tr.GetObject(ent, OpenMode.ForRead)
-                If dbenty.IsErased Then Continue For
-                Dim xDictObjId As ObjectId = dbenty.ExtensionDictionary
+                Dim ent As Autodesk.AutoCAD.DatabaseServices.Entity = tr.GetObject(entId, OpenMode.ForRead)
+                If ent.IsErased Then Continue For
+                Dim xDictObjId As ObjectId = ent.ExtensionDictionary
                 If xDictObjId.IsNull = False Then
-                    Dim x As DBDictionary = tr.GetObject(dbenty.ExtensionDictionary, OpenMode.ForRead)
+                    Dim x As DBDictionary = tr.GetObject(ent.ExtensionDictionary, OpenMode.ForRead)
                     With x
                     If .Contains(GarbeRenDefaults.PropertyOptDictName) Then
                         Dim isError As Boolean = False
-                        Dim po As New PropertyOpt(dbenty)
+                        Dim po As New PropertyOpt(ent)
                         Dim pocV As New ObservableCollection(Of PropertyOptCond)
                         po.Conditions = pocV
                         Dim dictPropertyOptConditionId As ObjectId = x.GetAt(GarbeRenDefaults.PropertyOptDictName)

@@ -278,8 +278,6 @@ Partial Public Module DwgTools
         Dim entCollection As New DBObjectCollection
 
         '//  Layer Specifics
-        Dim layerRadius As Double = 9
-        Dim triLength As Double = Math.Cos(Math.PI / 4) * layerRadius
 
         Dim polyLine As New Polyline
         polyLine.AddVertexAt(0, New Point2d(-4, -4), 0, 0, 0)

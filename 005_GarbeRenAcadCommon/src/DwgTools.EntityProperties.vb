@@ -141,9 +141,9 @@ Partial Public Module DwgTools
                                     pm.AllowedObjectIdModels.Add(New ObjectIdModel(twsId, tWs.Name))
                                 Next
                             ElseIf TypeOf (o) Is Autodesk.Aec.Structural.DatabaseServices.MemberStyle Then
-                                Dim ms As Autodesk.Aec.Structural.DatabaseServices.MemberStyle = CType(o, Autodesk.Aec.Structural.DatabaseServices.MemberStyle)
-                                pm = New PropertyModel(pd.Name, ms.Name)
-                                pm.ValueAsObjectIdModel = New ObjectIdModel(val, ms.Name)
+                                Dim mbrStyle As Autodesk.Aec.Structural.DatabaseServices.MemberStyle = CType(o, Autodesk.Aec.Structural.DatabaseServices.MemberStyle)
+                                pm = New PropertyModel(pd.Name, mbrStyle.Name)
+                                pm.ValueAsObjectIdModel = New ObjectIdModel(val, mbrStyle.Name)
                                 Dim mss As New Autodesk.Aec.Structural.DatabaseServices.DictionaryMemberStyle(HostApplicationServices.WorkingDatabase)
                                 For Each tmsId As ObjectId In mss.Records
                                     Dim tMs As Autodesk.Aec.Structural.DatabaseServices.MemberStyle = CType(tx.GetObject(tmsId, OpenMode.ForRead), Autodesk.Aec.Structural.DatabaseServices.MemberStyle)

@@ -342,7 +342,6 @@ Partial Public Module DwgTools
 
         Using th1 As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
             Dim lt As LayerTable = th1.GetObject(HostApplicationServices.WorkingDatabase.LayerTableId, OpenMode.ForRead)
-            Dim _LTableID As New ObjectId
             ' The loop does not stop at a match. It returns True only when setting Clayer
             ' succeeded; a missing name or a failed set gives False.
             For Each LayerID As ObjectId In lt
@@ -457,7 +456,6 @@ Partial Public Module DwgTools
 
     Public Sub DeleteRoofLines(RoofLines As List(Of Entity))
         Using trans As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
-            Dim btr As BlockTableRecord = trans.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForRead)
 
             For Each ent As Entity In RoofLines
                 ' Each entity is opened for write in this transaction before Erase. All the

@@ -86,15 +86,15 @@ Partial Public Module DwgTools
             optlabel.CreateExtensionDictionary()
             Dim entDict As DBDictionary = CType(optTrans.GetObject(optlabel.ExtensionDictionary, OpenMode.ForWrite), DBDictionary)
             'CREATE SUBDICTIONARY AND ADD TO entDict
-            Dim myFirstDictionary As New DBDictionary
+            Dim titleDict As New DBDictionary
             ' Hard treatment makes the dictionary's entries count as hard references.
-            myFirstDictionary.TreatElementsAsHard = True
+            titleDict.TreatElementsAsHard = True
             ' The same key names both the subdictionary and the xrecord inside it. DelPolyOptTitle
             ' reads both levels with this key.
-            entDict.SetAt(GarbeRenDefaults.PolyOptionTitleDictName, myFirstDictionary)
-            optTrans.AddNewlyCreatedDBObject(myFirstDictionary, True)
+            entDict.SetAt(GarbeRenDefaults.PolyOptionTitleDictName, titleDict)
+            optTrans.AddNewlyCreatedDBObject(titleDict, True)
 
-            optTrans.GetObject(myFirstDictionary.ObjectId, OpenMode.ForWrite)
+            optTrans.GetObject(titleDict.ObjectId, OpenMode.ForWrite)
             ' Now add an xrecord to the first dictionary.
             Dim optXRecord As New Xrecord
             ' Add the data to the Result Buffer
@@ -103,7 +103,7 @@ Partial Public Module DwgTools
             ' Set the Rbuf for our xrecord
             optXRecord.Data = optRB
             ' Add the Xrecord to the dictionary
-            myFirstDictionary.SetAt(GarbeRenDefaults.PolyOptionTitleDictName, optXRecord)
+            titleDict.SetAt(GarbeRenDefaults.PolyOptionTitleDictName, optXRecord)
             optTrans.AddNewlyCreatedDBObject(optXRecord, True)
 
             'COMMIT CHANGES TO DB
@@ -120,8 +120,8 @@ Partial Public Module DwgTools
             Dim modelSpace As BlockTableRecord = tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite)
             'CYCLE THROUGH ALL OBJECTS IN MODELSPACE THAT CARRY AN EXTENSION DICTIONARY
             Dim allObjects = (From id As ObjectId In modelSpace Where Not tr.GetObject(id, OpenMode.ForRead).ExtensionDictionary.IsNull).ToList()
-            For Each ent As ObjectId In allObjects
-                Dim obj As DBObject = tr.GetObject(ent, OpenMode.ForRead)
+            For Each objId As ObjectId In allObjects
+                Dim obj As DBObject = tr.GetObject(objId, OpenMode.ForRead)
                 Dim objDict As DBDictionary
                 objDict = tr.GetObject(obj.ExtensionDictionary, OpenMode.ForRead)
                 If objDict.Contains(GarbeRenDefaults.PolyOptionTitleDictName) Then
@@ -132,7 +132,7 @@ Partial Public Module DwgTools
                     ' Reads only the first value. An xrecord with no data would throw here.
                     Dim rvalue As ObjectId = rOptEntityX.Data.AsArray().ElementAt(0).Value
                     If rvalue.Equals(pl.ObjectId) Then
-                        tr.GetObject(ent, OpenMode.ForWrite)
+                        tr.GetObject(objId, OpenMode.ForWrite)
                         obj.Erase()
                         ' Stops at the first match, so at most one label per polyline is removed
                         ' on each call.

@@ -60,21 +60,21 @@ Partial Public Module DwgTools
     Public Sub ResetSectionVectors()
 
         Using trx = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
-            Dim selectionSet As BlockTableRecord
+            Dim currentSpace As BlockTableRecord
 
 
             ' Works on the current space, not just model space.
-            selectionSet = trx.GetObject(HostApplicationServices.WorkingDatabase.CurrentSpaceId, OpenMode.ForWrite)
+            currentSpace = trx.GetObject(HostApplicationServices.WorkingDatabase.CurrentSpaceId, OpenMode.ForWrite)
 
-            For Each ent In selectionSet
+            For Each id In currentSpace
                 ' If an entity fails to open for write or to update, it is skipped and the loop
                 ' goes on to the rest.
                 Try
-                    Dim ent0 = trx.GetObject(ent, OpenMode.ForWrite)
+                    Dim obj = trx.GetObject(id, OpenMode.ForWrite)
 
-                    If TypeOf ent0 Is Section2d Then
+                    If TypeOf obj Is Section2d Then
 
-                        Dim section As Section2d = CType(ent0, Section2d)
+                        Dim section As Section2d = CType(obj, Section2d)
                         Dim sv As Vector3d = section.Normal
 
                         ' Only Z is negated and X and Y are kept. (0.6,0,0.8) becomes
@@ -100,8 +100,7 @@ Partial Public Module DwgTools
         ' An invalid id yields an empty LayerModel, never Nothing.
         If oid.IsValid Then
             Using trx = db.TransactionManager.StartTransaction()
-                Dim layerTbl = DirectCast(trx.GetObject(db.LayerTableId, OpenMode.ForRead), LayerTable),
-                    ltr = DirectCast(trx.GetObject(oid, OpenMode.ForRead), LayerTableRecord),
+                Dim ltr = DirectCast(trx.GetObject(oid, OpenMode.ForRead), LayerTableRecord),
                     ltyr = CType(trx.GetObject(ltr.LinetypeObjectId, OpenMode.ForRead),
                                 LinetypeTableRecord)
                 GetLayerModel =
@@ -117,7 +116,6 @@ Partial Public Module DwgTools
     Public Function GetLayer(ByVal oid As ObjectId) As LayerTableRecord
         If oid.IsValid Then
             Using trx = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
-                Dim layerTbl As LayerTable = CType(trx.GetObject(HostApplicationServices.WorkingDatabase.LayerTableId, OpenMode.ForRead), LayerTable)
                 Dim layerTr As LayerTableRecord = CType(trx.GetObject(oid, OpenMode.ForRead), LayerTableRecord)
                 Return layerTr
 
@@ -134,7 +132,6 @@ Partial Public Module DwgTools
     Public Sub ZoomPolyOpt(po As PolyOpt)
         Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
-        Dim ed As Editor = doc.Editor
         Dim idCol = New ObjectIdCollection
 
         Using trx = db.TransactionManager.StartTransaction

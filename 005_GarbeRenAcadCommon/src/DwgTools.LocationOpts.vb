@@ -30,15 +30,15 @@ Partial Public Module DwgTools
         End If
 
         ' This is a null id when no checkout is active, and then every entity is listed.
-        Dim WorkingSet As ObjectId = Application.LongTransactionManager.CurrentLongTransactionFor(Application.DocumentManager.MdiActiveDocument)
+        Dim longTxId As ObjectId = Application.LongTransactionManager.CurrentLongTransactionFor(Application.DocumentManager.MdiActiveDocument)
         Dim opts As New List(Of LocationOpt)
 
         ' Read-only, so the transaction is never committed.
         Using tx As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
 
             Dim LongTx As LongTransaction = Nothing
-            If Not WorkingSet.IsNull Then
-                LongTx = CType(tx.GetObject(WorkingSet, OpenMode.ForRead), LongTransaction)
+            If Not longTxId.IsNull Then
+                LongTx = CType(tx.GetObject(longTxId, OpenMode.ForRead), LongTransaction)
             End If
 
             If btr Is Nothing Then
@@ -238,35 +238,35 @@ Partial Public Module DwgTools
                 tx.AddNewlyCreatedDBObject(ptDict, True)
                 tx.GetObject(ptDict.ObjectId, OpenMode.ForWrite)
 
-                Dim xSpace As New Xrecord
-                Dim rbSpace As New ResultBuffer(
+                Dim commonXrec As New Xrecord
+                Dim commonRb As New ResultBuffer(
                      New TypedValue(290, opt.Delete)
                 )
-                xSpace.Data = rbSpace
-                ptDict.SetAt(GarbeRenDefaults.LocationOptCommonXrecName, xSpace)
-                tx.AddNewlyCreatedDBObject(xSpace, True)
+                commonXrec.Data = commonRb
+                ptDict.SetAt(GarbeRenDefaults.LocationOptCommonXrecName, commonXrec)
+                tx.AddNewlyCreatedDBObject(commonXrec, True)
 
                 ' Numbering starts at 1 and has no gaps, matching the read loop that uses
                 ' Count - 1.
                 Dim count As Integer = 1
-                For Each data As LocationOptCond In opt.Conditions
+                For Each cond As LocationOptCond In opt.Conditions
                     'get validated lines and arcs
-                    Dim rb As New ResultBuffer
-                    Dim xData As New Xrecord
+                    Dim rb As ResultBuffer
+                    Dim condXrec As New Xrecord
 
                     ' A condition whose origin or destination handle does not resolve keeps its
                     ' rule with a null id there, which the readers pass over (the solve then
                     ' leaves the object where it is); every record keeps the rule at 0.
                         rb = New ResultBuffer(
-                            New TypedValue(1, data.Rule),
-                            New TypedValue(330, GetObjectIdByHandle(data.OriginHandle)),
-                            New TypedValue(330, GetObjectIdByHandle(data.DestinationHandle))
+                            New TypedValue(1, cond.Rule),
+                            New TypedValue(330, GetObjectIdByHandle(cond.OriginHandle)),
+                            New TypedValue(330, GetObjectIdByHandle(cond.DestinationHandle))
                             )
 
-                    xData.Data = rb
+                    condXrec.Data = rb
 
-                    ptDict.SetAt(GarbeRenDefaults.LocationOptConditionXrecName & count, xData)
-                    tx.AddNewlyCreatedDBObject(xData, True)
+                    ptDict.SetAt(GarbeRenDefaults.LocationOptConditionXrecName & count, condXrec)
+                    tx.AddNewlyCreatedDBObject(condXrec, True)
 
                     count += 1
                 Next

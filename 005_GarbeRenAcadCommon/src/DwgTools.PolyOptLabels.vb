@@ -174,13 +174,10 @@ Partial Public Module DwgTools
                     tr.AddNewlyCreatedDBObject(dict, True)
 
                     'add label text
-                    Dim rule As String = cond.Rule
                     Dim hl As MText = New MText()
                     hl.LayerId = LabelLayerId
                     hl.TextStyleId = GetTextStyleId("Standard")
 
-                    Dim midpoint As Point3d = New Point3d((lnptrn.StartPoint.X + lnptrn.EndPoint.X) / 2,
-                        (lnptrn.StartPoint.Y + lnptrn.EndPoint.Y) / 2, 0)
 
                     ' labelLocation lies on the arc and MiddleCenter centers the text on it. The
                     ' background mask set below blanks the arc under the text.
@@ -208,7 +205,7 @@ Partial Public Module DwgTools
                     hl.UseBackgroundColor = True
 
                     ' Rotate the Text
-                    Dim thetaRad As Double = lnTest.Angle
+                    Dim thetaRad As Double
                     ' Converting to Integer rounds, so rotation snaps to whole degrees. Chords
                     ' pointing between 91 and 270 degrees are turned half a turn so the text never
                     ' reads upside down; for example, 200 becomes 380, which is the same as 20.
@@ -444,13 +441,10 @@ Partial Public Module DwgTools
                     tr.AddNewlyCreatedDBObject(dict, True)
 
                     'add label text
-                    Dim rule As String = cond.Rule
                     Dim hl As MText = New MText()
                     hl.LayerId = LabelLayerId
                     hl.TextStyleId = GetTextStyleId("Standard")
 
-                    Dim midpoint As Point3d = New Point3d((lnptrn.StartPoint.X + lnptrn.EndPoint.X) / 2,
-                        (lnptrn.StartPoint.Y + lnptrn.EndPoint.Y) / 2, 0)
 
                     hl.Location = labelLocation
 
@@ -470,7 +464,7 @@ Partial Public Module DwgTools
                     hl.UseBackgroundColor = True
 
                     ' Rotate the Text
-                    Dim thetaRad As Double = lnTest.Angle
+                    Dim thetaRad As Double
                     Dim thetaDeg As Integer = CType(lnTest.Angle * 180 / Math.PI, Integer)
                     If thetaDeg > 90 And thetaDeg <= 270 Then
                         thetaDeg = thetaDeg + 180

@@ -25,18 +25,18 @@ Partial Public Module DwgTools
             Using tr = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
                 Dim id As ObjectId = pl.ExtensionDictionary
                 If Not id.IsNull Then
-                    Dim ed As DBDictionary = tr.GetObject(pl.ExtensionDictionary, OpenMode.ForRead)
-                    If ed.Contains(GarbeRenDefaults.PolyOptDictName) Then
+                    Dim extDict As DBDictionary = tr.GetObject(pl.ExtensionDictionary, OpenMode.ForRead)
+                    If extDict.Contains(GarbeRenDefaults.PolyOptDictName) Then
                         Dim cd As ObservableCollection(Of Models.PolyOptCond) = New ObservableCollection(Of Models.PolyOptCond)
                         rtnVal.Conditions = cd
-                        Dim plsoId As ObjectId = ed.GetAt(GarbeRenDefaults.PolyOptDictName)
+                        Dim plsoId As ObjectId = extDict.GetAt(GarbeRenDefaults.PolyOptDictName)
                         Dim pd As DBDictionary = tr.GetObject(plsoId, OpenMode.ForRead)
                         ' Condition records are numbered from 1 and the dictionary also holds the
                         ' common record, so Count - 1 is the number of conditions.
                         For pp = 1 To pd.Count - 1
                             Dim oc As New Models.PolyOptCond(rtnVal, "")
-                            Dim xxx = pd.GetAt(GarbeRenDefaults.PolyOptConditionXrecName & pp)
-                            Dim xrc As Xrecord = tr.GetObject(xxx, OpenMode.ForRead)
+                            Dim condXrecId = pd.GetAt(GarbeRenDefaults.PolyOptConditionXrecName & pp)
+                            Dim xrc As Xrecord = tr.GetObject(condXrecId, OpenMode.ForRead)
                             oc.Rule = xrc.Data.AsArray.ElementAt(0).Value
                             cd.Add(oc)
                             ' Conditions saved without both linked objects hold only the rule, so
@@ -67,10 +67,9 @@ Partial Public Module DwgTools
                         Next
                         ' This runs after the loop, so a failure in a condition record leaves
                         ' Stretch at its default.
-                        Dim xx = pd.GetAt(GarbeRenDefaults.PolyOptCommonXrecName)
-                        Dim oh As Xrecord = tr.GetObject(xx, OpenMode.ForRead)
-                        Dim th As TypedValue = oh.Data.AsArray.ElementAt(0)
-                        rtnVal.Stretch = th.Value
+                        Dim commonXrecId = pd.GetAt(GarbeRenDefaults.PolyOptCommonXrecName)
+                        Dim commonXrec As Xrecord = tr.GetObject(commonXrecId, OpenMode.ForRead)
+                        rtnVal.Stretch = commonXrec.Data.AsArray.ElementAt(0).Value
                     End If
                 End If
             End Using
@@ -85,31 +84,31 @@ Partial Public Module DwgTools
     Public Function SavePolyOpt(pl As Polyline, po As Models.PolyOpt) As Boolean
 
         Try
-            Using bt = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
+            Using tr = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
 
                 ' The polyline must be open for write before its extension dictionary can be
                 ' created.
                 If pl.ExtensionDictionary.IsNull Then
-                    bt.GetObject(pl.ObjectId, OpenMode.ForWrite)
+                    tr.GetObject(pl.ObjectId, OpenMode.ForWrite)
                     pl.CreateExtensionDictionary()
                 End If
 
-                Dim ed As DBDictionary = bt.GetObject(pl.ExtensionDictionary, OpenMode.ForWrite)
+                Dim extDict As DBDictionary = tr.GetObject(pl.ExtensionDictionary, OpenMode.ForWrite)
 
                 ' The whole options dictionary is rebuilt, so condition records from an earlier
                 ' save with more conditions do not linger.
-                If ed.Contains(GarbeRenDefaults.PolyOptDictName) Then
-                    Dim oldDictId As ObjectId = ed.GetAt(GarbeRenDefaults.PolyOptDictName)
-                    ed.Remove(oldDictId)
-                    bt.GetObject(oldDictId, OpenMode.ForWrite).Erase()
+                If extDict.Contains(GarbeRenDefaults.PolyOptDictName) Then
+                    Dim oldDictId As ObjectId = extDict.GetAt(GarbeRenDefaults.PolyOptDictName)
+                    extDict.Remove(oldDictId)
+                    tr.GetObject(oldDictId, OpenMode.ForWrite).Erase()
                 End If
 
                 Dim cpd As New DBDictionary
                 ' Entries are owned as hard references by this dictionary.
                 cpd.TreatElementsAsHard = True
-                ed.SetAt(GarbeRenDefaults.PolyOptDictName, cpd)
-                bt.AddNewlyCreatedDBObject(cpd, True)
-                bt.GetObject(cpd.ObjectId, OpenMode.ForWrite)
+                extDict.SetAt(GarbeRenDefaults.PolyOptDictName, cpd)
+                tr.AddNewlyCreatedDBObject(cpd, True)
+                tr.GetObject(cpd.ObjectId, OpenMode.ForWrite)
 
                 Dim xr As New Xrecord
                 ' Code 290 stores the stretch flag as a boolean.
@@ -118,12 +117,12 @@ Partial Public Module DwgTools
                                         })
                 xr.Data = rbC
                 cpd.SetAt(GarbeRenDefaults.PolyOptCommonXrecName, xr)
-                bt.AddNewlyCreatedDBObject(xr, True)
+                tr.AddNewlyCreatedDBObject(xr, True)
 
                 Dim cnt As Integer = 1
                 ' An empty collection writes only the common record.
                 For Each cond In po.Conditions
-                    Dim rb As New ResultBuffer
+                    Dim rb As ResultBuffer
                     Dim xrec As New Xrecord
                     ' Links are saved only when both handles resolve; otherwise only the rule is
                     ' kept and both links are dropped.
@@ -141,11 +140,11 @@ Partial Public Module DwgTools
                     xrec.Data = rb
                     ' Names count up from 1, matching the numbering the reader expects.
                     cpd.SetAt(GarbeRenDefaults.PolyOptConditionXrecName & cnt, xrec)
-                    bt.AddNewlyCreatedDBObject(xrec, True)
+                    tr.AddNewlyCreatedDBObject(xrec, True)
                     cnt += 1
                 Next
 
-                bt.Commit()
+                tr.Commit()
 
             End Using
 
@@ -163,29 +162,29 @@ Partial Public Module DwgTools
         Dim ltID As ObjectId = Autodesk.AutoCAD.ApplicationServices.Core.Application.LongTransactionManager.CurrentLongTransactionFor(doc)
         Dim rtnVal As New List(Of Polyline)
 
-        Using bt = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
+        Using tr = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
 
-            Dim ltr As LongTransaction = Nothing
+            Dim longTx As LongTransaction = Nothing
 
             ' During a long transaction, only entities in its work set are considered.
             If Not ltID.IsNull Then
-                ltr = bt.GetObject(ltID, OpenMode.ForRead)
+                longTx = tr.GetObject(ltID, OpenMode.ForRead)
             End If
 
-            Dim btr As BlockTableRecord = bt.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForRead)
+            Dim btr As BlockTableRecord = tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForRead)
             Using btrEnum = btr.GetEnumerator
                 Do While btrEnum.MoveNext
                     Dim oId As ObjectId = btrEnum.Current
-                    If ltr IsNot Nothing AndAlso Not ltr.WorkSetHas(oId, False) Then Continue Do
+                    If longTx IsNot Nothing AndAlso Not longTx.WorkSetHas(oId, False) Then Continue Do
                     ' This matches Polyline and any class derived from it.
                     If oId.ObjectClass.IsDerivedFrom(RXObject.GetClass(GetType(Polyline))) Then
 
-                        Dim pl As Polyline = bt.GetObject(oId, OpenMode.ForRead)
+                        Dim pl As Polyline = tr.GetObject(oId, OpenMode.ForRead)
 
                         If Not pl.ExtensionDictionary.IsNull Then
-                            Dim ed As DBDictionary = bt.GetObject(pl.ExtensionDictionary, OpenMode.ForRead)
+                            Dim extDict As DBDictionary = tr.GetObject(pl.ExtensionDictionary, OpenMode.ForRead)
                             ' The entry only needs to exist; its contents are not read.
-                            If ed.Contains(GarbeRenDefaults.DontMirrorDictName) Then
+                            If extDict.Contains(GarbeRenDefaults.DontMirrorDictName) Then
                                 rtnVal.Add(pl)
                             End If
                         End If
@@ -195,7 +194,7 @@ Partial Public Module DwgTools
                 Loop
             End Using
 
-            bt.Commit()
+            tr.Commit()
 
         End Using
 

@@ -33,10 +33,10 @@ Partial Public Module DwgTools
         End If
         Dim ps As ProjectSettings = GarbeRenXml.GetProjectSettings(ProjectSettingsXML)
 
-        Dim ObjId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
+        Dim LabelLayerId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
         ' The label layer is created on first use, so the labels always have a layer to go on.
-        If Not ObjId.IsValid Then
-            ObjId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
+        If Not LabelLayerId.IsValid Then
+            LabelLayerId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
         End If
 
         'get all objects with a garberen~propertyopponent xrecord (pop) with an inplace label
@@ -66,7 +66,7 @@ Partial Public Module DwgTools
         Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
             Dim ms As BlockTableRecord = _
                 DirectCast(tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite), BlockTableRecord)
-            AddPropertyOptLabels(AllPops, ms, tr, ObjId, ps)
+            AddPropertyOptLabels(AllPops, ms, tr, LabelLayerId, ps)
             tr.Commit()
         End Using
 
@@ -111,9 +111,9 @@ Partial Public Module DwgTools
         End If
         Dim ps As ProjectSettings = GarbeRenXml.GetProjectSettings(ProjectSettingsXML)
 
-        Dim ObjId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
-        If Not ObjId.IsValid Then
-            ObjId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
+        Dim LabelLayerId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
+        If Not LabelLayerId.IsValid Then
+            LabelLayerId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
         End If
 
         ' Every property option label is removed first, not only the ones for these options. Only
@@ -123,7 +123,7 @@ Partial Public Module DwgTools
         Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
             Dim ms As BlockTableRecord = _
                 DirectCast(tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite), BlockTableRecord)
-            AddPropertyOptLabels(PropertyOpts, ms, tr, ObjId, ps)
+            AddPropertyOptLabels(PropertyOpts, ms, tr, LabelLayerId, ps)
             tr.Commit()
         End Using
     End Sub
@@ -168,9 +168,9 @@ Partial Public Module DwgTools
 
         Using New WaitCursor
 
-            Dim ObjId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
-            If Not ObjId.IsValid Then
-                ObjId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
+            Dim LabelLayerId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
+            If Not LabelLayerId.IsValid Then
+                LabelLayerId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
             End If
 
             Dim AllLops As List(Of LocationOpt) = GetAllLocationOpt(Nothing, ErrorsOnly)
@@ -179,7 +179,7 @@ Partial Public Module DwgTools
                 Dim ms As BlockTableRecord = _
                     DirectCast(tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite), BlockTableRecord)
                 For Each opt As LocationOpt In AllLops
-                    AddLocationOptLabel(opt, ms, tr, ObjId)
+                    AddLocationOptLabel(opt, ms, tr, LabelLayerId)
                 Next
                 tr.Commit()
             End Using
@@ -194,9 +194,9 @@ Partial Public Module DwgTools
     ''' </summary>
     Public Sub RefreshLocationOptLabel(ByVal opt As LocationOpt)
 
-        Dim ObjId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
-        If Not ObjId.IsValid Then
-            ObjId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
+        Dim LabelLayerId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
+        If Not LabelLayerId.IsValid Then
+            LabelLayerId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
         End If
 
         Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
@@ -210,7 +210,7 @@ Partial Public Module DwgTools
                 DirectCast(tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(db), OpenMode.ForWrite), BlockTableRecord)
 
             Try
-                AddLocationOptLabel(opt, ms, tr, ObjId)
+                AddLocationOptLabel(opt, ms, tr, LabelLayerId)
             Catch ex As Autodesk.AutoCAD.Runtime.Exception
 
             End Try
@@ -365,7 +365,6 @@ Partial Public Module DwgTools
                             End If
 
                             'Draw the line
-                            Dim ln As New Line(P1, P3)
 
                             'Draw the Arc
                             Dim ar As New Arc(ar1.Center, ar1.Radius, arcStartAngle, arcEndAngle)
@@ -383,13 +382,11 @@ Partial Public Module DwgTools
                             dict.SetAt(GarbeRenDefaults.LocationOptionLabelDictName, xDict1)
                             tr.AddNewlyCreatedDBObject(xDict1, True)
 
-                            Dim LocationRule As String = cond.Rule
 
                             Dim mt1 As New MText()
                             mt1.LayerId = LabelLayerId
                             mt1.TextStyleId = GetTextStyleId("Standard")
                             'arc halfway point
-                            Dim pm As New Point3d((ln.StartPoint.X + ln.EndPoint.X) / 2, (ln.StartPoint.Y + ln.EndPoint.Y) / 2, 0)
                             ' P3 lies on the arc itself, so a middle-centre attachment centres the
                             ' text on the arc. The background fill then blanks out the piece of
                             ' arc under the label.
@@ -409,7 +406,7 @@ Partial Public Module DwgTools
                             mt1.BackgroundFill = True
                             mt1.UseBackgroundColor = True
 
-                            Dim theta As Double = line1.Angle
+                            Dim theta As Double
                             Dim iDeg As Integer = CInt(line1.Angle * 180 / Math.PI)
                             ' Rounds the chord to whole degrees and turns text facing into (90,
                             ' 270] by half a turn so it never reads upside down. For example, 200
@@ -445,9 +442,9 @@ Partial Public Module DwgTools
 
         Using New WaitCursor
 
-            Dim ObjId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
-            If Not ObjId.IsValid Then
-                ObjId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
+            Dim LabelLayerId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionLabelLayerName)
+            If Not LabelLayerId.IsValid Then
+                LabelLayerId = CreateLayer(GarbeRenDefaults.OptionLabelLayerName, GarbeRenDefaults.OptionLabelLayerColor.ColorIndex, "", False)
             End If
 
             Dim TitleLayerId As ObjectId = GetLayerId(HostApplicationServices.WorkingDatabase, GarbeRenDefaults.OptionTitleLayerName)
@@ -470,7 +467,7 @@ Partial Public Module DwgTools
                 Dim ms As BlockTableRecord = _
                     DirectCast(tr.GetObject(SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite), BlockTableRecord)
                 For Each opt As PolyOpt In AllPops
-                    AddPolyOptLabel(opt, ms, tr, ObjId, TitleLayerId)
+                    AddPolyOptLabel(opt, ms, tr, LabelLayerId, TitleLayerId)
                 Next
                 tr.Commit()
             End Using

@@ -40,12 +40,12 @@ Partial Public Module DwgTools
                         po.Conditions = New ObservableCollection(Of PropertyOptCond)
                         Dim xrecDictID As ObjectId = ext.GetAt(PropertyOptDictName)
                         Dim optDict As DBDictionary = tr.GetObject(xrecDictID, OpenMode.ForRead)
-                        Dim i As Integer = optDict.Count
+                        Dim count As Integer = optDict.Count
                         ' Keys are looked up by number from 1 to Count, so they must run
                         ' without gaps, as SavePropertyOpt writes them. If a key is missing,
                         ' GetAt throws, and the outer Catch ends the loop with only the
                         ' records read so far.
-                        For n As Integer = 1 To i
+                        For n As Integer = 1 To count
                             Dim poc As New PropertyOptCond(po, "")
 
 
@@ -75,9 +75,9 @@ Partial Public Module DwgTools
                                     ' A referenced object of any type not listed here also
                                     ' leaves OptValue and OptValueAsObjectIdModel unset.
                                     If TypeOf obj Is BlockTableRecord Then
-                                        Dim bt As BlockTableRecord = obj
-                                        poc.OptValue = bt.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, bt.Name)
+                                        Dim btr As BlockTableRecord = obj
+                                        poc.OptValue = btr.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, btr.Name)
 
                                     ElseIf TypeOf obj Is LinetypeTableRecord Then
                                         Dim lt As LinetypeTableRecord = obj
@@ -90,69 +90,69 @@ Partial Public Module DwgTools
                                         poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, lay.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Arch.DatabaseServices.WallStyle Then
-                                        Dim ents As Autodesk.Aec.Arch.DatabaseServices.WallStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Arch.DatabaseServices.WallStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Arch.DatabaseServices.WindowStyle Then
-                                        Dim ents As Autodesk.Aec.Arch.DatabaseServices.WindowStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Arch.DatabaseServices.WindowStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Arch.DatabaseServices.DoorStyle Then
-                                        Dim ents As Autodesk.Aec.Arch.DatabaseServices.DoorStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Arch.DatabaseServices.DoorStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Arch.DatabaseServices.WindowAssemblyStyle Then
-                                        Dim ents As Autodesk.Aec.Arch.DatabaseServices.WindowAssemblyStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Arch.DatabaseServices.WindowAssemblyStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Structural.DatabaseServices.MemberStyle Then
-                                        Dim ents As Autodesk.Aec.Structural.DatabaseServices.MemberStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Structural.DatabaseServices.MemberStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Arch.DatabaseServices.SlabStyle Then
-                                        Dim ents As Autodesk.Aec.Arch.DatabaseServices.SlabStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Arch.DatabaseServices.SlabStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Arch.DatabaseServices.RoofSlabStyle Then
-                                        Dim ents As Autodesk.Aec.Arch.DatabaseServices.RoofSlabStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Arch.DatabaseServices.RoofSlabStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.DatabaseServices.MultiViewBlockDefinition Then
-                                        Dim ents As Autodesk.Aec.DatabaseServices.MultiViewBlockDefinition = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.DatabaseServices.MultiViewBlockDefinition = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Arch.DatabaseServices.StairStyle Then
-                                        Dim ents As Autodesk.Aec.Arch.DatabaseServices.StairStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Arch.DatabaseServices.StairStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Arch.DatabaseServices.RailingStyle Then
-                                        Dim ents As Autodesk.Aec.Arch.DatabaseServices.RailingStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Arch.DatabaseServices.RailingStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.DatabaseServices.Section2dStyle Then
-                                        Dim ents As Autodesk.Aec.DatabaseServices.Section2dStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.DatabaseServices.Section2dStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.Arch.DatabaseServices.SpaceStyle Then
-                                        Dim ents As Autodesk.Aec.Arch.DatabaseServices.SpaceStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.Arch.DatabaseServices.SpaceStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     ElseIf TypeOf obj Is Autodesk.Aec.DatabaseServices.MassElementStyle Then
-                                        Dim ents As Autodesk.Aec.DatabaseServices.MassElementStyle = obj
-                                        poc.OptValue = ents.Name
-                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, ents.Name)
+                                        Dim style As Autodesk.Aec.DatabaseServices.MassElementStyle = obj
+                                        poc.OptValue = style.Name
+                                        poc.OptValueAsObjectIdModel = New ObjectIdModel(oid2, style.Name)
 
                                     End If
 
@@ -215,13 +215,13 @@ Partial Public Module DwgTools
 
                 End If
 
-                Dim ed As DBDictionary = tr.GetObject(ent.ExtensionDictionary, OpenMode.ForWrite)
+                Dim extDict As DBDictionary = tr.GetObject(ent.ExtensionDictionary, OpenMode.ForWrite)
 
                 ' The whole condition dictionary is dropped and rebuilt. This ensures no old
                 ' numbered record survives when fewer conditions are saved.
-                If ed.Contains(PropertyOptDictName) Then
-                    Dim oldDictId As ObjectId = ed.GetAt(PropertyOptDictName)
-                    ed.Remove(oldDictId)
+                If extDict.Contains(PropertyOptDictName) Then
+                    Dim oldDictId As ObjectId = extDict.GetAt(PropertyOptDictName)
+                    extDict.Remove(oldDictId)
                     tr.GetObject(oldDictId, OpenMode.ForWrite).Erase()
                 End If
 
@@ -229,7 +229,7 @@ Partial Public Module DwgTools
                 ' Entries are owned by hard reference, so they stay with the dictionary when
                 ' it is cloned or purged.
                 pod.TreatElementsAsHard = True
-                ed.SetAt(PropertyOptDictName, pod)
+                extDict.SetAt(PropertyOptDictName, pod)
                 tr.AddNewlyCreatedDBObject(pod, True)
                 tr.GetObject(pod.ObjectId, OpenMode.ForWrite)
 
@@ -237,7 +237,7 @@ Partial Public Module DwgTools
                 Dim i As Integer = 1
                 For Each pc As PropertyOptCond In po.Conditions
 
-                    Dim resBuf As New ResultBuffer
+                    Dim resBuf As ResultBuffer
                     Dim xrec As New Xrecord
                     If pc.SelProperty.IsObjectId Then
                         ' All three layouts fill the same seven slots, so the flags always sit

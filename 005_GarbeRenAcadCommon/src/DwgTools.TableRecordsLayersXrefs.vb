@@ -85,7 +85,6 @@ Partial Public Module DwgTools
         If oid.IsValid = False Then Return Nothing
         Dim DimStyle As Models.DimStyleModel = Nothing
         Using tr As Transaction = db.TransactionManager.StartTransaction
-            Dim dst As DimStyleTable = DirectCast(tr.GetObject(db.DimStyleTableId, OpenMode.ForRead), DimStyleTable)
             Dim dsr As DimStyleTableRecord = DirectCast(tr.GetObject(oid, OpenMode.ForRead), DimStyleTableRecord)
             DimStyle = New Models.DimStyleModel With {.Name = dsr.Name}
         End Using
@@ -96,8 +95,8 @@ Partial Public Module DwgTools
         Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
             Dim tst As TextStyleTable = DirectCast(tr.GetObject(HostApplicationServices.WorkingDatabase.TextStyleTableId, OpenMode.ForRead), TextStyleTable)
             For Each tsId As ObjectId In tst
-                Dim dsr As TextStyleTableRecord = DirectCast(tr.GetObject(tsId, OpenMode.ForRead), TextStyleTableRecord)
-                If dsr.Name.Equals(TextStyleName) Then
+                Dim tsr As TextStyleTableRecord = DirectCast(tr.GetObject(tsId, OpenMode.ForRead), TextStyleTableRecord)
+                If tsr.Name.Equals(TextStyleName) Then
                     TextstyleId = tsId
                     Exit For
                 End If
@@ -110,17 +109,17 @@ Partial Public Module DwgTools
     ''' is absent.
     ''' </summary>
     Public Function GetMleaderStyleId(MleaderStyleName As String) As ObjectId
-        Dim MtextstyleId As ObjectId
+        Dim mleaderStyleId As ObjectId
         Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
-            Dim doc1 As Autodesk.AutoCAD.DatabaseServices.DBDictionary = DirectCast(tr.GetObject(HostApplicationServices.WorkingDatabase.MLeaderStyleDictionaryId,
+            Dim mleaderStyleDict As Autodesk.AutoCAD.DatabaseServices.DBDictionary = DirectCast(tr.GetObject(HostApplicationServices.WorkingDatabase.MLeaderStyleDictionaryId,
                                                      OpenMode.ForRead), DBDictionary)
-            If (doc1.Contains(MleaderStyleName)) Then
-                MtextstyleId = doc1.GetAt(MleaderStyleName)
-                Return MtextstyleId
+            If (mleaderStyleDict.Contains(MleaderStyleName)) Then
+                mleaderStyleId = mleaderStyleDict.GetAt(MleaderStyleName)
+                Return mleaderStyleId
             End If
         End Using
 
-        Return MtextstyleId
+        Return mleaderStyleId
     End Function
     Public Function GetObjectIdByHandle(Handle As String) As ObjectId
         ' The handle is read as hexadecimal, so "1F" gives 31; text that is not hex throws here
@@ -298,8 +297,8 @@ Partial Public Module DwgTools
             For i As Integer = 1 To objXrefGraph.NumNodes - 1
                 Dim objXrefGraphnode As XrefGraphNode = objXrefGraph.GetXrefNode(i)
 
-                Dim ms As BlockTableRecord = tr.GetObject(objXrefGraphnode.BlockTableRecordId, OpenMode.ForRead)
-                Dim objIds As ObjectIdCollection = ms.GetBlockReferenceIds(True, True)
+                Dim xrefBtr As BlockTableRecord = tr.GetObject(objXrefGraphnode.BlockTableRecordId, OpenMode.ForRead)
+                Dim objIds As ObjectIdCollection = xrefBtr.GetBlockReferenceIds(True, True)
 
                 If objIds IsNot Nothing AndAlso objIds.Count > 0 Then
                     For Each oid As ObjectId In objIds
@@ -313,19 +312,19 @@ Partial Public Module DwgTools
                         If oldLayersDictId.IsNull Then
                             br.CreateExtensionDictionary()
                         End If
-                        Dim doc As DBDictionary = DirectCast(tr.GetObject(br.ExtensionDictionary, OpenMode.ForWrite),
+                        Dim extDict As DBDictionary = DirectCast(tr.GetObject(br.ExtensionDictionary, OpenMode.ForWrite),
                                                      DBDictionary)
                         ' Any earlier record is dropped, so only the most recent previous layer is
                         ' kept; a reference already on LayerId keeps its existing record.
-                        If currLayerId = LayerId AndAlso doc.Contains(GarbeRenDefaults.OldLayerDictName) Then Continue For
-                        If doc.Contains(GarbeRenDefaults.OldLayerDictName) Then
-                            doc.Remove(doc.GetAt(GarbeRenDefaults.OldLayerDictName))
+                        If currLayerId = LayerId AndAlso extDict.Contains(GarbeRenDefaults.OldLayerDictName) Then Continue For
+                        If extDict.Contains(GarbeRenDefaults.OldLayerDictName) Then
+                            extDict.Remove(extDict.GetAt(GarbeRenDefaults.OldLayerDictName))
                         End If
                         Dim dbd As New DBDictionary
                         dbd.TreatElementsAsHard = True
                         ' The new dictionary is added to its owner before the transaction takes it
                         ' over.
-                        doc.SetAt(GarbeRenDefaults.OldLayerDictName, dbd)
+                        extDict.SetAt(GarbeRenDefaults.OldLayerDictName, dbd)
                         tr.AddNewlyCreatedDBObject(dbd, True)
                         tr.GetObject(dbd.ObjectId, OpenMode.ForWrite)
 

@@ -53,26 +53,26 @@ Partial Public Module DwgTools
                 btr = trans.GetObject(AcDb.SymbolUtilityServices.GetBlockModelSpaceId(AcDb.HostApplicationServices.WorkingDatabase), AcDb.OpenMode.ForRead)
             End If
 
-            For Each octID As AcDb.ObjectId In btr
+            For Each entId As AcDb.ObjectId In btr
                 If longTransaction IsNot Nothing Then
-                    If Not longTransaction.WorkSetHas(octID, False) Then
+                    If Not longTransaction.WorkSetHas(entId, False) Then
                         Continue For
                     End If
                 End If
 
                 ' Every entry is cast to Entity, so the block table record must contain only
                 ' entities.
-                Dim oct = DirectCast(trans.GetObject(octID, AcDb.OpenMode.ForRead), AcDb.Entity)
+                Dim ent = DirectCast(trans.GetObject(entId, AcDb.OpenMode.ForRead), AcDb.Entity)
                 ' Erased entries can still appear when iterating the block table record, so
                 ' they are skipped.
-                If oct.IsErased Then
+                If ent.IsErased Then
                     Continue For
                 End If
 
-                If Not oct.ExtensionDictionary.IsNull Then
+                If Not ent.ExtensionDictionary.IsNull Then
 
                     'Get the dictionary of opts on this polyline
-                    Dim opts As AcDb.DBDictionary = DirectCast(trans.GetObject(oct.ExtensionDictionary, AcDb.OpenMode.ForRead), AcDb.DBDictionary)
+                    Dim opts As AcDb.DBDictionary = DirectCast(trans.GetObject(ent.ExtensionDictionary, AcDb.OpenMode.ForRead), AcDb.DBDictionary)
 
                     If opts.Contains(GarbeRenDefaults.TextOptDictName) Then
                         'Assume at this point there's ONE opt for one polyline
@@ -80,7 +80,7 @@ Partial Public Module DwgTools
                         ' A TextOpt is built for each entity that holds the text opt
                         ' dictionary. It is only added to the result if it ends up with
                         ' conditions.
-                        Dim output As New TextOpt(oct)
+                        Dim output As New TextOpt(ent)
                         output.Conditions = New System.Collections.ObjectModel.ObservableCollection(Of TextOptCond)
 
                         Dim innerDictID As AcDb.ObjectId = opts.GetAt(GarbeRenDefaults.TextOptDictName)
@@ -107,10 +107,10 @@ Partial Public Module DwgTools
 
                             If ErrorsOnly = True Then
                                 'Test for valid XML on 'my' qualifier if we are only looking for errors
-                                Dim muh As New OptRule(UserXml, cond.Rule)
+                                Dim condRule As New OptRule(UserXml, cond.Rule)
                                 ' A non-Nothing RulePart from ValidRule counts as a failed
                                 ' rule against the user's XML.
-                                Dim test As RulePart = muh.ValidRule(UserXml)
+                                Dim test As RulePart = condRule.ValidRule(UserXml)
                                 If test IsNot Nothing Then
                                     'If so, we mark this cond as TRUE for an error
                                     errorFound = True
@@ -245,14 +245,14 @@ Partial Public Module DwgTools
                 trans.GetObject(innerDict.ObjectId, AcDb.OpenMode.ForWrite)
                 ' Numbering starts at 1 to match the readers' loops.
                 Dim cnt As Integer = 1 'for the names of the Xrecords added
-                For Each i As TextOptCond In opt.Conditions
-                    Dim data As New AcDb.ResultBuffer
+                For Each cond As TextOptCond In opt.Conditions
+                    Dim data As AcDb.ResultBuffer
                     Dim itm As New AcDb.Xrecord
-                    data = New AcDb.ResultBuffer(New AcDb.TypedValue(CInt(AcDb.DxfCode.Text), i.Rule),
-                                                 New AcDb.TypedValue(CInt(AcDb.DxfCode.Text), i.Prefix),
-                                                 New AcDb.TypedValue(CInt(AcDb.DxfCode.Text), i.Text),
-                                                 New AcDb.TypedValue(CInt(AcDb.DxfCode.Text), i.Suffix),
-                                                 New AcDb.TypedValue(290, i.ReplaceText))
+                    data = New AcDb.ResultBuffer(New AcDb.TypedValue(CInt(AcDb.DxfCode.Text), cond.Rule),
+                                                 New AcDb.TypedValue(CInt(AcDb.DxfCode.Text), cond.Prefix),
+                                                 New AcDb.TypedValue(CInt(AcDb.DxfCode.Text), cond.Text),
+                                                 New AcDb.TypedValue(CInt(AcDb.DxfCode.Text), cond.Suffix),
+                                                 New AcDb.TypedValue(CInt(AcDb.DxfCode.Bool), cond.ReplaceText))
                     itm.Data = data
                     innerDict.SetAt(GarbeRenDefaults.TextOptConditionXrecName & cnt, itm)
                     trans.AddNewlyCreatedDBObject(itm, True)
@@ -301,17 +301,17 @@ Partial Public Module DwgTools
                 btr = trans.GetObject(AcDb.SymbolUtilityServices.GetBlockModelSpaceId(AcDb.HostApplicationServices.WorkingDatabase), AcDb.OpenMode.ForRead)
             End If
 
-            For Each btrid As AcDb.ObjectId In btr
+            For Each entId As AcDb.ObjectId In btr
                 If longTransaction IsNot Nothing Then
-                    If Not longTransaction.WorkSetHas(btrid, False) Then
+                    If Not longTransaction.WorkSetHas(entId, False) Then
                         Continue For
                     End If
                 End If
 
                 ' The class is checked on the ObjectId before opening, so non-polyline
                 ' entities are never opened.
-                If btrid.ObjectClass.IsDerivedFrom(AcRx.RXObject.GetClass(GetType(AcDb.Polyline))) Then
-                    Dim poly = DirectCast(trans.GetObject(btrid, AcDb.OpenMode.ForRead), AcDb.Polyline)
+                If entId.ObjectClass.IsDerivedFrom(AcRx.RXObject.GetClass(GetType(AcDb.Polyline))) Then
+                    Dim poly = DirectCast(trans.GetObject(entId, AcDb.OpenMode.ForRead), AcDb.Polyline)
 
                     If Not poly.ExtensionDictionary.IsNull Then
 
@@ -345,8 +345,8 @@ Partial Public Module DwgTools
 
                                 If ErrorsOnly = True Then
                                     'Test for valid XML on 'my' qualifier if we are only looking for errors
-                                    Dim muh As New OptRule(UserXml, cond.Rule)
-                                    Dim test As RulePart = muh.ValidRule(UserXml)
+                                    Dim condRule As New OptRule(UserXml, cond.Rule)
+                                    Dim test As RulePart = condRule.ValidRule(UserXml)
                                     If test IsNot Nothing Then
                                         'If so, we mark this cond as TRUE for an error
                                         errorFound = True
@@ -384,8 +384,7 @@ Partial Public Module DwgTools
                                 'Stretch is put on the polyopt xrec interestingly
                                 Dim commID As AcDb.ObjectId = innerDict.GetAt(GarbeRenDefaults.PolyOptCommonXrecName)
                                 Dim commXRec As AcDb.Xrecord = trans.GetObject(commID, AcDb.OpenMode.ForRead)
-                                Dim cd = commXRec.Data.AsArray.ElementAt(0)
-                                output.Stretch = cd.Value
+                                output.Stretch = commXRec.Data.AsArray.ElementAt(0).Value
 
                                 result.Add(output)
                             End If

@@ -117,9 +117,9 @@ Partial Public Module DwgTools
         Dim db As AcDb.Database = doc.Database
         Dim solveBlocks As List(Of SolveBlock) = New List(Of SolveBlock)
         Using trans As AcDb.Transaction = db.TransactionManager.StartTransaction
-            Dim btr As AcDb.BlockTable = _
+            Dim bt As AcDb.BlockTable = _
                 DirectCast(trans.GetObject(db.BlockTableId, AcDb.OpenMode.ForRead), AcDb.BlockTable)
-            For Each btrId As AcDb.ObjectId In btr
+            For Each btrId As AcDb.ObjectId In bt
                 Dim btrCheck As AcDb.BlockTableRecord = _
                     DirectCast(trans.GetObject(btrId, AcDb.OpenMode.ForRead), AcDb.BlockTableRecord)
                 ' Layouts, anonymous blocks and dynamic blocks are never offered as solve blocks.
@@ -153,8 +153,6 @@ Partial Public Module DwgTools
             Try
                 Dim db As AcDb.Database = sbs.Document.Database
                 Using trans As AcDb.Transaction = db.TransactionManager.StartTransaction
-                    Dim bt As AcDb.BlockTable = _
-                        DirectCast(trans.GetObject(db.BlockTableId, AcDb.OpenMode.ForRead), AcDb.BlockTable)
                     For Each sb As SolveBlock In sbs.SolveBlocks
                         Dim btr As AcDb.BlockTableRecord = _
                             DirectCast(trans.GetObject(sb.BlockTableRecord.ObjectId, AcDb.OpenMode.ForRead), AcDb.BlockTableRecord)
@@ -202,9 +200,9 @@ Partial Public Module DwgTools
         Using tx As AcDb.Transaction = AcDb.HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
             Dim ltable As AcDb.LayerTable = _
                 tx.GetObject(AcDb.HostApplicationServices.WorkingDatabase.LayerTableId, AcDb.OpenMode.ForRead)
-            For Each tr As AcDb.ObjectId In ltable
+            For Each layerId As AcDb.ObjectId In ltable
                 Dim ltr As AcDb.LayerTableRecord = _
-                    tx.GetObject(tr, AcDb.OpenMode.ForRead)
+                    tx.GetObject(layerId, AcDb.OpenMode.ForRead)
                 ' Layers from external references are skipped.
                 If ltr.IsDependent Then Continue For
                 Dim xdictId As AcDb.ObjectId = ltr.ExtensionDictionary
