@@ -52,7 +52,6 @@ Partial Public Class PolyOptCtrl
         Try
             Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
             Dim ed As Editor = doc.Editor
-            Dim db As Database = doc.Database
             ' The drawing takes over from this window for the pick, and the window comes back when
             ' the Using block ends.
             Using ed.StartUserInteraction(Window.GetWindow(Me))
@@ -66,8 +65,7 @@ Partial Public Class PolyOptCtrl
                 If datumLayerId.IsNull Then
                     datumLayerId = DwgTools.CreateLayer(GarbeRenDefaults.OptionDatumLayerName, GarbeRenDefaults.OptionDatumLayerColor.ColorIndex, "", False)
                 End If
-                Dim result As String = UserInput.AddOrSelectBlock(datumBlockId, datumLayerId)
-                Return result
+                Return UserInput.AddOrSelectBlock(datumBlockId, datumLayerId)
             End Using
         Catch ex As Exception
         End Try

@@ -138,10 +138,10 @@ Public Class SelObjectOpt
 
             ' The freed entities join the existing empty-Rule option if there is one. Otherwise a
             ' new empty option is created for them.
-            Dim obObjOptsNext As List(Of ObjectOpt) = ObjectOpts.Where(Function(ObjOpt) String.IsNullOrEmpty(ObjOpt.Rule)).ToList
+            Dim emptyRuleOpts As List(Of ObjectOpt) = ObjectOpts.Where(Function(ObjOpt) String.IsNullOrEmpty(ObjOpt.Rule)).ToList
             Dim newObjOpt As ObjectOpt
-            If obObjOptsNext.Count > 0 Then
-                newObjOpt = obObjOptsNext(0)
+            If emptyRuleOpts.Count > 0 Then
+                newObjOpt = emptyRuleOpts(0)
                 For Each ent In SelObjOpt.Ents
                     newObjOpt.Ents.Add(ent)
                 Next
@@ -190,7 +190,7 @@ Public Class SelObjectOpt
             Dim pso As New PromptStringOptions(vbLf & "Zoom...(Escape to return)")
             pso.AllowSpaces = False
 
-            Dim pr As PromptResult = ed.GetString(pso)
+            ed.GetString(pso)
         End Using
     End Sub
 

@@ -456,21 +456,21 @@ Partial Public Class Settings
     ''' </summary>
     Private Sub EditLayerOption()
         If Me.SelLayerOptionSetting Is Nothing OrElse Me.SelLayerOptionSetting.SelLayer Is Nothing Then Return
-        Dim lOpt = Me.SelLayerOptionSetting.SelLayer.LayerTableRecord
+        Dim ltr = Me.SelLayerOptionSetting.SelLayer.LayerTableRecord
         Dim eOpt As New EditLayerOpt
         eOpt.lspecFile = Me.lspecFile
         ' The editor gets the drawing's own layer list with an empty LayerModel placed first.
-        Dim lyrs As New ObservableCollection(Of Acad.Common.Models.LayerModel)(Common.DwgTools.GetLayers(lOpt.Database, True))
+        Dim lyrs As New ObservableCollection(Of Acad.Common.Models.LayerModel)(Common.DwgTools.GetLayers(ltr.Database, True))
         lyrs.Insert(0, New Acad.Common.Models.LayerModel)
         eOpt.Layers = lyrs
         Dim opt As Acad.Common.Models.LayerOpt
         ' The stored option is read from the layer inside an open transaction on that layer's
         ' database.
-        Using lOpt.Database.TransactionManager.StartTransaction
-            opt = Common.DwgTools.GetLayerOpt(lOpt)
+        Using ltr.Database.TransactionManager.StartTransaction
+            opt = Common.DwgTools.GetLayerOpt(ltr)
             If opt Is Nothing Then
                 eOpt.LayerOpt = New Acad.Common.Models.LayerOpt
-                eOpt.LayerOpt.LayerTableRecord = lOpt
+                eOpt.LayerOpt.LayerTableRecord = ltr
             Else
                 eOpt.LayerOpt = opt
             End If
@@ -491,13 +491,13 @@ Partial Public Class Settings
                 ' An empty keep rule means no option, so the layer's extension dictionary is
                 ' removed instead of saving a blank rule.
                 If String.IsNullOrEmpty(eOpt.LayerOpt.Rule) Then
-                    Common.DwgTools.RemoveExtDict(Me.SelLayerOptionSetting.Document, lOpt, GarbeRenDefaults.LayerOptDictName)
+                    Common.DwgTools.RemoveExtDict(Me.SelLayerOptionSetting.Document, ltr, GarbeRenDefaults.LayerOptDictName)
                 Else
-                    Common.DwgTools.SaveLayerOpt(Me.SelLayerOptionSetting.Document, lOpt, eOpt.LayerOpt)
+                    Common.DwgTools.SaveLayerOpt(Me.SelLayerOptionSetting.Document, ltr, eOpt.LayerOpt)
                 End If
                 'Now set the description for the layer
                 Dim desc As String = ""
-                Dim layerOpt = Common.DwgTools.GetLayerOpt(lOpt)
+                Dim layerOpt = Common.DwgTools.GetLayerOpt(ltr)
                 If layerOpt IsNot Nothing Then
                     If Not String.IsNullOrEmpty(layerOpt.Rule) Then
                         desc = "Keep If: " & layerOpt.Rule
@@ -537,9 +537,9 @@ Partial Public Class Settings
     ''' </summary>
     Private Sub RemoveLayerOption()
         Try
-            Dim lOpt = Me.SelLayerOptionSetting.SelLayer.LayerTableRecord
-            Dim lrOptExtDict = Common.DwgTools.GetLayerOpt(lOpt)
-            If lrOptExtDict Is Nothing Then
+            Dim ltr = Me.SelLayerOptionSetting.SelLayer.LayerTableRecord
+            Dim existingOpt = Common.DwgTools.GetLayerOpt(ltr)
+            If existingOpt Is Nothing Then
                 Return 'There's nothing to delete
             End If
             If MessageBox.Show("Remove Layer Option from " & Me.SelLayerOptionSetting.SelLayer.Name & " ?", "GarbeRen", MessageBoxButton.YesNo, MessageBoxImage.Question) = MessageBoxResult.Yes Then
@@ -915,12 +915,12 @@ Partial Public Class Settings
                 ' A side database with no default drawing and no document is enough to read
                 ' layouts. The file is opened for shared read, so drawings others have open can
                 ' still be read. Using closes it after each file.
-                Using file As New Database(False, True)
-                    file.ReadDwgFile(dwgPath, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+                Using db As New Database(False, True)
+                    db.ReadDwgFile(dwgPath, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
                     Dim fm As New FileModel
                     ' Paths are kept relative to the lspec file.
                     fm.FilePath = GarbeRen.Common.Tools.GetRelativePath(dwgPath, projFile.FullName)
-                    Dim layouts = Common.DwgTools.GetDwgLayouts(file, fm)
+                    Dim layouts = Common.DwgTools.GetDwgLayouts(db, fm)
                     ' A drawing with no layouts adds nothing. One with a single layout is added
                     ' directly. Drawings with several layouts are gathered so the user can choose
                     ' among them in one dialog.

@@ -271,9 +271,9 @@ Public Class ucEditOptions
     Private Sub CopyOptCommand_Execute(obj As Object)
         If TypeOf obj Is OptGroup Then
             ' The copies returned here are not used; the reload shows them.
-            Dim ogNew = GarbeRen.Common.EditOptionTools.CopyOptGroup(CType(obj, OptGroup), lspecFile)
+            GarbeRen.Common.EditOptionTools.CopyOptGroup(CType(obj, OptGroup), lspecFile)
         ElseIf TypeOf obj Is OptSel Then
-            Dim osNew = GarbeRen.Common.EditOptionTools.CopyOptSel(CType(obj, OptSel), lspecFile)
+            GarbeRen.Common.EditOptionTools.CopyOptSel(CType(obj, OptSel), lspecFile)
         End If
 
         RefreshAll()

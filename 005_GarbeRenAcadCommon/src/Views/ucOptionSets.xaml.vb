@@ -383,12 +383,12 @@ Partial Public Class ucOptionSets
 
                 Else
                     'Make sure the OptSet does not already exists
-                    Dim model_ost As CommonLib.Models.OptSet = CommonLib.GarbeRenXml.GetOptSet(lspecFile, modelost, True)
+                    Dim existingOst As CommonLib.Models.OptSet = CommonLib.GarbeRenXml.GetOptSet(lspecFile, modelost, True)
                     ' Sets with an empty code or name never reach this check. A changed code that
                     ' already exists in the file skips the set. An unchanged code is allowed even
                     ' when the lookup finds a match, since that match may be the set itself.
                     ' Skipped sets are not counted.
-                    If ost.Code <> modelost.Code And Not model_ost Is Nothing Then
+                    If ost.Code <> modelost.Code And Not existingOst Is Nothing Then
                     Else
 
                         ' The spec file is written once per set, and any renaming for that set
@@ -527,8 +527,8 @@ Partial Public Class ucOptionSets
                 Else
 
                     'Make sure the OptSet does not already exists
-                    Dim model_ost As CommonLib.Models.OptSet = CommonLib.GarbeRenXml.GetOptSet(lspecFile, modelost, True)
-                    If ost.Code <> modelost.Code And Not model_ost Is Nothing Then
+                    Dim existingOst As CommonLib.Models.OptSet = CommonLib.GarbeRenXml.GetOptSet(lspecFile, modelost, True)
+                    If ost.Code <> modelost.Code And Not existingOst Is Nothing Then
                     Else
 
                         CommonLib.GarbeRenXml.EditOptSet(lspecFile, ost, modelost)
@@ -652,9 +652,9 @@ Partial Public Class ucOptionSets
 
                 Else
                     'Make sure the OptSet does not already exists
-                    Dim newPrj As CommonLib.Models.OptSet = CommonLib.GarbeRenXml.GetOptSet(lspecFile, newOst, True)
+                    Dim existingOst As CommonLib.Models.OptSet = CommonLib.GarbeRenXml.GetOptSet(lspecFile, newOst, True)
                     ' Any existing match skips the set, because this path always adds a new entry.
-                    If Not newPrj Is Nothing Then
+                    If Not existingOst Is Nothing Then
                     Else
                         CommonLib.GarbeRenXml.AddOptSet(lspecFile, newOst)
                         editostCnt += 1
@@ -741,10 +741,10 @@ Partial Public Class ucOptionSets
                 Else
 
                     'Make sure the OptSet does not already exists
-                    Dim model_ost As CommonLib.Models.OptSet = CommonLib.GarbeRenXml.GetOptSet(lspecFile, modelost, True)
+                    Dim existingOst As CommonLib.Models.OptSet = CommonLib.GarbeRenXml.GetOptSet(lspecFile, modelost, True)
                     ' Any existing match skips the set, because this path always adds a new entry,
                     ' even when the code is unchanged.
-                    If Not model_ost Is Nothing Then
+                    If Not existingOst Is Nothing Then
                     Else
 
                         CommonLib.GarbeRenXml.AddOptSet(lspecFile, modelost)
@@ -1224,8 +1224,8 @@ Partial Public Class ucOptionSets
         ' binds tighter than OrElse and Not applies to the whole comparison. So 23.0 keeps the
         ' default background, while 23.1 and 24.0 get the fixed colour.
         If acadVer.Major >= 24 OrElse acadVer.Major >= 23 AndAlso Not acadVer.Minor < 1 Then
-            Dim bgColor As New BrushConverter
-            Background = bgColor.ConvertFrom("#3B4453")
+            Dim bc As New BrushConverter
+            Background = bc.ConvertFrom("#3B4453")
         End If
 
         ' RefreshAll runs before DataContext is set, so the first binding pass already sees loaded
