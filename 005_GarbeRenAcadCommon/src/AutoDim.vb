@@ -17,9 +17,6 @@ Public Class AutoDim
     Private DimStyleID As ObjectId
     Private DimLayerId As ObjectId
 
-    Private LayerOverall As String = ""
-    Private LayerDivisions As String = ""
-    Private LayerOpenings As String = ""
 
 
     Private MinDim As Double = 1.0 'inches = 1", to avoid zero-dimensions
@@ -61,13 +58,13 @@ Public Class AutoDim
                             ' DynamicBlockTableRecord names the defining block even when a dynamic
                             ' block reference uses an anonymous definition, so dynamic marker
                             ' blocks still match by name.
-                            Dim bt As BlockTableRecord = tr.GetObject(bref.DynamicBlockTableRecord, OpenMode.ForRead)
-                            If bt.Name = GarbeRenDefaults.AutoDim_Wall_F OrElse bt.Name = GarbeRenDefaults.AutoDim_Wall_B OrElse
-                               bt.Name = GarbeRenDefaults.AutoDim_Wall_L OrElse bt.Name = GarbeRenDefaults.AutoDim_Wall_R OrElse
-                               bt.Name = GarbeRenDefaults.AutoDim_Wall_FL OrElse bt.Name = GarbeRenDefaults.AutoDim_Wall_FR OrElse
-                               bt.Name = GarbeRenDefaults.AutoDim_Wall_BL OrElse bt.Name = GarbeRenDefaults.AutoDim_Wall_BR OrElse
-                               bt.Name = GarbeRenDefaults.AutoDim_Opg_F OrElse bt.Name = GarbeRenDefaults.AutoDim_Opg_B OrElse
-                               bt.Name = GarbeRenDefaults.AutoDim_Opg_L OrElse bt.Name = GarbeRenDefaults.AutoDim_Opg_R Then
+                            Dim btr As BlockTableRecord = tr.GetObject(bref.DynamicBlockTableRecord, OpenMode.ForRead)
+                            If btr.Name = GarbeRenDefaults.AutoDim_Wall_F OrElse btr.Name = GarbeRenDefaults.AutoDim_Wall_B OrElse
+                               btr.Name = GarbeRenDefaults.AutoDim_Wall_L OrElse btr.Name = GarbeRenDefaults.AutoDim_Wall_R OrElse
+                               btr.Name = GarbeRenDefaults.AutoDim_Wall_FL OrElse btr.Name = GarbeRenDefaults.AutoDim_Wall_FR OrElse
+                               btr.Name = GarbeRenDefaults.AutoDim_Wall_BL OrElse btr.Name = GarbeRenDefaults.AutoDim_Wall_BR OrElse
+                               btr.Name = GarbeRenDefaults.AutoDim_Opg_F OrElse btr.Name = GarbeRenDefaults.AutoDim_Opg_B OrElse
+                               btr.Name = GarbeRenDefaults.AutoDim_Opg_L OrElse btr.Name = GarbeRenDefaults.AutoDim_Opg_R Then
                                 ' Erase needs the reference open for write, and it was opened for
                                 ' read above. Reopening it for write in the same transaction lets
                                 ' Erase be called on bref.
@@ -112,14 +109,13 @@ Public Class AutoDim
 
             Dim btr As BlockTableRecord = tr.GetObject(Autodesk.AutoCAD.DatabaseServices.SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite)
             Dim objSort As IOrderedEnumerable(Of BlockReference)
-            Dim dwgX, dimY, firstX, lastX, lineX As Double
+            Dim dimY, lineX As Double
             Dim firstPt, lastPt As Point3d
             ' With fewer than two wall markers nothing is drawn for this side, opening markers
             ' included.
             If wallDimBlockRefs.Count > 1 Then
                 If orient = AutoDimOrientation.Front Then
                     objSort = wallDimBlockRefs.OrderBy(Function(brec) brec.Position.Y)
-                    dimY = 0
                     dimY = objSort(0).Position.Y - dimOffset
                 Else 'GarbeRen.Acad.Common.Models.AutoDimOrientation.Back 
                     objSort = wallDimBlockRefs.OrderBy(Function(brec) brec.Position.Y)
@@ -282,13 +278,12 @@ Public Class AutoDim
 
             Dim btr As BlockTableRecord = tr.GetObject(Autodesk.AutoCAD.DatabaseServices.SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite)
             Dim objSort As IOrderedEnumerable(Of BlockReference)
-            Dim dwgY, dimX, firstY, lastY, lineY As Double
+            Dim dimX, lineY As Double
             Dim firstPt, lastPt As Point3d
 
             If wallDimBlockRefs.Count > 1 Then
                 If orient = AutoDimOrientation.Left Then
                     objSort = wallDimBlockRefs.OrderBy(Function(brec) brec.Position.X)
-                    dimX = 0
                     dimX = objSort(0).Position.X - dimOffset
 
                 Else 'GarbeRen.Acad.Common.Models.AutoDimOrientation.Right

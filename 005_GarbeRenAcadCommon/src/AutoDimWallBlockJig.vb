@@ -60,12 +60,12 @@ Public Class AutoDimWallBlockJig
         Dim BlkRef As Autodesk.AutoCAD.DatabaseServices.BlockReference
         ' Corner pairs are tested before single sides, so Front plus Left draws Wall_FL rather
         ' than Wall_F. Corners take precedence in the order FL, FR, BL, BR.
-        Dim csWall As Boolean = psAutoDimBlocks.ucAutoDimBlocks.WallFront AndAlso psAutoDimBlocks.ucAutoDimBlocks.WallLeft
+        Dim csFrontLeft As Boolean = psAutoDimBlocks.ucAutoDimBlocks.WallFront AndAlso psAutoDimBlocks.ucAutoDimBlocks.WallLeft
         Dim csBackLeft As Boolean = psAutoDimBlocks.ucAutoDimBlocks.WallBack AndAlso psAutoDimBlocks.ucAutoDimBlocks.WallLeft
         Dim csBackRight As Boolean = psAutoDimBlocks.ucAutoDimBlocks.WallBack AndAlso psAutoDimBlocks.ucAutoDimBlocks.WallRight
 
         Dim csFrontRight As Boolean = psAutoDimBlocks.ucAutoDimBlocks.WallFront AndAlso psAutoDimBlocks.ucAutoDimBlocks.WallRight
-        If csWall Then
+        If csFrontLeft Then
             BlkRef = New BlockReference(_point, _AdimBlks.Wall_FL)
         ElseIf csFrontRight Then
             BlkRef = New BlockReference(_point, _AdimBlks.Wall_FR)

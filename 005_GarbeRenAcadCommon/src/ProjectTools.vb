@@ -28,7 +28,6 @@ Public Module ProjectTools
    End Sub
    Public Sub RenameProjectFiles(ByVal frs As List(Of FindReplace), Optional ByVal refresh As Boolean = True)
       Dim xfile As String = GarbeRenDefaults.GetGarbeRenXML()
-      Dim ps As ProjectSettings = GetProjectSettings(xfile)
 
       Dim pbmgr As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
       'cancel if no active project
@@ -45,14 +44,14 @@ Public Module ProjectTools
             'rename element, constuct, view subcategories   
             Dim xPath As String = ""
             Dim xCategory As String = ""
-            For trimester As Integer = 0 To 2
-               If trimester = 0 Then
+            For categoryIndex As Integer = 0 To 2
+               If categoryIndex = 0 Then
                   xCategory = prj.ElementCategory
                   xPath = prj.Configuration.ElementLocation
-               ElseIf trimester = 1 Then
+               ElseIf categoryIndex = 1 Then
                   xCategory = prj.SystemCategory
                   xPath = prj.Configuration.ConstructLocation
-               ElseIf trimester = 2 Then
+               ElseIf categoryIndex = 2 Then
                   xCategory = prj.ViewCategory
                   xPath = prj.Configuration.ViewLocation
                End If
@@ -147,7 +146,6 @@ Public Module ProjectTools
    ''' is an exact, case-sensitive path comparison.
    ''' </summary>
    Public Function GetProjectFiles(ByVal lspecfile As String, ByVal apj As String, Optional ByVal IgnoreSolvedFiles As Boolean = True, Optional ByVal IgnoreSolvedSetFiles As Boolean = True, Optional ByVal OnlyInclude As List(Of FileModel) = Nothing) As FolderModel
-      Dim ps As ProjectSettings = GetProjectSettings(lspecfile)
 
       Dim FilesFolder As New FolderModel 'also contains project settings and folders
       Dim ElementsFolder As New FolderModel("Elements")
@@ -161,13 +159,13 @@ Public Module ProjectTools
       Dim pbmgr As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
       Dim prj As Project = pbmgr.OpenProject(OpenMode.ForRead, apj)
 
-      For trimester As Integer = 0 To 2
+      For categoryIndex As Integer = 0 To 2
          Dim fc As FileCategory = Nothing
-         If trimester = 0 Then
+         If categoryIndex = 0 Then
             fc = FileCategory.Element
-         ElseIf trimester = 1 Then
+         ElseIf categoryIndex = 1 Then
             fc = FileCategory.Construct
-         ElseIf trimester = 2 Then
+         ElseIf categoryIndex = 2 Then
             fc = FileCategory.View
          End If
          Dim aryFiles As ProjectFile() = prj.GetFiles(fc)
@@ -196,7 +194,7 @@ Public Module ProjectTools
 
                ' Folders(trimester) relies on the three top folders still being in Element,
                ' Construct, View order; they are only removed after the loop.
-               Dim fldTmp As FolderModel = FilesFolder.Folders(trimester)
+               Dim fldTmp As FolderModel = FilesFolder.Folders(categoryIndex)
                If Not String.IsNullOrEmpty(f.RelativeCategory) Then
                   Dim CategoriesArray As String() = f.RelativeCategory.Split("\")
                   For Each xCat As String In CategoriesArray
@@ -239,7 +237,6 @@ Public Module ProjectTools
    ''' Option set drawings are left out, and loaded solved copies are reported as their source file.
    ''' </summary>
    Public Function GetXrefs(ByVal lspecfile As String, ByVal db As Database, ByVal prj As Project) As ObservableCollection(Of FileModel)
-      Dim ps As ProjectSettings = GetProjectSettings(lspecfile)
       Dim fileHost As ProjectFile = prj.GetFile(db)
 
       Dim fmXrefs As New ObservableCollection(Of FileModel)
@@ -340,16 +337,15 @@ Public Module ProjectTools
    ''' </summary>
    Public Function GetProjectFilesFlat(ByVal lspecfile As String, ByVal prj As Project, Optional ByVal IgnoreBuildFiles As Boolean = True, Optional ByVal IgnoreBuildSetFiles As Boolean = True, Optional ByVal OnlyInclude As List(Of FileModel) = Nothing, Optional ByVal RelativePaths As Boolean = False) As List(Of FileModel)
       Dim APJinfo As New FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
-      Dim ps As ProjectSettings = GetProjectSettings(lspecfile)
       Dim lstFiles As New List(Of FileModel)
 
-      For xTrimester As Integer = 0 To 2
+      For categoryIndex As Integer = 0 To 2
          Dim xCategory As FileCategory
-         If xTrimester = 0 Then
+         If categoryIndex = 0 Then
             xCategory = FileCategory.Element
-         ElseIf xTrimester = 1 Then
+         ElseIf categoryIndex = 1 Then
             xCategory = FileCategory.Construct
-         ElseIf xTrimester = 2 Then
+         ElseIf categoryIndex = 2 Then
             xCategory = FileCategory.View
          End If
 
@@ -414,10 +410,6 @@ Public Module ProjectTools
       If curProj Is Nothing Then
          Exit Sub
       End If
-      Dim APJinfo As New FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
-      Dim strGarbeRenXML As String = APJinfo.DirectoryName & "\garberen.xml"
-
-      Dim ps As ProjectSettings = GetProjectSettings(strGarbeRenXML)
 
       Dim aryAllSheets As ProjectFile() = curProj.GetSheets(False)
       Dim FilesDeleted As Integer = 0
@@ -643,7 +635,6 @@ Public Module ProjectTools
       Dim APJinfo As New FileInfo(ProjectBaseServices.Service.ProjectManager.CurrentProjectFileName.Path)
       Dim strGarbeRenXML As String = APJinfo.DirectoryName & "\garberen.xml"
       Dim xdoc As XDocument = XDocument.Load(strGarbeRenXML)
-      Dim ps As ProjectSettings = GetProjectSettings(xdoc)
 
       Dim pfsAllSheets As ProjectFile() = prj.GetSheets(False)
 
@@ -772,7 +763,6 @@ Public Module ProjectTools
       End Try
    End Sub
    Public Sub PurgeOptionSets(ByVal lspecfile As String, ByVal apj As String, ByVal OptSets As List(Of OptSet))
-      Dim ps As ProjectSettings = GetProjectSettings(lspecfile)
       'create project obj
       Dim pbmgr As ProjectBaseManager = ProjectBaseServices.Service.ProjectManager
       Dim prj As Project = pbmgr.OpenProject(OpenMode.ForRead, apj)
@@ -789,14 +779,14 @@ Public Module ProjectTools
          'delete optset folders
          Dim xPath As String = ""
          Dim xCategory As String = ""
-         For trimester As Integer = 0 To 2
-            If trimester = 0 Then
+         For categoryIndex As Integer = 0 To 2
+            If categoryIndex = 0 Then
                xCategory = prj.ElementCategory
                xPath = prj.Configuration.ElementLocation
-            ElseIf trimester = 1 Then
+            ElseIf categoryIndex = 1 Then
                xCategory = prj.SystemCategory
                xPath = prj.Configuration.ConstructLocation
-            ElseIf trimester = 2 Then
+            ElseIf categoryIndex = 2 Then
                xCategory = prj.ViewCategory
                xPath = prj.Configuration.ViewLocation
             End If

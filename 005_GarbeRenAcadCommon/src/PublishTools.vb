@@ -155,9 +155,9 @@ Public Module PublishTools
 
         Dim newDmc As New DsdData
         newDmc.ReadDsd(dsdFileInfo.FullName)
-        Dim dsdData As DsdEntryCollection = newDmc.GetDsdEntryCollection
+        Dim dsdEntries As DsdEntryCollection = newDmc.GetDsdEntryCollection
         newDmc.Dispose()
-        SolveTools.Publish(dsdFile, dsdData, FileName, xOutputSheetType)
+        SolveTools.Publish(dsdFile, dsdEntries, FileName, xOutputSheetType)
 
         Try
           File.Delete(dsdFile)

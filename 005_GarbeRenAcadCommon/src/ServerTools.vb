@@ -92,14 +92,14 @@ Public Module ServerTools
         ' Master jobs send no notification on success.
         SolveTools.SolveMasterJob(CurrentDispatchNote)
       ElseIf CurrentDispatchNote.JobType = JobType.PublishAcad Then
-        Dim errMsg As String = "", publishSuccess As String = PublishTools.PublishJob(CurrentDispatchNote, errMsg)
+        Dim errMsg As String = "", publishedFile As String = PublishTools.PublishJob(CurrentDispatchNote, errMsg)
         ' An empty result is turned into an exception so the job takes the FailJob path with
         ' PublishJob's message.
-        If String.IsNullOrEmpty(publishSuccess) Then Throw New Exception(errMsg)
+        If String.IsNullOrEmpty(publishedFile) Then Throw New Exception(errMsg)
         Try
           Dim bodyText As New Text.StringBuilder()
           bodyText.AppendLine("<b>" & CurrentDispatchNote.JobType.ToString & " Job Complete: </b>" & CurrentDispatchNote.JobName & "<br /><br />")
-          bodyText.AppendLine("<b>Published File: </b><br /><a href=" & publishSuccess.Replace(" ", "%20") & ">" & publishSuccess & "</a><br /><br />")
+          bodyText.AppendLine("<b>Published File: </b><br /><a href=" & publishedFile.Replace(" ", "%20") & ">" & publishedFile & "</a><br /><br />")
           Dim eSSL As Boolean = False
           Try
             eSSL = CType(GarbeRenDefaults.GetAcadSetting(GarbeRenDefaults.ServerSectionName, GarbeRenDefaults.EmailUseSSLSettingName), Boolean)

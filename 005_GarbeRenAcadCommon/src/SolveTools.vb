@@ -59,7 +59,6 @@ Public Module SolveTools
     ''' </summary>
     Public Sub SaveLayerData(ByVal tr As Transaction, ByVal db As Database, ByRef LayerDataTable As DataTable)
         Dim layerTable As LayerTable = tr.GetObject(db.LayerTableId, OpenMode.ForRead)
-        Dim lineTable As LinetypeTable = tr.GetObject(db.LinetypeTableId, OpenMode.ForRead)
         For Each layerId As ObjectId In layerTable
             Dim ltr As LayerTableRecord = tr.GetObject(layerId, OpenMode.ForRead)
             Dim dr As DataRow = LayerDataTable.Rows.Add()
@@ -85,14 +84,12 @@ Public Module SolveTools
     ''' state.
     ''' </summary>
     Public Sub RestoreAllLayerData(ByVal lspecfile As String, ByVal ldt As DataTable, Optional ByVal ost As OptSet = Nothing)
-        Dim ps As ProjectSettings = GarbeRenXml.GetProjectSettings(lspecfile)
         Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
 
         ' The transaction comes from the working database while the tables are read from the
         ' active document, so the active document's database must be the working database.
         Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
             Dim lyrTbl As LayerTable = tr.GetObject(doc.Database.LayerTableId, OpenMode.ForWrite)
-            Dim ltypeTable As LinetypeTable = tr.GetObject(HostApplicationServices.WorkingDatabase.LinetypeTableId, OpenMode.ForRead)
             For Each layerId As ObjectId In lyrTbl
                 Dim layer As LayerTableRecord = tr.GetObject(layerId, OpenMode.ForRead)
                 'Rename layer temparily if it contains GarbeRen extentsion
@@ -149,12 +146,10 @@ Public Module SolveTools
     ''' stripped, with the suffix swapped for the solved extension, and as is.
     ''' </summary>
     Private Sub RestoreLayerData(ByVal lspecfile As String, ByVal ldt As DataTable, Optional ByVal ost As OptSet = Nothing)
-        Dim ps As ProjectSettings = GarbeRenXml.GetProjectSettings(lspecfile)
         Dim Doc As Document = Application.DocumentManager.MdiActiveDocument
 
         Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction
             Dim lyrTbl As LayerTable = tr.GetObject(doc.Database.LayerTableId, OpenMode.ForWrite)
-            Dim ltypeTable As LinetypeTable = tr.GetObject(HostApplicationServices.WorkingDatabase.LinetypeTableId, OpenMode.ForRead)
             For Each layerId As ObjectId In lyrTbl
                 Dim layer As LayerTableRecord = tr.GetObject(layerId, OpenMode.ForRead)
                 'Rename layer temparily if it contains GarbeRen extentsion
@@ -204,7 +199,6 @@ Public Module SolveTools
     ''' </summary>
     Public Sub MirrorDrawing(ByVal lspecFile As String, ByVal pf As Autodesk.Aec.Project.ProjectFile, ByVal IgnoreRotate As Boolean)
 
-        Dim ps As ProjectSettings = GarbeRenXml.GetProjectSettings(lspecFile)
         Dim acDoc As Document = Application.DocumentManager.Open(pf.DrawingFullPath, False)
         ' MirrorAll, Regen and the save below all act on the active document.
         Application.DocumentManager.MdiActiveDocument = acDoc
@@ -256,7 +250,6 @@ Public Module SolveTools
             Next
         End If
         'Create new SOLVED drawing file
-        Dim ps As ProjectSettings = GarbeRenXml.GetProjectSettings(lspecfile)
         Dim ldt As DataTable = GetEmptyLayerDataTable()
 
         ' For example, a Views file named Plan1 targets
@@ -309,8 +302,7 @@ Public Module SolveTools
                 For numIndex As Integer = 1 To hostXrefGraph.NumNodes - 1
                     Dim xrefNode As XrefGraphNode = hostXrefGraph.GetXrefNode(numIndex)
                     If xrefNode.IsNested = False Then
-                        Dim bd As XrefGraphNode = hostXrefGraph.GetXrefNode(numIndex)
-                        Dim btr As BlockTableRecord = tr.GetObject(bd.BlockTableRecordId, OpenMode.ForRead)
+                        Dim btr As BlockTableRecord = tr.GetObject(xrefNode.BlockTableRecordId, OpenMode.ForRead)
                         'Detach only xrefs in the option set sub-folder
                         If btr.PathName.IndexOf(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\") >= 0 Then
                             lstRemoveBlkIds.Add(btr.ObjectId)
@@ -423,10 +415,10 @@ Public Module SolveTools
                     Dim dLinkID As ObjectId = CType(dLId, ObjectId)
                     Dim dLink As DataLink = tr.GetObject(dLinkID, OpenMode.ForRead)
                     If dLink.DataAdapterId = "AcExcel" Then
-                        Dim [cstr] As String = dLink.ConnectionString
+                        Dim connStr As String = dLink.ConnectionString
                         Try
-                            Dim rpath As String = [cstr].Substring(0, [cstr].IndexOf("!"))
-                            Dim sheetname As String = [cstr].Substring([cstr].IndexOf("!") + 1)
+                            Dim rpath As String = connStr.Substring(0, connStr.IndexOf("!"))
+                            Dim sheetname As String = connStr.Substring(connStr.IndexOf("!") + 1)
                             Dim fullPath As String = IO.Path.GetFullPath(IO.Path.Combine(pf.CategoryFullPath, rpath))
                             ' GetFullPath returns an already absolute path unchanged. This
                             ' case-insensitive test therefore skips links stored as absolute paths
@@ -493,7 +485,6 @@ Public Module SolveTools
     ''' same option set code.
     ''' </summary>
     Public Sub SolveOptionSet(ByVal lspecfile As String, ByVal si As SolveItem, ByVal prj As Autodesk.Aec.Project.Project, Optional ByVal mirror As Boolean = False)
-        Dim ps As ProjectSettings = GarbeRenXml.GetProjectSettings(lspecfile)
         Dim ldt As DataTable = GetEmptyLayerDataTable()
 
         Dim f1 As ProjectFile = prj.GetFile(si.SourceFile.FilePath)
@@ -548,8 +539,7 @@ Public Module SolveTools
                 For numIndex As Integer = 1 To hostXrefGraph.NumNodes - 1
                     Dim xrefNode As XrefGraphNode = hostXrefGraph.GetXrefNode(numIndex)
                     If xrefNode.IsNested = False Then
-                        Dim bd As XrefGraphNode = hostXrefGraph.GetXrefNode(numIndex)
-                        Dim btr As BlockTableRecord = tr.GetObject(bd.BlockTableRecordId, OpenMode.ForRead)
+                        Dim btr As BlockTableRecord = tr.GetObject(xrefNode.BlockTableRecordId, OpenMode.ForRead)
                         'Detach only xrefs in the option set sub-folder
                         If btr.PathName.IndexOf(GarbeRen.Common.GarbeRenDefaults.OptionSetsCategory & "\") >= 0 Then
                             lstRemoveBlkIds.Add(btr.ObjectId)
@@ -575,8 +565,7 @@ Public Module SolveTools
                 For numIndex As Integer = 1 To hostXrefGraph.NumNodes - 1
                     Dim xrefNode As XrefGraphNode = hostXrefGraph.GetXrefNode(numIndex)
                     If xrefNode.IsNested = False Then
-                        Dim bd As XrefGraphNode = hostXrefGraph.GetXrefNode(numIndex)
-                        Dim btr As BlockTableRecord = tr.GetObject(bd.BlockTableRecordId, OpenMode.ForRead)
+                        Dim btr As BlockTableRecord = tr.GetObject(xrefNode.BlockTableRecordId, OpenMode.ForRead)
                         ' Lowercased so that the binary-compare replacements below effectively
                         ' match without regard to case. Every path derived from it afterwards is
                         ' lowercase.
@@ -639,14 +628,14 @@ Public Module SolveTools
                     Dim dLinkID As ObjectId = CType(dLId, ObjectId)
                     Dim dLink As DataLink = tr.GetObject(dLinkID, OpenMode.ForRead)
                     If dLink.DataAdapterId = "AcExcel" Then
-                        Dim [cstr] As String = dLink.ConnectionString
+                        Dim connStr As String = dLink.ConnectionString
                         Try
-                            Dim rpath As String = [cstr].Substring(0, [cstr].IndexOf("!"))
+                            Dim rpath As String = connStr.Substring(0, connStr.IndexOf("!"))
                             ' The workbook's own extension is kept, because the relative path
                             ' produced from the ProjectFile carries a different extension that is
                             ' replaced at the end.
                             Dim ext As String = IO.Path.GetExtension(rpath)
-                            Dim sheetname As String = [cstr].Substring([cstr].IndexOf("!") + 1)
+                            Dim sheetname As String = connStr.Substring(connStr.IndexOf("!") + 1)
                             Dim fullPath As String = IO.Path.GetFullPath(IO.Path.Combine(f1.CategoryFullPath, rpath)).ToLower
                             If fullPath.IndexOf(GarbeRen.Common.GarbeRenDefaults.SolvedCategory.ToLower & "\") >= 0 Then
                                 fullPath = Replace(fullPath, GarbeRen.Common.GarbeRenDefaults.SolvedCategory.ToLower & "\", "", , , CompareMethod.Binary)
@@ -1807,7 +1796,6 @@ Public Module SolveTools
             Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT """ & apjfile.FullName & """" & vbCr)
 
             Dim pbm As Autodesk.Aec.Project.ProjectBaseManager = Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager
-            Dim accaddb As Database = HostApplicationServices.WorkingDatabase
 
             ' The project is made current through the command line. These checks confirm that it
             ' took effect before anything is solved.
@@ -2089,7 +2077,6 @@ Public Module SolveTools
             Application.AcadApplication.ActiveDocument.SendCommand("_AECSETCURRENTPROJECT """ & apjfile.FullName & """" & vbCr)
 
             Dim pbm As Autodesk.Aec.Project.ProjectBaseManager = Autodesk.Aec.Project.ProjectBaseServices.Service.ProjectManager
-            Dim accaddb As Database = HostApplicationServices.WorkingDatabase
 
             If pbm.HasCurrentProject Then
                 If pbm.CurrentProjectFileName.Path.ToLower <> apjfile.FullName.ToLower Then

@@ -644,27 +644,27 @@ Public Module UserInput
         Dim ent As Entity = Nothing
         Dim lstEnt As New List(Of Entity)
 
-        Dim PtRes As PromptEntityResult
+        Dim entRes As PromptEntityResult
 
-        Dim PtOpts As New PromptEntityOptions(ControlChars.Lf &
+        Dim entOpts As New PromptEntityOptions(ControlChars.Lf &
                                              "Select Object or:")
-        PtOpts.Keywords.Add("Multiple")
+        entOpts.Keywords.Add("Multiple")
         ' Locked layers are refused at both prompts: here through the entity options and below
         ' through RejectObjectsOnLockedLayers.
-        PtOpts.AllowObjectOnLockedLayer = False
+        entOpts.AllowObjectOnLockedLayer = False
         'Get first input point.
-        PtRes = ed.GetEntity(PtOpts)
+        entRes = ed.GetEntity(entOpts)
 
-        If PtRes.Status = PromptStatus.OK Then
+        If entRes.Status = PromptStatus.OK Then
 
             Using tr As Transaction = _
                 HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
-                ent = CType(tr.GetObject(PtRes.ObjectId, OpenMode.ForRead), Entity)
+                ent = CType(tr.GetObject(entRes.ObjectId, OpenMode.ForRead), Entity)
                 lstEnt.Add(ent)
             End Using
 
-        ElseIf PtRes.Status = PromptStatus.Keyword Then
-            If PtRes.StringResult = "Multiple" Then
+        ElseIf entRes.Status = PromptStatus.Keyword Then
+            If entRes.StringResult = "Multiple" Then
                 Dim selSet As SelectionSet
                 Dim selRes As PromptSelectionResult
                 Dim selOpts As New PromptSelectionOptions
