@@ -51,44 +51,44 @@ Public Class Commands
 
                     Dim Dc As New DsdEntryCollection
                     Try
-                    'Validate Layouts
-                    For Each sm In sheets
-                        PM.MeterProgress()
-                        If IO.File.Exists(sm.FilePath) Then
-                            ' An empty, document-less database is needed because ReadDwgFile
-                            ' fills it. Share mode lets drawings that are open elsewhere still
-                            ' be read.
-                            Using Db As New Database(False, True)
-                                Db.ReadDwgFile(sm.FilePath, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
-                                ' The transaction is never committed because it only reads.
-                                ' Disposing it ends the transaction without changes.
-                                Using Tx As Transaction = Db.TransactionManager.StartTransaction
-                                    Dim LayoutDictionary As DBDictionary = DirectCast(Tx.GetObject(Db.LayoutDictionaryId, OpenMode.ForRead), DBDictionary)
-                                    If LayoutDictionary.Contains(sm.LayoutName) = False Then
-                                        ErrorLog.Add("Sheet: " & sm.SheetName)
-                                        ErrorLog.Add("ERROR: '" & sm.LayoutName & "' layout not found.")
-                                        ErrorLog.Add("")
-                                    End If
+                        'Validate Layouts
+                        For Each sm In sheets
+                            PM.MeterProgress()
+                            If IO.File.Exists(sm.FilePath) Then
+                                ' An empty, document-less database is needed because ReadDwgFile
+                                ' fills it. Share mode lets drawings that are open elsewhere still
+                                ' be read.
+                                Using Db As New Database(False, True)
+                                    Db.ReadDwgFile(sm.FilePath, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+                                    ' The transaction is never committed because it only reads.
+                                    ' Disposing it ends the transaction without changes.
+                                    Using Tx As Transaction = Db.TransactionManager.StartTransaction
+                                        Dim LayoutDictionary As DBDictionary = DirectCast(Tx.GetObject(Db.LayoutDictionaryId, OpenMode.ForRead), DBDictionary)
+                                        If LayoutDictionary.Contains(sm.LayoutName) = False Then
+                                            ErrorLog.Add("Sheet: " & sm.SheetName)
+                                            ErrorLog.Add("ERROR: '" & sm.LayoutName & "' layout not found.")
+                                            ErrorLog.Add("")
+                                        End If
+                                    End Using
                                 End Using
-                            End Using
-                            ' Entries are added even when the layout is missing. This is
-                            ' harmless because any logged error cancels the whole run before
-                            ' Dc is used.
-                            Dim Dce As New DsdEntry
-                            Dce.DwgName = sm.FilePath
-                            Dce.Layout = sm.LayoutName
-                            Dce.Title = sm.LayoutName
-                            ' Empty page-setup fields mean no named page setup is applied to
-                            ' the entry.
-                            Dce.Nps = ""
-                            Dce.NpsSourceDwg = ""
-                            Dc.Add(Dce)
-                        Else
-                            ErrorLog.Add("Sheet: " & sm.SheetName)
-                            ErrorLog.Add("ERROR: '" & sm.FilePath & "' not found.")
-                            ErrorLog.Add("")
-                        End If
-                    Next
+                                ' Entries are added even when the layout is missing. This is
+                                ' harmless because any logged error cancels the whole run before
+                                ' Dc is used.
+                                Dim Dce As New DsdEntry
+                                Dce.DwgName = sm.FilePath
+                                Dce.Layout = sm.LayoutName
+                                Dce.Title = sm.LayoutName
+                                ' Empty page-setup fields mean no named page setup is applied to
+                                ' the entry.
+                                Dce.Nps = ""
+                                Dce.NpsSourceDwg = ""
+                                Dc.Add(Dce)
+                            Else
+                                ErrorLog.Add("Sheet: " & sm.SheetName)
+                                ErrorLog.Add("ERROR: '" & sm.FilePath & "' not found.")
+                                ErrorLog.Add("")
+                            End If
+                        Next
                     Finally
                         PM.Stop()
                     End Try
@@ -248,20 +248,20 @@ Public Class Commands
                     sheets.Add(sm)
                     If IO.File.Exists(sm.FilePath) Then
                         Try
-                        Using Db As New Database(False, True)
-                            Db.ReadDwgFile(sm.FilePath, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
-                            Using Tx As Transaction = Db.TransactionManager.StartTransaction
-                                Dim LayoutDictionary As DBDictionary = DirectCast(Tx.GetObject(Db.LayoutDictionaryId, OpenMode.ForRead), DBDictionary)
-                                ' The validation rules match lspcPublishSelected: a missing
-                                ' drawing or a missing layout is logged, and any entry cancels
-                                ' the run.
-                                If LayoutDictionary.Contains(sm.LayoutName) = False Then
-                                    ErrorLog.Add("Sheet: " & sm.SheetName)
-                                    ErrorLog.Add("ERROR: '" & sm.LayoutName & "' layout not found.")
-                                    ErrorLog.Add("")
-                                End If
+                            Using Db As New Database(False, True)
+                                Db.ReadDwgFile(sm.FilePath, FileOpenMode.OpenForReadAndAllShare, False, Nothing)
+                                Using Tx As Transaction = Db.TransactionManager.StartTransaction
+                                    Dim LayoutDictionary As DBDictionary = DirectCast(Tx.GetObject(Db.LayoutDictionaryId, OpenMode.ForRead), DBDictionary)
+                                    ' The validation rules match lspcPublishSelected: a missing
+                                    ' drawing or a missing layout is logged, and any entry cancels
+                                    ' the run.
+                                    If LayoutDictionary.Contains(sm.LayoutName) = False Then
+                                        ErrorLog.Add("Sheet: " & sm.SheetName)
+                                        ErrorLog.Add("ERROR: '" & sm.LayoutName & "' layout not found.")
+                                        ErrorLog.Add("")
+                                    End If
+                                End Using
                             End Using
-                        End Using
                         Catch ex As System.Exception
                             ErrorLog.Add("Sheet: " & sm.SheetName)
                             ErrorLog.Add("ERROR: '" & sm.FilePath & "' could not be read: " & ex.Message)

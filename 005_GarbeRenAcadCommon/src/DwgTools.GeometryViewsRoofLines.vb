@@ -401,26 +401,26 @@ Partial Public Module DwgTools
                         nLine.SecondPoint = New Point3d(nLine.SecondPoint.X, nLine.SecondPoint.Y, 0)
 
                         Using btrTran As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
-                        Dim btr As BlockTableRecord = btrTran.GetObject(HostApplicationServices.WorkingDatabase.CurrentSpaceId, OpenMode.ForWrite)
+                            Dim btr As BlockTableRecord = btrTran.GetObject(HostApplicationServices.WorkingDatabase.CurrentSpaceId, OpenMode.ForWrite)
 
-                        ' The line must be in the database before CreateExtensionDictionary can
-                        ' attach a dictionary to it.
-                        btr.AppendEntity(nLine)
-                        btrTran.AddNewlyCreatedDBObject(nLine, True)
+                            ' The line must be in the database before CreateExtensionDictionary can
+                            ' attach a dictionary to it.
+                            btr.AppendEntity(nLine)
+                            btrTran.AddNewlyCreatedDBObject(nLine, True)
 
-                        nLine.CreateExtensionDictionary()
+                            nLine.CreateExtensionDictionary()
 
-                        Dim userDataDict As DBDictionary = btrTran.GetObject(nLine.ExtensionDictionary, OpenMode.ForWrite)
+                            Dim userDataDict As DBDictionary = btrTran.GetObject(nLine.ExtensionDictionary, OpenMode.ForWrite)
 
-                        Dim nDict As New DBDictionary()
-                        ' An empty dictionary under RoofLineDictName marks the line so
-                        ' GetRoofLines and DeleteRoofLines can find it later.
-                        userDataDict.SetAt(RoofLineDictName, nDict)
-                        btrTran.AddNewlyCreatedDBObject(nDict, True)
+                            Dim nDict As New DBDictionary()
+                            ' An empty dictionary under RoofLineDictName marks the line so
+                            ' GetRoofLines and DeleteRoofLines can find it later.
+                            userDataDict.SetAt(RoofLineDictName, nDict)
+                            btrTran.AddNewlyCreatedDBObject(nDict, True)
 
-                        ' Each line commits in its own transaction, so a failure on one pair does
-                        ' not undo lines already drawn.
-                        btrTran.Commit()
+                            ' Each line commits in its own transaction, so a failure on one pair does
+                            ' not undo lines already drawn.
+                            btrTran.Commit()
                         End Using
                     Catch exc As System.Exception
 

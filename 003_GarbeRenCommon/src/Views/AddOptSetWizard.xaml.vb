@@ -84,28 +84,28 @@ Public Class AddOptSetWizard : Inherits Window
     Private Sub GenerateOptSets()
         OptSets = New ObservableCollection(Of OptSet)
         If OptSelTrees.Count > 0 Then
-        Dim tree As OptSelTreeCtrl = OptSelTrees(0)
-        For Each og As OptGroup In tree.OptGroups
-            For Each optsel As OptSel In og.GetSelOpts
-                Dim tmpOptSels As New ObservableCollection(Of OptSel)
-                tmpOptSels.Add(New OptSel(optsel.Code, optsel.Name, optsel.Rule, optsel.Abbr, optsel.IsDefault, optsel.OptGroup))
-                If OptSelTrees.Count > 1 Then
-                    GetNextLevelOpts(tmpOptSels, 1)
-                Else
-                    Dim ost As New OptSet
-                    ost.IsSelected = True
-                    ost.OptSels = tmpOptSels
-                    ost.SelOptsFromGroups(tmpOptGroups)
-                    ost.Code = ost.GetAutoCode(tmpOptGroups.ToList)
-                    ost.Name = ost.GetAutoName(tmpOptGroups.ToList)
-                    ' A set that the file already holds is skipped, so regenerating never offers a
-                    ' duplicate.
-                    If GarbeRenXml.GetOptSet(lspecFile, ost, True) Is Nothing Then
-                        OptSets.Add(ost)
+            Dim tree As OptSelTreeCtrl = OptSelTrees(0)
+            For Each og As OptGroup In tree.OptGroups
+                For Each optsel As OptSel In og.GetSelOpts
+                    Dim tmpOptSels As New ObservableCollection(Of OptSel)
+                    tmpOptSels.Add(New OptSel(optsel.Code, optsel.Name, optsel.Rule, optsel.Abbr, optsel.IsDefault, optsel.OptGroup))
+                    If OptSelTrees.Count > 1 Then
+                        GetNextLevelOpts(tmpOptSels, 1)
+                    Else
+                        Dim ost As New OptSet
+                        ost.IsSelected = True
+                        ost.OptSels = tmpOptSels
+                        ost.SelOptsFromGroups(tmpOptGroups)
+                        ost.Code = ost.GetAutoCode(tmpOptGroups.ToList)
+                        ost.Name = ost.GetAutoName(tmpOptGroups.ToList)
+                        ' A set that the file already holds is skipped, so regenerating never offers a
+                        ' duplicate.
+                        If GarbeRenXml.GetOptSet(lspecFile, ost, True) Is Nothing Then
+                            OptSets.Add(ost)
+                        End If
                     End If
-                End If
+                Next
             Next
-        Next
         End If
         ' The grouped view is rebuilt from the new list, so it follows every regeneration.
         OptSetsGrouped.BuildOptSetTree(OptSets.ToList, OptSetGroups.ToList, True)
