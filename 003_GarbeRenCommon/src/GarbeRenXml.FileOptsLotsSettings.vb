@@ -149,8 +149,7 @@ Partial Public Module GarbeRenXml
 
         Try
             Dim xdoc = XDocument.Load(path)
-            Dim xlotsheets = From xelem In xdoc.Root.Element("LotSheets").Elements
-                             Order By Val(xelem.Attribute("Sort").Value), xelem.Attribute("Sort").Value
+            Dim xlotsheets = xdoc.Root.Element("LotSheets").Elements.OrderBy(Function(xelem) xelem.Attribute("Sort").Value, SortOrder)
             For Each xelem In xlotsheets
                 Dim ls As New LotSheet(Nothing)
                 ls.Sort = xelem.Attribute("Sort").Value

@@ -16,7 +16,7 @@ Partial Public Module GarbeRenXml
                 ' Sort is compared as a number, so "2" orders before "10". A missing Sort, Name, Rule,
                 ' MultiSel, RequireSel or OptSels throws, and the catch below returns only the
                 ' groups built so far.
-                For Each xog As XElement In xdoc.Root.Element("OptGroups").Elements.OrderBy(Function(xelem) Val(xelem.Attribute("Sort").Value)).ThenBy(Function(xelem) xelem.Attribute("Sort").Value)
+                For Each xog As XElement In xdoc.Root.Element("OptGroups").Elements.OrderBy(Function(xelem) xelem.Attribute("Sort").Value, SortOrder)
                     'Get the OptGroup
                     Dim og As New OptGroup(xog.Attribute("Sort").Value, xog.Attribute("Name").Value, xog.Attribute("Rule").Value,
                                            CBool(xog.Attribute("MultiSel").Value), CBool(xog.Attribute("RequireSel").Value), Nothing)
@@ -156,7 +156,7 @@ Partial Public Module GarbeRenXml
         End Try
         ' This runs after the catch as well, so a failure still yields a sorted, possibly partial,
         ' list.
-        Return New ObservableCollection(Of OptGroup)(retList.OrderBy(Function(og) Val(og.Sort)).ThenBy(Function(og) og.Sort).ToList)
+        Return New ObservableCollection(Of OptGroup)(retList.OrderBy(Function(og) og.Sort, SortOrder).ToList)
     End Function
 
     ''' <summary>
@@ -170,7 +170,7 @@ Partial Public Module GarbeRenXml
                 Return Nothing
             Else
                 Dim xdoc As XDocument = XDocument.Load(path)
-                Dim xog As IOrderedEnumerable(Of XElement) = xdoc.Root.Element("OptGroups").Elements.OrderBy(Function(xelem) Val(xelem.Attribute("Sort").Value)).ThenBy(Function(xelem) xelem.Attribute("Sort").Value)
+                Dim xog As IOrderedEnumerable(Of XElement) = xdoc.Root.Element("OptGroups").Elements.OrderBy(Function(xelem) xelem.Attribute("Sort").Value, SortOrder)
                 ' Count walks the ordered sequence once here, and the loop below walks it again.
                 If xog.Count < 1 Then Return Nothing
                 For Each xelem As XElement In xog
@@ -202,7 +202,7 @@ Partial Public Module GarbeRenXml
                         Return Nothing
                     Else
                         Dim xdocLink As XDocument = XDocument.Load(ol.FilePath)
-                        Dim xogLink As IOrderedEnumerable(Of XElement) = xdocLink.Root.Element("OptGroups").Elements.OrderBy(Function(xelem) Val(xelem.Attribute("Sort").Value)).ThenBy(Function(xelem) xelem.Attribute("Sort").Value)
+                        Dim xogLink As IOrderedEnumerable(Of XElement) = xdocLink.Root.Element("OptGroups").Elements.OrderBy(Function(xelem) xelem.Attribute("Sort").Value, SortOrder)
                         If xogLink.Count < 1 Then Continue For
 
                         'Add the OptGroups and OptSels for each link
@@ -255,7 +255,7 @@ Partial Public Module GarbeRenXml
                 Return retList
             Else
                 Dim xdoc As XDocument = XDocument.Load(path)
-                Dim xog As IOrderedEnumerable(Of XElement) = xdoc.Root.Element("OptGroups").Elements.OrderBy(Function(xelem) Val(xelem.Attribute("Sort").Value)).ThenBy(Function(xelem) xelem.Attribute("Sort").Value)
+                Dim xog As IOrderedEnumerable(Of XElement) = xdoc.Root.Element("OptGroups").Elements.OrderBy(Function(xelem) xelem.Attribute("Sort").Value, SortOrder)
                 If xog.Count < 1 Then Return retList
                 For Each xelem As XElement In xog
                     'Get the OptGroup

@@ -129,10 +129,10 @@ Partial Public Module GarbeRenXml
                 ' A file without OptGroups still goes on to merge linked groups.
                 If ValRootElem(path, "OptGroups", False) Then
                     If xdoc Is Nothing Then xdoc = XDocument.Load(path)
-                    ' Groups are ordered by the Sort attribute as a number, so "2" comes before
-                    ' "10". The return statement sorts again by OptGroup.Sort once linked groups
+                    ' Groups are ordered by the Sort attribute as a number (SortOrder). The
+                    ' return statement sorts again by OptGroup.Sort once linked groups
                     ' have been added.
-                    For Each xelem In (From xosls In xdoc.Root.Element("OptGroups").Elements Order By Val(xosls.Attribute("Sort").Value), xosls.Attribute("Sort").Value)
+                    For Each xelem In xdoc.Root.Element("OptGroups").Elements.OrderBy(Function(xosls) xosls.Attribute("Sort").Value, SortOrder)
                         ' Sort, Name, Rule, MultiSel and RequireSel must all be present. A missing
                         ' one throws, and the empty catch then returns only the groups built
                         ' before it.
@@ -234,7 +234,7 @@ Partial Public Module GarbeRenXml
 
             ' Any exception ends up here as well, so the caller always gets a sorted, possibly
             ' partial, collection.
-            Return New ObservableCollection(Of OptGroup)((From og In result Order By Val(og.Sort), og.Sort).ToList)
+            Return New ObservableCollection(Of OptGroup)(result.OrderBy(Function(og) og.Sort, SortOrder).ToList)
         End Function
 
 #End Region

@@ -7,6 +7,10 @@ Partial Public Module GarbeRenXml
     Private DefaultCenterLabelMaxObjectSize As Double = 20
     Private DefaultGroupLabelsMaxObjectDistance As Double = 10
 
+    ''' <summary>Orders Sort values as numbers, so "2" comes before "10"; equal numbers go by text.</summary>
+    Public ReadOnly SortOrder As IComparer(Of String) = Comparer(Of String).Create(
+        Function(x, y) If(Val(x) <> Val(y), Val(x).CompareTo(Val(y)), String.Compare(x, y)))
+
     Public Function GetXdoc(path As String) As XDocument
 
         Return XDocument.Load(path)
@@ -232,8 +236,7 @@ Partial Public Module GarbeRenXml
 
             If ValRootElem(path, "OptGroups", False) = True Then
 
-                ' Sort is compared as a number, so "2" comes before "10"; equal numbers go by text.
-                Dim xOptGroups = From node In xdoc.Root.Element("OptGroups").Elements Order By Val(node.Attribute("Sort").Value), node.Attribute("Sort").Value
+                Dim xOptGroups = xdoc.Root.Element("OptGroups").Elements.OrderBy(Function(node) node.Attribute("Sort").Value, SortOrder)
 
                 For Each xOptGroup In xOptGroups
 
@@ -298,7 +301,7 @@ Partial Public Module GarbeRenXml
 
             If ValRootElem(path, "OptGroups", False) = True Then
 
-                Dim xOptGroups = From node In olXdoc.Root.Element("OptGroups").Elements Order By Val(node.Attribute("Sort").Value), node.Attribute("Sort").Value
+                Dim xOptGroups = olXdoc.Root.Element("OptGroups").Elements.OrderBy(Function(node) node.Attribute("Sort").Value, SortOrder)
 
                 For Each xOptGroup In xOptGroups
 

@@ -955,7 +955,7 @@ Partial Public Class Settings
             End If
             ' New rows go in unsorted, so the whole list is re-sorted by Sort, then Layout, then
             ' file path, and bound again as a new collection.
-            Me.LotSheets = New ObservableCollection(Of LotSheet)(From ls In Me.LotSheets Order By Val(ls.Sort), ls.Sort, ls.Layout, ls.FileModel.FilePath)
+            Me.LotSheets = New ObservableCollection(Of LotSheet)(Me.LotSheets.OrderBy(Function(ls) ls.Sort, GarbeRen.Common.GarbeRenXml.SortOrder).ThenBy(Function(ls) ls.Layout).ThenBy(Function(ls) ls.FileModel.FilePath))
         End If
     End Sub
 
