@@ -11,6 +11,13 @@ Partial Public Module DwgTools
 
 #Region "  Extension Dictionary Methods  "
 
+    ''' <summary>Takes the entry name out of dict and erases the object it held, so no unowned record stays in the drawing.</summary>
+    Friend Sub EraseEntry(dict As DBDictionary, name As String, tr As Transaction)
+        Dim oldId As ObjectId = dict.GetAt(name)
+        dict.Remove(oldId)
+        tr.GetObject(oldId, OpenMode.ForWrite).Erase()
+    End Sub
+
     ''' <summary>   Use this method to delete an Extension Dictionary that has a specific name previously attached to a Document Object.</summary>
     Public Sub RemoveExtDict(ByVal ent As Entity, ByVal DictName As String)
         ' Only AutoCAD runtime exceptions are caught and shown; any other exception reaches the

@@ -62,9 +62,7 @@ Partial Public Module DwgTools
                     ' The old subdictionary is dropped so each save replaces the whole record
                     ' rather than merging with stale entries.
                     If dict.Contains(GarbeRenDefaults.LayerOptDictName) Then
-                        Dim oldDictId As ObjectId = dict.GetAt(GarbeRenDefaults.LayerOptDictName)
-                        dict.Remove(oldDictId)
-                        tr.GetObject(oldDictId, OpenMode.ForWrite).Erase()
+                        EraseEntry(dict, GarbeRenDefaults.LayerOptDictName, tr)
                     End If
 
                     Dim soDict = New DBDictionary
@@ -219,9 +217,7 @@ Partial Public Module DwgTools
 
                 Dim dict = CType(tr.GetObject(ent.ExtensionDictionary, OpenMode.ForWrite), DBDictionary)
                 If dict.Contains(GarbeRenDefaults.ObjectOptDictName) Then
-                    Dim oldDictId As ObjectId = dict.GetAt(GarbeRenDefaults.ObjectOptDictName)
-                    dict.Remove(oldDictId)
-                    tr.GetObject(oldDictId, OpenMode.ForWrite).Erase()
+                    EraseEntry(dict, GarbeRenDefaults.ObjectOptDictName, tr)
                 End If
 
                 Dim soDict = New DBDictionary

@@ -223,9 +223,7 @@ Partial Public Module DwgTools
                 If extDict.Contains(GarbeRenDefaults.LocationOptDictName) Then
                     ' Removing the old dictionary drops every old condition, so a shorter list
                     ' leaves no stale numbered records behind.
-                    Dim oldDictId As ObjectId = extDict.GetAt(GarbeRenDefaults.LocationOptDictName)
-                    extDict.Remove(oldDictId)
-                    tx.GetObject(oldDictId, OpenMode.ForWrite).Erase()
+                    EraseEntry(extDict, GarbeRenDefaults.LocationOptDictName, tx)
                 End If
                 ' now we create our location optimization dictionary
                 Dim ptDict As New DBDictionary

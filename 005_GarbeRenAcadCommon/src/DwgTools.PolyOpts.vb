@@ -98,9 +98,7 @@ Partial Public Module DwgTools
                 ' The whole options dictionary is rebuilt, so condition records from an earlier
                 ' save with more conditions do not linger.
                 If extDict.Contains(GarbeRenDefaults.PolyOptDictName) Then
-                    Dim oldDictId As ObjectId = extDict.GetAt(GarbeRenDefaults.PolyOptDictName)
-                    extDict.Remove(oldDictId)
-                    tr.GetObject(oldDictId, OpenMode.ForWrite).Erase()
+                    EraseEntry(extDict, GarbeRenDefaults.PolyOptDictName, tr)
                 End If
 
                 Dim cpd As New DBDictionary

@@ -220,9 +220,7 @@ Partial Public Module DwgTools
                 ' The whole condition dictionary is dropped and rebuilt. This ensures no old
                 ' numbered record survives when fewer conditions are saved.
                 If extDict.Contains(PropertyOptDictName) Then
-                    Dim oldDictId As ObjectId = extDict.GetAt(PropertyOptDictName)
-                    extDict.Remove(oldDictId)
-                    tr.GetObject(oldDictId, OpenMode.ForWrite).Erase()
+                    EraseEntry(extDict, PropertyOptDictName, tr)
                 End If
 
                 Dim pod As New DBDictionary

@@ -229,9 +229,7 @@ Partial Public Module DwgTools
                     ' The whole inner dictionary is replaced rather than edited entry by
                     ' entry. Otherwise numbered xrecords left over from a longer earlier list
                     ' would still be read back as conditions.
-                    Dim oldDictId As AcDb.ObjectId = itemDict.GetAt(GarbeRenDefaults.TextOptDictName)
-                    itemDict.Remove(oldDictId)
-                    trans.GetObject(oldDictId, AcDb.OpenMode.ForWrite).Erase()
+                    EraseEntry(itemDict, GarbeRenDefaults.TextOptDictName, trans)
                 End If
                 Dim innerDict As New AcDb.DBDictionary
                 ' The dictionary holds its xrecords as hard references.
