@@ -83,13 +83,7 @@ Public Class SolveJobTests
     Public Sub SolveOfAViewUnloadsItsXrefsAndPassesObjectsWithoutOptions()
         Dim spec As String = NewProject()
         Dim doc As Document = NewDocument()
-        Dim xref As New BlockTableRecord With {.Name = "Plan", .PathName = "..\Elements\Plan.dwg"}
-        Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
-            Dim bt As BlockTable = tr.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite)
-            bt.Add(xref)
-            tr.AddNewlyCreatedDBObject(xref, True)
-            tr.Commit()
-        End Using
+        Dim xref As BlockTableRecord = AddXref(doc.Database)
         Dim plain As New Line(New Point3d(0, 0, 0), New Point3d(1, 0, 0))
         AddEntities(doc.Database, plain, New BlockReference(Point3d.Origin, xref.ObjectId))
         Dim dwg As String = SaveInProject(spec, "Views", "Front")
@@ -110,11 +104,9 @@ Public Class SolveJobTests
     <Fact>
     Public Sub XrefsMovedTwiceGoBackToTheirLayer()
         Dim doc As Document = NewDocument()
-        Dim xref As New BlockTableRecord With {.Name = "Plan", .PathName = "..\Elements\Plan.dwg"}
+        Dim xref As BlockTableRecord = AddXref(doc.Database)
         Dim target As New LayerTableRecord With {.Name = "GarbeRen Xrefs"}
         Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
-            CType(tr.GetObject(doc.Database.BlockTableId, OpenMode.ForWrite), BlockTable).Add(xref)
-            tr.AddNewlyCreatedDBObject(xref, True)
             CType(tr.GetObject(doc.Database.LayerTableId, OpenMode.ForWrite), LayerTable).Add(target)
             tr.AddNewlyCreatedDBObject(target, True)
             tr.Commit()
@@ -130,6 +122,17 @@ Public Class SolveJobTests
 
         Assert.Equal(ownLayer, ref.LayerId)
     End Sub
+
+    ''' <summary>Adds the external reference "Plan" (..\Elements\Plan.dwg) to db's block table.</summary>
+    Private Shared Function AddXref(db As Database) As BlockTableRecord
+        Dim xref As New BlockTableRecord With {.Name = "Plan", .PathName = "..\Elements\Plan.dwg"}
+        Using tr As Transaction = db.TransactionManager.StartTransaction
+            CType(tr.GetObject(db.BlockTableId, OpenMode.ForWrite), BlockTable).Add(xref)
+            tr.AddNewlyCreatedDBObject(xref, True)
+            tr.Commit()
+        End Using
+        Return xref
+    End Function
 
     ''' <summary>A datum block reference (the origin or destination of a move) at x,y; returns its handle.</summary>
     Private Shared Function Datum(db As Database, x As Double, y As Double) As String
