@@ -148,6 +148,7 @@ Public Module Tools
             For Each diSub As DirectoryInfo In di.GetDirectories
                 DeleteDirectory(diSub)
             Next
+            di.Delete()
         End If
     End Sub
 
@@ -258,7 +259,7 @@ Public Module Tools
             End If
             ' result.Folders(cnt) relies on the folders having been added in the same order as
             ' cnt: 0 Elements, 1 Constructs, 2 Views.
-            GetRecursiveProjectFiles(lspecfile, fiApj.FullName, fileCat, diTmp, diTmp, result.Folders(cnt), ps, True, True)
+            GetRecursiveProjectFiles(lspecfile, fiApj.FullName, fileCat, diTmp, diTmp, result.Folders(cnt), ps, IgnoreSolvedFiles, IgnoreSolvedSetFiles, OnlyInclude)
         Next
 
         Dim diRevit As New DirectoryInfo(fiLspec.Directory.FullName & "\Revit")
@@ -288,7 +289,7 @@ Public Module Tools
             Dim fldTmp As New FolderModel(diTmp.Name)
             fld.Folders.Add(fldTmp)
 
-            GetRecursiveProjectFiles(lspecfile, apj, FileCat, diCat, diTmp, fldTmp, ps, True, True)
+            GetRecursiveProjectFiles(lspecfile, apj, FileCat, diCat, diTmp, fldTmp, ps, IgnoreSolvedFiles, IgnoreSolvedSetFiles, OnlyInclude)
         Next
 
         For Each fi As FileInfo In di.GetFiles("*.xml")

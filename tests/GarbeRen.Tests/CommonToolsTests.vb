@@ -41,6 +41,8 @@ Public Class CommonToolsTests
         errs.Clear()
         Tools.CopyJobFolder(Path.Combine(src, "Missing"), Path.Combine(job, "x"), New List(Of DirectoryInfo), errs)
         Assert.Equal({"", "Missing"}, {errs.Single.StackTrace, If(errs.Single.Message.Contains("Missing"), "Missing", errs.Single.Message)})
+        Tools.DeleteDirectory(New DirectoryInfo(job))
+        Assert.False(Directory.Exists(job))
     End Sub
 
     <Fact>
