@@ -171,7 +171,7 @@ Partial Public Module DwgTools
                 Try
                     Dim bref = CType(trx.GetObject(GetObjectIdByHandle(condition.OriginHandle), OpenMode.ForRead), BlockReference)
                     idCol.Add(bref.Id)
-                Catch ex As Exception
+                Catch ex As System.Exception
 
                 End Try
 
@@ -179,7 +179,7 @@ Partial Public Module DwgTools
                 Try
                     Dim bref = CType(trx.GetObject(GetObjectIdByHandle(condition.DestinationHandle), OpenMode.ForRead), BlockReference)
                     idCol.Add(bref.Id)
-                Catch ex As Exception
+                Catch ex As System.Exception
 
                 End Try
 
@@ -255,7 +255,7 @@ Partial Public Module DwgTools
                     ' Each marked polyline's vertices become a window polygon ("wp") whose
                     ' contents are removed ("r") from the ALL selection, so those areas are not
                     ' mirrored.
-                    mirrorStr &= ply.GetPoint2dAt(i).X & "," & ply.GetPoint2dAt(i).Y & " "
+                    mirrorStr &= ply.GetPoint2dAt(i).X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & ply.GetPoint2dAt(i).Y.ToString(Globalization.CultureInfo.InvariantCulture) & " "
                 Next
                 ' The extra space acts as Enter and closes the current polygon.
                 mirrorStr &= " "

@@ -31,6 +31,17 @@ Friend Module AcadFixture
         Return ids.ToArray
     End Function
 
+    ''' <summary>Runs an action where the decimal separator is a comma (de-DE), then restores the culture.</summary>
+    Friend Sub WithCommaDecimals(action As Action)
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            action()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
     ''' <summary>A closed polyline through the corners (x1,y1) and (x2,y2), added to model space.</summary>
     Friend Function AddRectangle(db As Database, x1 As Double, y1 As Double, x2 As Double, y2 As Double) As Polyline
         Dim pl As New Polyline With {.Closed = True}

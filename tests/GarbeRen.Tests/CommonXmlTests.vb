@@ -116,14 +116,10 @@ Public Class CommonXmlTests
         Dim ps As ProjectSettings = GarbeRenXml.GetProjectSettings(f)
         Assert.Equal({20.0, 10.0}, {ps.CenterLabelMaxObjectExtents, ps.GroupLabelsMaxObjectDistance})
         ' saved and read where the decimal separator is a comma
-        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-        Try
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
-            Assert.True(GarbeRenXml.SaveProjectSettings(f, New ProjectSettings(True, 5.5, 7, False, "xray.s3db", False) With {.ExportDrawings = True}))
-            ps = GarbeRenXml.GetProjectSettings(f)
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = culture
-        End Try
+        WithCommaDecimals(Sub()
+                              Assert.True(GarbeRenXml.SaveProjectSettings(f, New ProjectSettings(True, 5.5, 7, False, "xray.s3db", False) With {.ExportDrawings = True}))
+                              ps = GarbeRenXml.GetProjectSettings(f)
+                          End Sub)
         Assert.Equal({True, False, False}, {ps.IsRotatedPlan, ps.IgnoreWarningsWithoutResolutions, ps.ReloadLinkedDrawingsAfterSolve})
         Assert.Equal({5.5, 7.0}, {ps.CenterLabelMaxObjectExtents, ps.GroupLabelsMaxObjectDistance})
         Assert.True(GarbeRenXml.GetProjectSettings(GarbeRenXml.GetXdoc(f)).ExportDrawings)

@@ -178,6 +178,17 @@ Public Class OptionJobTests
         Assert.Equal({"G2" & vbCrLf & "B"}, LabelTexts(A.GarbeRenDefaults.PolyOptionTitleDictName))
     End Sub
 
+    ''' <summary>Zooming to a poly option takes its datums and skips a side whose handle names no block reference.</summary>
+    <Fact>
+    Public Sub ZoomPolyOptSkipsASideThatIsNoBlock()
+        NewDrawing()
+        Dim po As New PolyOpt With {.Polyline = AddRectangle(Db, 0, 0, 100, 60)}
+        po.Conditions.Add(New PolyOptCond(po, "G2") With {.OriginHandle = NewLine(300).Handle.ToString, .DestinationHandle = Datum(180, 50)})
+        A.DwgTools.ZoomPolyOpt(po)
+        Dim view = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument.Editor.GetCurrentView
+        Assert.InRange(view.CenterPoint.X + view.Width / 2, 180, 300)
+    End Sub
+
     ''' <summary>
     ''' lspcAddErrorOptionLabels (AddAllOptionLabels(True)): only options naming an unknown code are
     ''' labelled, each with all its rules. Its location and poly parts run under a WPF wait cursor, so

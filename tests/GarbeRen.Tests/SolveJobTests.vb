@@ -162,7 +162,7 @@ Public Class SolveJobTests
         DwgTools.SaveLocationOpt(dropped, lo2)
         Dim stretch As New PolyOpt With {.Stretch = True}
         stretch.Conditions.Add(New PolyOptCond(stretch, "A") With {.OriginHandle = o, .DestinationHandle = s})
-        DwgTools.SavePolyOpt(AddRectangle(db, 8, 38, 12, 42), stretch)
+        DwgTools.SavePolyOpt(AddRectangle(db, 7.5, 38, 12, 42), stretch)
         Dim regionB As New PolyOpt
         regionB.Conditions.Add(New PolyOptCond(regionB, "B") With {.OriginHandle = o, .DestinationHandle = d})
         DwgTools.SavePolyOpt(AddRectangle(db, 50, 50, 60, 60), regionB)
@@ -171,7 +171,8 @@ Public Class SolveJobTests
         DwgTools.SavePolyOpt(AddRectangle(db, 70, 50, 80, 60), regionA)
         Dim dwg As String = SaveInProject(spec, "Elements", "Plan")
 
-        SolveTools.Solve(Sels("A", "G2"), dwg, False)
+        ' the stretch polygon goes to the STRETCH command with a decimal point, also where the culture's is a comma
+        WithCommaDecimals(Sub() SolveTools.Solve(Sels("A", "G2"), dwg, False))
 
         ' datums, option polylines, the region-B contents and the dropped circle are gone
         Dim ents = ReadBack(dwg)
@@ -188,7 +189,7 @@ Public Class SolveJobTests
         Dim flipped As New Line(New Point3d(10, 0, 0), New Point3d(20, 5, 0))
         Dim kept As New Line(New Point3d(52, 52, 0), New Point3d(58, 58, 0))
         AddEntities(doc.Database, flipped, kept)
-        Dim area As Polyline = AddRectangle(doc.Database, 50, 50, 60, 60)
+        Dim area As Polyline = AddRectangle(doc.Database, 50.5, 50.5, 60, 60)
         ' marked as lspcDontMirror marks it
         Using tr As Transaction = doc.Database.TransactionManager.StartTransaction
             tr.GetObject(area.ObjectId, OpenMode.ForWrite)
@@ -199,7 +200,8 @@ Public Class SolveJobTests
         End Using
         Dim dwg As String = SaveInProject(spec, "Elements", "Plan")
 
-        SolveTools.Solve(Sels("A", "G2", "MIRROR"), dwg, True)
+        ' the area's corners go to the MIRROR command with a decimal point, also where the culture's is a comma
+        WithCommaDecimals(Sub() SolveTools.Solve(Sels("A", "G2", "MIRROR"), dwg, True))
 
         Dim ents = ReadBack(dwg)
         Assert.Equal({flipped.Handle, kept.Handle}, ents.Select(Function(e) e.Handle))
