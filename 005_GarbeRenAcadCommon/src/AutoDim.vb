@@ -102,10 +102,9 @@ Public Class AutoDim
             dimSpacing = -dimSpacing
         End If
 
-        Dim wallDimBlockRefs As List(Of BlockReference) = GetWallDimBlocks(orient)
-        Dim opgDimBlockRefs As List(Of BlockReference) = GetOpgDimBlocks(orient)
-
         Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+            Dim wallDimBlockRefs As List(Of BlockReference) = GetWallDimBlocks(orient)
+            Dim opgDimBlockRefs As List(Of BlockReference) = GetOpgDimBlocks(orient)
 
             Dim btr As BlockTableRecord = tr.GetObject(Autodesk.AutoCAD.DatabaseServices.SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite)
             Dim objSort As IOrderedEnumerable(Of BlockReference)
@@ -271,10 +270,9 @@ Public Class AutoDim
             dimSpacing = -dimSpacing
         End If
 
-        Dim wallDimBlockRefs As List(Of BlockReference) = GetWallDimBlocks(orient)
-        Dim opgDimBlockRefs As List(Of BlockReference) = GetOpgDimBlocks(orient)
-
         Using tr As Transaction = HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
+            Dim wallDimBlockRefs As List(Of BlockReference) = GetWallDimBlocks(orient)
+            Dim opgDimBlockRefs As List(Of BlockReference) = GetOpgDimBlocks(orient)
 
             Dim btr As BlockTableRecord = tr.GetObject(Autodesk.AutoCAD.DatabaseServices.SymbolUtilityServices.GetBlockModelSpaceId(HostApplicationServices.WorkingDatabase), OpenMode.ForWrite)
             Dim objSort As IOrderedEnumerable(Of BlockReference)

@@ -396,6 +396,7 @@ Partial Public Module DwgTools
                     Next
                 End If
             End If
+            tr.Commit()
         End Using
 
         Return blockRefList

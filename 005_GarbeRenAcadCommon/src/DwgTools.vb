@@ -143,9 +143,9 @@ Partial Public Module DwgTools
                     solveBlocks.Add(sb)
                 End If
             Next
+            ' The list is sorted by block name, e.g. "B", "A" becomes "A", "B".
+            Return solveBlocks.OrderBy(Function(sb As SolveBlock) sb.BlockTableRecord.Name).ToList
         End Using
-        ' The list is sorted by block name, e.g. "B", "A" becomes "A", "B".
-        Return solveBlocks.OrderBy(Function(sb As SolveBlock) sb.BlockTableRecord.Name).ToList
     End Function
 
     Public Sub SaveSolveBlocks(ByVal sbs As SolveBlockSettings)

@@ -237,17 +237,17 @@ Public Module UserInput
                             HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
                             blkr = CType(tr.GetObject(prEntRes.ObjectId, OpenMode.ForRead), BlockReference)
 
+                            ' Equals is an exact, case-sensitive match. A reference to another block
+                            ' prints the message and asks again, and only a cancel ends the loop with
+                            ' an empty result.
+                            If blkr.Name.Equals(CurrentBlockName) Then
+                                'Return Value
+                                res = blkr.Handle.ToString
+                                Exit While
+                            Else
+                                ed.WriteMessage(BlkNotPickedError)
+                            End If
                         End Using
-                        ' Equals is an exact, case-sensitive match. A reference to another block
-                        ' prints the message and asks again, and only a cancel ends the loop with
-                        ' an empty result.
-                        If blkr.Name.Equals(CurrentBlockName) Then
-                            'Return Value
-                            res = blkr.Handle.ToString
-                            Exit While
-                        Else
-                            ed.WriteMessage(BlkNotPickedError)
-                        End If
                     Else
                         Exit While
                     End If
@@ -383,14 +383,14 @@ Public Module UserInput
                     HostApplicationServices.WorkingDatabase.TransactionManager.StartTransaction()
                     blkr = CType(tr.GetObject(prEntInsRes.ObjectId, OpenMode.ForRead), BlockReference)
 
+                    If blkr.Name.Equals(BlockName) Then
+                        'Return Value
+                        res = blkr.Handle.ToString
+                        Exit While
+                    Else
+                        ed.WriteMessage(BlkNotPickedError)
+                    End If
                 End Using
-                If blkr.Name.Equals(BlockName) Then
-                    'Return Value
-                    res = blkr.Handle.ToString
-                    Exit While
-                Else
-                    ed.WriteMessage(BlkNotPickedError)
-                End If
             Else
                 Exit While
             End If
@@ -433,30 +433,30 @@ Public Module UserInput
                         btr = CType(tr.GetObject(blkr.BlockTableRecord, OpenMode.ForRead), BlockTableRecord)
 
                     End If
-                End Using
-                ' Accepted names are the twelve wall and opening names from GarbeRenDefaults plus
-                ' the two generic wall and opening block names.
-                If btr.Name <> GarbeRenDefaults.AutoDim_Wall_F AndAlso
-                    btr.Name <> GarbeRenDefaults.AutoDim_Wall_B AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Wall_L AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Wall_R AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Wall_FL AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Wall_FR AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Wall_BL AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Wall_BR AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Opg_F AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Opg_B AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Opg_L AndAlso
-                     btr.Name <> GarbeRenDefaults.AutoDim_Opg_R AndAlso
-                     btr.Name <> "lspc-AutoDim-Wall" AndAlso
-                    btr.Name <> "lspc-AutoDim-Opening" Then
+                    ' Accepted names are the twelve wall and opening names from GarbeRenDefaults plus
+                    ' the two generic wall and opening block names.
+                    If btr.Name <> GarbeRenDefaults.AutoDim_Wall_F AndAlso
+                        btr.Name <> GarbeRenDefaults.AutoDim_Wall_B AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Wall_L AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Wall_R AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Wall_FL AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Wall_FR AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Wall_BL AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Wall_BR AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Opg_F AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Opg_B AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Opg_L AndAlso
+                         btr.Name <> GarbeRenDefaults.AutoDim_Opg_R AndAlso
+                         btr.Name <> "lspc-AutoDim-Wall" AndAlso
+                        btr.Name <> "lspc-AutoDim-Opening" Then
 
-                    ed.WriteMessage(BlkNotPickedError)
-                Else
-                    'Return Value
-                    blk = blkr.ObjectId
-                    Exit While
-                End If
+                        ed.WriteMessage(BlkNotPickedError)
+                    Else
+                        'Return Value
+                        blk = blkr.ObjectId
+                        Exit While
+                    End If
+                End Using
             Else
 
                 Exit While
