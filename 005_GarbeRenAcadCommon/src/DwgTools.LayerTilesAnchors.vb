@@ -237,6 +237,13 @@ Partial Public Module DwgTools
     End Sub
 
 
+    ''' <summary>
+    ''' A point as typed at the command line, "x,y", with a decimal point whatever the culture.
+    ''' </summary>
+    Public Function CommandPoint(x As Double, y As Double) As String
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0},{1}", x, y)
+    End Function
+
     Public Sub MirrorAll(path As String, Optional IgnoreRotate As Boolean = False)
 
         Dim settings As ProjectSettings
@@ -255,7 +262,7 @@ Partial Public Module DwgTools
                     ' Each marked polyline's vertices become a window polygon ("wp") whose
                     ' contents are removed ("r") from the ALL selection, so those areas are not
                     ' mirrored.
-                    mirrorStr &= ply.GetPoint2dAt(i).X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & ply.GetPoint2dAt(i).Y.ToString(Globalization.CultureInfo.InvariantCulture) & " "
+                    mirrorStr &= CommandPoint(ply.GetPoint2dAt(i).X, ply.GetPoint2dAt(i).Y) & " "
                 Next
                 ' The extra space acts as Enter and closes the current polygon.
                 mirrorStr &= " "

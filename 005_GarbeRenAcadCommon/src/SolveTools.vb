@@ -1530,13 +1530,13 @@ Public Module SolveTools
                         Dim j As Integer = 0
                         Do While j < spl.NumberOfVertices
                             Dim pt As Geometry.Point2d = spl.GetPoint2dAt(j)
-                            cmd += pt.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & pt.Y.ToString(Globalization.CultureInfo.InvariantCulture) & " "
+                            cmd += DwgTools.CommandPoint(pt.X, pt.Y) & " "
                             j += 1
                         Loop
                         ' For example, a square (0,0) (10,0) (10,10) (0,10) with the origin at
                         ' (0,0) and the destination at (5,0) gives "stretch cp 0,0 10,0 10,10 0,10
                         ' 0,0 5,0 ". The blanks close the polygon and then the selection.
-                        cmd += "  " & lb.Position.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & lb.Position.Y.ToString(Globalization.CultureInfo.InvariantCulture) & " " & rb.Position.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & rb.Position.Y.ToString(Globalization.CultureInfo.InvariantCulture) & " "
+                        cmd += "  " & DwgTools.CommandPoint(lb.Position.X, lb.Position.Y) & " " & DwgTools.CommandPoint(rb.Position.X, rb.Position.Y) & " "
                         'We need to erase the object aready in order to get back to command prompt"
                         EraseEntity(spl)
                         '
